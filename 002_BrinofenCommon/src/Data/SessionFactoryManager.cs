@@ -1,0 +1,52 @@
+using System.Collections.Generic;
+using System.Reflection;
+using FluentNHibernate.Cfg;
+using FluentNHibernate.Cfg.Db;
+using FluentNHibernate.Conventions.Helpers;
+using Brinofen.Configuration;
+using Brinofen.Common.Data.UserConventions;
+using NHibernate;
+using NHibernate.ByteCode.Castle;
+using NHibernate.Caches.SysCache2;
+using ISession = NHibernate.ISession;
+
+namespace Brinofen.Common.Data {
+    public sealed class SessionFactoryManager {
+        /// <summary>
+        /// Builds one session factory from the fluent mappings in every given assembly. It applies
+        /// the conventions in EnumConvention's assembly and turns off auto-import, so entity class
+        /// names need not be unique across namespaces in HQL.
+        /// </summary>
+        public ISessionFactory CreateSessionFactory(IEnumerable<Assembly> mappingAssemblies) {
+            var conventionsAssembly = typeof(EnumConvention).Assembly;
+
+            // The connection string comes from MxAppSettings, not from the caller. The query cache
+            // uses the SysCache2 provider.
+            var databaseConfigurer = MsSqlConfiguration.MsSql2005
+                .ConnectionString(MxAppSettings.ConnectionString)
+                .UseOuterJoin()
+                .UseReflectionOptimizer()
+                .MaxFetchDepth(4)
+                .AdoNetBatchSize(1000)
+                .IsolationLevel(System.Data.IsolationLevel.ReadCommitted)
+                .ProxyFactoryFactory<ProxyFactoryFactory>()
+                .Cache(x => x.UseQueryCache().UseMinimalPuts().ProviderClass<SysCacheProvider>().QueryCacheFactory<NHibernate.Cache.StandardQueryCacheFactory>());
+
+            var fluentConfiguration = Fluently.Configure()
+                .Database(databaseConfigurer)
+                .ExposeConfiguration(x => x.SetProperty("prepare_sql", "true"));
+
+            foreach(var assembly in mappingAssemblies) {
+                // Copies the loop variable so that each deferred Mappings lambda captures its own
+                // assembly. Under the older foreach closure semantics, every lambda would
+                // otherwise see the last assembly.
+                var tempAssembly = assembly;
+                fluentConfiguration.Mappings(x => x.FluentMappings.AddFromAssembly(tempAssembly)
+                    .Conventions.AddAssembly(conventionsAssembly)
+                    .Conventions.Add(AutoImport.Never()));
+            }
+
+            return fluentConfiguration.BuildSessionFactory();
+        }
+    }
+}
