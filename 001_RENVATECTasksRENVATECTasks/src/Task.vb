@@ -280,7 +280,7 @@ Public MustInherit Class Task
 #End Region
 
 #Region " Task Control functions "
-    Public Sub SetStatusMsg(ByVal StatusMsg As String)
+    Public Sub SetStatusMsg(ByVal StatusMsg As String) Implements ITaskController.SetStatusMsg
         ' A blank or Nothing message does not overwrite LastMessage, so the last real message
         ' survives a clear.
         If Me.StatusMsg IsNot Nothing Then

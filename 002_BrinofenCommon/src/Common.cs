@@ -17,8 +17,6 @@ using Newtonsoft.Json;
 using RENVATEC.Utilities;
 using RENVATEC.Utilities.MMSftp;
 using RENVATEC.Utilities.RENVATECUtils;
-using RENVATEC.Utilities.RENVATECUtils.ActiveDirectory;
-using RENVATEC.Utilities.RENVATECUtils.Strings;
 
 using StructureMap;
 using StructureMap.Pipeline;

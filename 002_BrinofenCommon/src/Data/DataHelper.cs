@@ -7,14 +7,9 @@ using System.Data.SqlClient;
 using System.Linq;
 using System.Net.Mail;
 using System.Xml;
-using RENVATEC.Utilities.Logging;
-using RENVATEC.Utilities.Logging.BusinessLogicHelpers;
-using RENVATEC.Utilities.Logging.Models;
 using Microsoft.Practices.EnterpriseLibrary.ExceptionHandling;
-using Brinofen.Common.Email;
 using Brinofen.Common.Exceptions;
 using Brinofen.Configuration;
-using Brinofen.Configuration.ExtensionMethods;
 using Newtonsoft.Json.Linq;
 
 namespace Brinofen.Common.Data

@@ -4,7 +4,6 @@ namespace Brinofen.Common.Data
 	using System.Collections;
 	using System.Collections.Generic;
 	using System.Data.SqlTypes;
-	using Configuration.DataAccessObject;
 
 	/// <summary>
 	/// Exposes the Data Access Object interface, which describes the "standard" methods to implement.

@@ -6,8 +6,6 @@ using FluentNHibernate.Conventions.Helpers;
 using Brinofen.Configuration;
 using Brinofen.Common.Data.UserConventions;
 using NHibernate;
-using NHibernate.ByteCode.Castle;
-using NHibernate.Caches.SysCache2;
 using ISession = NHibernate.ISession;
 
 namespace Brinofen.Common.Data {
@@ -20,20 +18,19 @@ namespace Brinofen.Common.Data {
         public ISessionFactory CreateSessionFactory(IEnumerable<Assembly> mappingAssemblies) {
             var conventionsAssembly = typeof(EnumConvention).Assembly;
 
-            // The connection string comes from MxAppSettings, not from the caller. The query cache
-            // uses the SysCache2 provider.
+            // The connection string comes from MxAppSettings, not from the caller. NHibernate 5
+            // builds its proxies itself; the query cache is kept in process.
             var databaseConfigurer = MsSqlConfiguration.MsSql2005
                 .ConnectionString(MxAppSettings.ConnectionString)
                 .UseOuterJoin()
                 .UseReflectionOptimizer()
                 .MaxFetchDepth(4)
                 .AdoNetBatchSize(1000)
-                .IsolationLevel(System.Data.IsolationLevel.ReadCommitted)
-                .ProxyFactoryFactory<ProxyFactoryFactory>()
-                .Cache(x => x.UseQueryCache().UseMinimalPuts().ProviderClass<SysCacheProvider>().QueryCacheFactory<NHibernate.Cache.StandardQueryCacheFactory>());
+                .IsolationLevel(System.Data.IsolationLevel.ReadCommitted);
 
             var fluentConfiguration = Fluently.Configure()
                 .Database(databaseConfigurer)
+                .Cache(x => x.UseQueryCache().UseMinimalPuts().ProviderClass<NHibernate.Cache.HashtableCacheProvider>().QueryCacheFactory<NHibernate.Cache.StandardQueryCacheFactory>())
                 .ExposeConfiguration(x => x.SetProperty("prepare_sql", "true"));
 
             foreach(var assembly in mappingAssemblies) {

@@ -4,7 +4,7 @@ using Brinofen.Common.Contracts;
 using Brinofen.Common.Data;
 using Brinofen.Common.Interfaces.Model;
 using Brinofen.Common.Enums;
-using Brinofen.Common.Extensions;
+using Brinofen.Common.ExtensionMethods;
 
 namespace Brinofen.Common.Repository
 {

@@ -34,7 +34,7 @@ namespace Brinofen.Common.Data.UserConventions {
           return  x.GetHashCode();
         }
 
-        public object NullSafeGet(IDataReader rs, string[] names, object owner)
+        public object NullSafeGet(DbDataReader rs, string[] names, NHibernate.Engine.ISessionImplementor session, object owner)
         {
             // This type maps to exactly one column.
             if( names.Length != 1 )
@@ -54,7 +54,7 @@ namespace Brinofen.Common.Data.UserConventions {
         }
 
 
-        public void NullSafeSet(IDbCommand cmd, object value, int index)
+        public void NullSafeSet(DbCommand cmd, object value, int index, NHibernate.Engine.ISessionImplementor session)
         {
             DbParameter parameter = (DbParameter)((IList)cmd.Parameters)[index];
             string stringValue = value == null ? null : GetEnumDescription((T) value);
