@@ -49,7 +49,7 @@ namespace Brinofen.Common
             }
 
             // Retrieve array of file names (to handle multiple file best practice
-            filelst = new DirectoryInfo(Path.GetDirectoryName(filePath)).
+            filelst = new DirectoryInfo(filePath).
                                          GetFiles(Path.GetFileName(fileMask));
             return filelst;
         }
@@ -72,9 +72,9 @@ namespace Brinofen.Common
 
             DateTime dtOld = DateTime.Now.AddDays(-daysBeforeObsolete);
 
-            // The appended backslash makes GetDirectoryName return archivePath itself rather than
+            // The appended separator makes GetDirectoryName return archivePath itself rather than
             // its parent; for example, "D:\Arch" becomes "D:\Arch\" and yields "D:\Arch".
-            DirectoryInfo[] archiveDir = new DirectoryInfo(Path.GetDirectoryName(archivePath + @"\"))
+            DirectoryInfo[] archiveDir = new DirectoryInfo(Path.GetDirectoryName(archivePath + Path.DirectorySeparatorChar))
                                             .GetDirectories();
 
             foreach (DirectoryInfo dir in archiveDir)

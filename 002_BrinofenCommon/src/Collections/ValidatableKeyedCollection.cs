@@ -1,10 +1,11 @@
 using System.Collections.Generic;
+using System.Linq;
 using Brinofen.Common.Domain;
 
 namespace Brinofen.Common.Collections {
     /// <summary>
-    /// Keyed collection that validates through ValidationHelper. The results list is created lazily
-    /// and is not filled by IsValid.
+    /// Keyed collection that validates through ValidationHelper and each item's own IsValid, whose
+    /// results stay on the item. The results list is created lazily.
     /// </summary>
     public abstract class ValidatableKeyedCollection<TKey, TItem> : KeyedCollection<TKey, TItem>, IValidatable
     {
@@ -12,7 +13,7 @@ namespace Brinofen.Common.Collections {
 
         public bool IsValid()
         {
-            return ValidationHelper.ValidateAll(this);
+            return ValidationHelper.ValidateAll(this) & this.OfType<IValidatable>().Count(x => !x.IsValid()) == 0;
         }        
 
         public List<ValidationResult> ValidationResults 

@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using System.Linq;
 using Brinofen.Common.Domain;
 
 namespace Brinofen.Common.Collections {
@@ -14,12 +15,12 @@ namespace Brinofen.Common.Collections {
         {}
 
         /// <summary>
-        /// Validity comes from ValidationHelper over the items. ValidationResults is a separate
-        /// list created on first access and is not filled here.
+        /// Validity comes from ValidationHelper on the list and from each item's own IsValid, whose
+        /// results stay on the item. ValidationResults is created on first access.
         /// </summary>
         public bool IsValid()
         {
-            return ValidationHelper.ValidateAll(this);
+            return ValidationHelper.ValidateAll(this) & this.OfType<IValidatable>().Count(x => !x.IsValid()) == 0;
         }
 
         public List<ValidationResult> ValidationResults

@@ -93,8 +93,8 @@ namespace Brinofen.Common.Domain
             if (a.Items != null && b.Items != null)
             {
                 // Only keys in a.Items are compared. Two nulls for a key count as equal, and
-                // values use their own Equals. If either Items is null, entities of the same type
-                // compare equal.
+                // values use their own Equals. If either Items is null, only the same instance is
+                // equal.
                 foreach (var keyPair in a.Items.Keys)
                 {
                     if (a.Items[keyPair] != null || b.Items[keyPair] != null)
@@ -116,7 +116,7 @@ namespace Brinofen.Common.Domain
                     }
                 }
             }
-            return true;
+            return (a.Items != null && b.Items != null) || ReferenceEquals(a, b);
         }
 
         /// <summary>

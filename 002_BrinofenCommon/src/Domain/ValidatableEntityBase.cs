@@ -36,8 +36,8 @@ namespace Brinofen.Common.Domain
         /// </summary>
         public virtual bool HasError()
         {
-            // Runs every validator, then checks the list for an Error result.
-            ValidationHelper.ValidateAll(this);
+            // Clears and reruns every validator, then checks the list for an Error result.
+            IsValid();
             return ValidationResults.Any(x => x.Type == ValidationResult.ResultType.Error);
         }
 
@@ -48,7 +48,7 @@ namespace Brinofen.Common.Domain
         {
             // Attribute validators only add Error results, so warnings come only from validation
             // methods.
-            ValidationHelper.ValidateAll(this);
+            IsValid();
             return ValidationResults.Any(x => x.Type == ValidationResult.ResultType.Warning);
         }
 

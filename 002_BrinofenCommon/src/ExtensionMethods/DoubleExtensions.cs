@@ -45,7 +45,7 @@ namespace Brinofen.Common.ExtensionMethods
             var currentHoursSplitAfter = Convert.ToDouble(currentHoursSplitBefore[1]) / 100 * 60;
             var currentHoursSplitAfterMinute = (int) currentHoursSplitAfter;
 
-            return new TimeSpan(Convert.ToInt16(currentHoursSplitBefore[0]), currentHoursSplitAfterMinute, 0);
+            return new TimeSpan(Convert.ToInt16(currentHoursSplitBefore[0]), currentValue < 0 ? -currentHoursSplitAfterMinute : currentHoursSplitAfterMinute, 0);
         }
 
         /// <summary>
@@ -70,7 +70,7 @@ namespace Brinofen.Common.ExtensionMethods
             currentHoursSplitAfter += currentHoursSplitAfter%15 < (15 - (currentHoursSplitAfter%15)) ? -(currentHoursSplitAfter%15) : 15 - (currentHoursSplitAfter%15);
             currentHoursSplitAfter /= 60;
 
-            return Convert.ToDouble(currentHoursSplitBefore[0]) + currentHoursSplitAfter;
+            return Convert.ToDouble(currentHoursSplitBefore[0]) + (hours < 0 ? -currentHoursSplitAfter : currentHoursSplitAfter);
         }
     }
 

@@ -30,7 +30,7 @@ namespace Brinofen.Common.Serialization
         /// <returns>The deserialised object, or the default value</returns>
         public static T TryDeserialise<T>(byte[] data, T defaultVal)
         {
-            T retVal = default(T);
+            T retVal = defaultVal;
             if (data != null)
             {
                 retVal = defaultVal;

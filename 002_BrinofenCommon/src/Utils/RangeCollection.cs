@@ -78,9 +78,10 @@ namespace Brinofen.Common.Utils
         {
             // The existing ranges that overlap are split around the new range and replaced. A
             // range with no overlap is stored as it is.
-            var intersections = _ranges.Values.Where(x => x.Intersects(range, _rangeOption)).ToList();
+            var intersections = _ranges.Values.Where(x => x.Intersects(range, _rangeOption) && !x.IsAdjacent(range)).ToList();
 
             var newPieces = new List<Range<T>>();
+            var from = range.Start;
 
             if (intersections.Count > 0)
             {
@@ -91,19 +92,20 @@ namespace Brinofen.Common.Utils
                     // kept as its own piece.
                     if (intersect.Start.CompareTo(range.Start) < 0)
                         newPieces.Add(intersect.Clone(intersect.Start, intersectRange.Start));
-                    else if (range.Start.CompareTo(intersect.Start) < 0)
-                        newPieces.Add(range.Clone(range.Start, intersectRange.Start));
+                    else if (from.CompareTo(intersect.Start) < 0)
+                        newPieces.Add(range.Clone(from, intersectRange.Start));
 
                     // The overlapping part is produced by the existing range's Merge. With the
                     // base Merge, this piece is the new range's intersect.
                     newPieces.Add(intersect.Merge(intersectRange));
 
-                    // Whichever range runs past the overlap keeps its tail. With several overlaps,
-                    // the new range's parts between the existing ranges are not added.
+                    // Whichever range runs past the overlap keeps its tail; the new range's tail
+                    // is added after the last overlap, its gaps before each next one.
                     if (intersect.End.CompareTo(range.End) > 0)
                         newPieces.Add(intersect.Clone(range.End, intersect.End));
-                    else if (range.End.CompareTo(intersect.End) > 0)
+                    else if (range.End.CompareTo(intersect.End) > 0 && ReferenceEquals(intersect, intersections.Last()))
                         newPieces.Add(range.Clone(intersect.End, range.End));
+                    from = intersect.End;
                 }
             }
             else
