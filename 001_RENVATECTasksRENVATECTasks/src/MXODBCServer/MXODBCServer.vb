@@ -1,9 +1,10 @@
-Imports System.Data.SqlClient
+Imports System.Data.Common
 
 Namespace Global.MXODBCServer
     ''' <summary>
-    ''' Runs the product's SQL text against the SQL Server named by a connection string. Each call
-    ''' opens and closes its own connection, and returns False with the error text in sError.
+    ''' Runs the product's SQL text on the database a connection string names: through ODBC when the
+    ''' string names a Driver or DSN, otherwise on SQL Server through SqlClient. Each call opens and
+    ''' closes its own connection, and returns False with the error text in sError.
     ''' </summary>
     Public Class MXODBCServer
         ''' <summary>Seconds a command may run; 0 keeps SqlClient's 30 seconds.</summary>
@@ -19,7 +20,8 @@ Namespace Global.MXODBCServer
         Public Function svrMXODBC_ListAllWithMaxRecords(ByVal sConnect As String, ByVal sQry As String, ByVal sTableName As String, ByVal iStartRecord As Integer, ByVal iMaxRecords As Integer, ByRef ds As DataSet, ByRef sError As String) As Boolean
             Try
                 If ds Is Nothing Then ds = New DataSet
-                Using conn As New SqlConnection(sConnect), adapter As New SqlDataAdapter(NewCommand(sQry, conn))
+                Using conn = Open(sConnect), adapter = Factory(sConnect).CreateDataAdapter()
+                    adapter.SelectCommand = NewCommand(sQry, conn)
                     If iMaxRecords > 0 Then
                         adapter.Fill(ds, iStartRecord, iMaxRecords, sTableName)
                     Else
@@ -35,8 +37,7 @@ Namespace Global.MXODBCServer
 
         Public Function svrMXODBC_Execute(ByVal sConnect As String, ByVal sQry As String, ByRef sError As String) As Boolean
             Try
-                Using conn As New SqlConnection(sConnect)
-                    conn.Open()
+                Using conn = Open(sConnect)
                     NewCommand(sQry, conn).ExecuteNonQuery()
                 End Using
                 Return True
@@ -51,7 +52,9 @@ Namespace Global.MXODBCServer
         ''' </summary>
         Public Function svrMXODBC_Update(ByVal sConnect As String, ByVal sQry As String, ByVal sTableName As String, ByVal ds As DataSet, ByRef sError As String) As Boolean
             Try
-                Using conn As New SqlConnection(sConnect), adapter As New SqlDataAdapter(NewCommand(sQry, conn)), builder As New SqlCommandBuilder(adapter)
+                Using conn = Open(sConnect), adapter = Factory(sConnect).CreateDataAdapter(), builder = Factory(sConnect).CreateCommandBuilder()
+                    adapter.SelectCommand = NewCommand(sQry, conn)
+                    builder.DataAdapter = adapter
                     adapter.Update(ds, sTableName)
                 End Using
                 Return True
@@ -66,8 +69,7 @@ Namespace Global.MXODBCServer
         ''' </summary>
         Public Function svrMXODBC_Insert(ByVal sConnect As String, ByVal sQry As String, ByRef sID As String, ByRef sError As String) As Boolean
             Try
-                Using conn As New SqlConnection(sConnect)
-                    conn.Open()
+                Using conn = Open(sConnect)
                     sID = Convert.ToString(NewCommand(sQry, conn).ExecuteScalar())
                 End Using
                 Return True
@@ -87,8 +89,21 @@ Namespace Global.MXODBCServer
             Return True
         End Function
 
-        Private Function NewCommand(ByVal sQry As String, ByVal conn As SqlConnection) As SqlCommand
-            Dim command As New SqlCommand(sQry, conn)
+        Private Shared Function Factory(ByVal sConnect As String) As DbProviderFactory
+            Dim useOdbc = sConnect.IndexOf("Driver=", StringComparison.OrdinalIgnoreCase) >= 0 OrElse sConnect.IndexOf("DSN=", StringComparison.OrdinalIgnoreCase) >= 0
+            Return If(useOdbc, CType(System.Data.Odbc.OdbcFactory.Instance, DbProviderFactory), System.Data.SqlClient.SqlClientFactory.Instance)
+        End Function
+
+        Private Shared Function Open(ByVal sConnect As String) As DbConnection
+            Dim conn = Factory(sConnect).CreateConnection()
+            conn.ConnectionString = sConnect
+            conn.Open()
+            Return conn
+        End Function
+
+        Private Function NewCommand(ByVal sQry As String, ByVal conn As DbConnection) As DbCommand
+            Dim command = conn.CreateCommand()
+            command.CommandText = sQry
             If CommandTimeout > 0 Then command.CommandTimeout = CommandTimeout
             Return command
         End Function

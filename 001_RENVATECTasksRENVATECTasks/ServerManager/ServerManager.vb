@@ -1,0 +1,99 @@
+Imports System.Reflection
+Imports System.Threading
+Imports System.Xml
+Imports RENVATEC.Tasks
+Imports RENVATEC.Tasks.RENVATECTasks
+
+''' <summary>
+''' The Server Manager: creates the tasks that Core.xml lists, each through its own constructor,
+''' and runs every task that is ready, once a tick, until stopped (Ctrl+C).
+''' Usage: ServerManager [--once] [--run TaskName]... [Core.xml]
+''' --once makes one pass, waits for the tasks it started and exits; --run sets a task's status
+''' to Immediate, so it runs now whatever its schedule.
+''' Core.xml: &lt;Core&gt;&lt;Task Class="TaskMaintenance" Key="Maintenance"&gt;&lt;Arg&gt;...&lt;/Arg&gt;...
+''' &lt;Set Field="chkAutoCloseWeeks" Setting="AutoCloseWeeks" /&gt;&lt;/Task&gt;&lt;/Core&gt;: the Args are the
+''' constructor's arguments in order; Key names the AutoStart/RunAsync/Log settings of the task;
+''' each Set copies a setting into a public field of the task.
+''' </summary>
+Public Module ServerManager
+    Private ReadOnly TickMilliseconds As Integer = 5000
+    Private Stopping As Boolean
+
+    Public Function Main(ByVal args() As String) As Integer
+        Dim once = args.Contains("--once")
+        Dim immediate = args.Where(Function(a, i) i > 0 AndAlso args(i - 1) = "--run").ToList()
+        Dim coreFile = args.Where(Function(a, i) Not a.StartsWith("--") AndAlso Not (i > 0 AndAlso args(i - 1) = "--run")).FirstOrDefault()
+        Dim core As New XmlDocument()
+        core.Load(If(coreFile, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Core.xml")))
+
+        Dim tasks As New List(Of Task)
+        For Each node As XmlElement In core.SelectNodes("/Core/Task")
+            tasks.Add(CreateTask(node))
+        Next
+        For Each task In tasks.Where(Function(t) immediate.Contains(t.Name))
+            task.Status = TaskStatus.Immediate
+        Next
+        Console.WriteLine("Server Manager: {0} task(s) from Core.xml", tasks.Count)
+        AddHandler Console.CancelKeyPress, Sub(sender, e)
+                                               e.Cancel = True
+                                               Stopping = True
+                                           End Sub
+
+        Dim started As New List(Of Task)
+        Do
+            For Each task In tasks
+                If task.ReadyToProcess() Then
+                    Console.WriteLine("Server Manager: running {0}", task.Name)
+                    task.ProcessTaskThread()
+                    started.Add(task)
+                End If
+            Next
+            If once Then Exit Do
+            Thread.Sleep(TickMilliseconds)
+        Loop Until Stopping
+
+        If once Then
+            ' A started task is busy until its thread leaves the ready and running states.
+            Dim busy() As TaskStatus = {TaskStatus.Ready, TaskStatus.Immediate, TaskStatus.Running, TaskStatus.Cancelling, TaskStatus.WaitingForLock}
+            While started.Any(Function(t) busy.Contains(t.GetCurrentStatus()))
+                Thread.Sleep(100)
+            End While
+        End If
+        For Each task In tasks
+            task.Cancel()
+            task.Close()
+            task.LogEnd()
+            Console.WriteLine("Server Manager: {0} {1} {2}", task.Name, task.GetCurrentStatus(), task.LastMessage)
+        Next
+        Return If(started.Any(Function(t) t.GetCurrentStatus() = TaskStatus.Err), 1, 0)
+    End Function
+
+    ''' <summary>
+    ''' Makes the task that one Core.xml element describes and sets it up from the settings.
+    ''' </summary>
+    Public Function CreateTask(ByVal node As XmlElement) As Task
+        Dim taskType = GetType(Task).Assembly.GetTypes().First(Function(t) t.Name = node.GetAttribute("Class"))
+        Dim args = node.SelectNodes("Arg").Cast(Of XmlNode)().Select(Function(a) a.InnerText).ToArray()
+        Dim constructor = taskType.GetConstructors().First(Function(c) c.GetParameters().Length = args.Length)
+        Dim values = constructor.GetParameters().Select(Function(p, i) ConvertTo(args(i), p.ParameterType)).ToArray()
+        Dim task = CType(constructor.Invoke(values), Task)
+
+        Dim key = node.GetAttribute("Key")
+        task.AutoMode = ServerManagerConfiguration.GetBooleanValue("AutoStart" & key, False)
+        task.RunAsync = ServerManagerConfiguration.GetBooleanValue("RunAsync" & key, False)
+        task.LogEnabled = ServerManagerConfiguration.GetBooleanValue("Log" & key, False)
+        task.Suspend = ServerManagerConfiguration.Suspend
+        task.SuspendStart = ServerManagerConfiguration.SuspendStartTime
+        task.SuspendEnd = ServerManagerConfiguration.SuspendEndTime
+        For Each setting As XmlElement In node.SelectNodes("Set")
+            Dim field = taskType.GetField(setting.GetAttribute("Field"))
+            field.SetValue(task, ConvertTo(ServerManagerConfiguration.GetStringValue(setting.GetAttribute("Setting"), ""), field.FieldType))
+        Next
+        Return task
+    End Function
+
+    Private Function ConvertTo(ByVal text As String, ByVal type As Type) As Object
+        If type.IsEnum Then Return [Enum].Parse(type, text)
+        Return Convert.ChangeType(text, type, Globalization.CultureInfo.InvariantCulture)
+    End Function
+End Module
