@@ -80,4 +80,12 @@ DROP EVENT TRIGGER IF EXISTS tds_keep_ddl;
 CREATE EVENT TRIGGER tds_keep_ddl ON ddl_command_end WHEN TAG IN ('CREATE TABLE', 'ALTER TABLE', 'CREATE VIEW')
     EXECUTE FUNCTION dbo.tds_keep_ddl();
 
+-- SQL Server's catalog as far as SqlClient reads it for GetSchema (NHibernate asks for the
+-- reserved words and data types when it builds a session factory): no CLR or table types here.
+CREATE SCHEMA IF NOT EXISTS sys;
+CREATE TABLE IF NOT EXISTS sys.assemblies (name varchar(128), assembly_id int);
+CREATE TABLE IF NOT EXISTS sys.assembly_types (assembly_class varchar(128), assembly_id int, is_nullable int, is_fixed_length int, max_length smallint);
+CREATE TABLE IF NOT EXISTS sys.types (name varchar(128), is_nullable int, max_length smallint, is_table_type int);
+CREATE OR REPLACE FUNCTION dbo.assemblyproperty(name varchar, property varchar) RETURNS text LANGUAGE sql AS $$ SELECT NULL::text $$;
+
 -- Tables and procedures of the product follow.

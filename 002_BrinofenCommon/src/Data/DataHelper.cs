@@ -836,9 +836,9 @@ namespace Brinofen.Common.Data
             }
             if(typeof(T) != value.GetType())
             {
-                // Convert.ChangeType cannot target Nullable<T> or enums, so those fail here when
-                // the stored type differs.
-                return (T)Convert.ChangeType(value, typeof(T));
+                // Convert.ChangeType cannot target Nullable<T>, so a nullable T converts to its
+                // underlying type; enums still fail here when the stored type differs.
+                return (T)Convert.ChangeType(value, Nullable.GetUnderlyingType(typeof(T)) ?? typeof(T));
             }
             return (T)value;
         }

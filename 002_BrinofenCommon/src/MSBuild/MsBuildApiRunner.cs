@@ -1,9 +1,8 @@
 using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.IO;
-using Microsoft.Build.Evaluation;
+using Microsoft.Build.BuildEngine;
 using Microsoft.Build.Framework;
-using Microsoft.Build.Logging;
 
 namespace Brinofen.MSBuild
 {
@@ -15,20 +14,22 @@ namespace Brinofen.MSBuild
 
     /// <summary>
     /// Builds an MSBuild project in process with the given global properties and keeps the log.
+    /// It uses the MSBuild engine API that Mono implements in full.
     /// </summary>
     public static class MsBuildApiRunner
     {
         public static MsBuildApiResult BuildProject(string projectFile, Dictionary<string, string> properties)
         {
             var output = new StringWriter();
-            var logger = new ConsoleLogger(LoggerVerbosity.Normal, output.Write, null, null);
-            using (var collection = new ProjectCollection(properties))
-            {
-                var project = collection.LoadProject(projectFile);
-                var success = project.Build(logger);
-                collection.UnloadAllProjects();
-                return new MsBuildApiResult { Success = success, BuildOutput = output.ToString() };
-            }
+            var engine = new Engine();
+            engine.RegisterLogger(new ConsoleLogger(LoggerVerbosity.Normal, output.WriteLine, null, null));
+            var project = new Project(engine);
+            project.Load(projectFile);
+            foreach (var property in properties)
+                project.GlobalProperties.SetProperty(property.Key, property.Value);
+            var success = project.Build();
+            engine.UnregisterAllLoggers();
+            return new MsBuildApiResult { Success = success, BuildOutput = output.ToString() };
         }
     }
 }
