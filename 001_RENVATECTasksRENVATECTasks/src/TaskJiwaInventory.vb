@@ -1,14 +1,14 @@
-Imports Mx.Services.Interfaces
-Imports Mx.BusinessObjects
+Imports Brinofen.Services.Interfaces
+Imports Brinofen.BusinessObjects
 Imports Brinofen.Common
-Imports Mx.Labour.BusinessObjects
-Imports Mx.Labour.Services.Interfaces
-Imports Mx.Services
-Imports Mx.Logging
-Imports Mx.MappedStatistic
-Imports Mx.Extensions
+Imports Brinofen.Labour.BusinessObjects
+Imports Brinofen.Labour.Services.Interfaces
+Imports Brinofen.Services
+Imports Brinofen.Logging
+Imports Brinofen.MappedStatistic
+Imports Brinofen.Extensions
 Imports System.Data.SqlClient
-Imports Mx.Configuration
+Imports Brinofen.Configuration
 Imports RENVATEC.Generic
 
 

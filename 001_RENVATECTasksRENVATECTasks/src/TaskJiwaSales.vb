@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
-Imports Mx.Services
-Imports Mx.Data
-Imports Mx.Configuration
+Imports Brinofen.Services
+Imports Brinofen.Data
+Imports Brinofen.Configuration
 Imports RENVATEC.Generic.RENVATECMiscFunctions
 
 Public Class TaskJiwaSales

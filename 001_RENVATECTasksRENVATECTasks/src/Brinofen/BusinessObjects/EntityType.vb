@@ -1,0 +1,6 @@
+Namespace Global.Brinofen.BusinessObjects
+    ''' <summary>The kinds of entity (tbEntity.EntityTypeID).</summary>
+    Public Enum EntityType
+        RENVATECSite = 1
+    End Enum
+End Namespace

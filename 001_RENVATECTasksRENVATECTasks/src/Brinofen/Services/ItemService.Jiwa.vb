@@ -1,0 +1,24 @@
+Namespace Global.Brinofen.Services
+    Partial Public Class ItemService
+        Public Shared Function GetByItemCode(ByVal itemCode As String) As DataRow
+            Return ServicesUtility.GetFirstRow(ListProcedure("qryMxItem_GetByItemCode", "@ItemCode", itemCode))
+        End Function
+
+        ''' <summary>A new item of that code; answers its ItemID.</summary>
+        Public Shared Function InsertItem(ByVal itemCode As String) As Long
+            Return CLng(ExecuteProcedure("qryMxItem_Insert", "@ItemCode", itemCode))
+        End Function
+
+        ''' <summary>The item's row, in a DataSet that UpdateByItemId takes back.</summary>
+        Public Shared Function GetByItemID(ByVal itemID As Long) As DataRow
+            Return ServicesUtility.GetFirstRow(ListProcedure("qryMxItem_GetByItemID", "@ItemID", itemID))
+        End Function
+
+        Public Shared Sub UpdateByItemId(ByVal ds As DataSet, ByVal itemID As Long)
+            Dim row = ds.Tables(0).Rows(0)
+            ExecuteProcedure("qryMxItem_Update", "@ItemID", itemID, "@Description", row("Description"), "@InventoryUnit", row("InventoryUnit"),
+                             "@PurchaseUnit", row("PurchaseUnit"), "@SalesUnit", row("SalesUnit"), "@StocktakeUnit1", row("StocktakeUnit1"),
+                             "@InventoryUnitCost", row("InventoryUnitCost"), "@TaxableFlag", row("TaxableFlag"), "@GroupID", row("GroupID"))
+        End Sub
+    End Class
+End Namespace

@@ -1,0 +1,17 @@
+Namespace Global.Brinofen.Services
+    Partial Public Class ServicesUtility
+        ''' <summary>A DataSet that holds a table, empty or not.</summary>
+        Public Shared Function DataSetValid(ByVal ds As DataSet) As Boolean
+            Return ds IsNot Nothing AndAlso ds.Tables.Count > 0
+        End Function
+
+        Public Shared Function DataSetHasRows(ByVal ds As DataSet) As Boolean
+            Return DataSetValid(ds) AndAlso ds.Tables(0).Rows.Count > 0
+        End Function
+
+        ''' <summary>The first row of the first table, or Nothing.</summary>
+        Public Shared Function GetFirstRow(ByVal ds As DataSet) As DataRow
+            Return If(DataSetHasRows(ds), ds.Tables(0).Rows(0), Nothing)
+        End Function
+    End Class
+End Namespace
