@@ -464,8 +464,8 @@ Public Class TaskJiwaSales
 
         ' This is a weighted average: total service time over total transactions for the whole
         ' week. For example, 600 over 40 transactions gives 15, not the mean of the daily
-        ' averages.
-        transactionsRow("AvgSpeedOfService") = intWeekTotalServiceTime / intWeeklyTransactionCount
+        ' averages. A week with no service times gives 0.
+        transactionsRow("AvgSpeedOfService") = If(intWeeklyTransactionCount = 0, 0, intWeekTotalServiceTime / intWeeklyTransactionCount)
 
     End Sub
 
