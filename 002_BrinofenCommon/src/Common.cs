@@ -724,11 +724,6 @@ namespace Brinofen.Common
     public class InternalServiceWrapper
     {
         /// <summary>
-        /// Clients are built once for each wrapper instance.
-        /// </summary>
-        private readonly List<InternalServiceClient.InternalServiceClient> _clients = CreateInternalClients();
-         
-        /// <summary>
         /// Comma-separated setting; two entries give two clients, each with the service path
         /// appended.
         /// </summary>
@@ -777,8 +772,9 @@ namespace Brinofen.Common
             if (!InternalServiceCall(proxy => { server = proxy.Endpoint.ListenUri.ToString(); var result = proxy.Ping(); MxLogger.LogInformationToTrace("Server Comms established {0} local time {1} Server time {2}", proxy.Endpoint.ListenUri, DateTime.Now, result.ServerTime); return true; }))
             {
                 MxLogger.LogErrorToTrace("Cannot connect {0} ", server);
+                return false;
             }
-            return false;
+            return true;
         } 
 
         public ServiceResponse ClearCache()
@@ -791,7 +787,8 @@ namespace Brinofen.Common
             TResult result = default(TResult);
             // Every server is called in turn; a failure is logged and the loop goes on. The value
             // returned is from the last server whose call succeeded, or the default if all failed.
-            foreach(var _client in _clients) 
+            // Each call gets new clients, since ProxyCall closes a client after its call.
+            foreach(var _client in CreateInternalClients()) 
             {
                 try 
                 {
@@ -923,10 +920,12 @@ namespace Brinofen.Common
                 TransferMode = TransferMode.Buffered,
                 UseDefaultWebProxy = true,
             };
-            // Transport security sends the request over HTTPS.
-            binding.Security.Mode = BasicHttpSecurityMode.Transport;
+            // The address comes from the MessageNetLodgeUrl setting; an https address is sent with
+            // transport security (HTTPS).
+            var address = new EndpointAddress(MxAppSettings.GetStringValue("MessageNetLodgeUrl", "https://www.messagenet.com.au/dotnet/lodge.asmx"));
+            binding.Security.Mode = address.Uri.Scheme == Uri.UriSchemeHttps ? BasicHttpSecurityMode.Transport : BasicHttpSecurityMode.None;
 
-            var proxy = new LodgeSoapClient(binding, new EndpointAddress("https://www.messagenet.com.au/dotnet/lodge.asmx"));
+            var proxy = new LodgeSoapClient(binding, address);
 
             return proxy;
         }

@@ -110,7 +110,7 @@ namespace Brinofen.Common.Logging
                 sb.AppendFormat("{2}: {0}{1}{0}", "\r\n", stackTrace, "StackTrace");
 
                 // the machine
-                sb.AppendFormat("{2}: {0}{1}{0}", "\r\n", Environment.GetEnvironmentVariable("COMPUTERNAME"), "Machine");
+                sb.AppendFormat("{2}: {0}{1}{0}", "\r\n", Environment.MachineName, "Machine");
 
 
                 if (vals.ContainsKey("CodeTrace"))

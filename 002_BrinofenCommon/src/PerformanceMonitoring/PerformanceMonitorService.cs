@@ -8,8 +8,8 @@ namespace Brinofen.Common.PerformanceMonitoring
 {
     /// <summary>
     /// Static registry of single-instance counters. The static constructor builds live counter
-    /// handles once per process, so every public method assumes the category already exists on the
-    /// machine when this type is first touched.
+    /// handles, and CreateMissingCounters rebuilds them after it creates a category, so the other
+    /// public methods assume the category exists on the machine.
     /// </summary>
     public static class PerformanceMonitorService
     {
@@ -90,12 +90,14 @@ namespace Brinofen.Common.PerformanceMonitoring
         {
             // Only adds categories or counters that are missing. A counter whose type or help text
             // changed but whose name is unchanged is not detected here.
+            var setUp = false;
             foreach (var category in Categories.Values)
             {
                 if (!PerformanceCounterCategory.Exists(category.Name))
                 {
                     // If the category does not exist, create it.
                     SetupCategory(category.Name, category.HelpText, category.Counters.Values);
+                    setUp = true;
                 }
                 else
                 {
@@ -120,8 +122,16 @@ namespace Brinofen.Common.PerformanceMonitoring
                         // until they are recreated.
                         PerformanceCounterCategory.Delete(category.Name);
                         SetupCategory(category.Name, category.HelpText, category.Counters.Values);
+                        setUp = true;
                     }
                 }
+            }
+
+            // The handles built by the static constructor point at no counter, or at deleted ones.
+            if (setUp)
+            {
+                PerformanceCounters.Clear();
+                BuildCounters();
             }
         }
 
@@ -187,8 +197,8 @@ namespace Brinofen.Common.PerformanceMonitoring
                 }
             }
 
-            // If the category never appears, PerformanceCounters stays empty and every later
-            // update throws KeyNotFoundException from ValidateCounter.
+            // If the category never appears, PerformanceCounters stays empty and every update
+            // throws KeyNotFoundException from ValidateCounter until CreateMissingCounters runs.
             if (categoryExists)
             {
                 foreach (var category in Categories)
@@ -277,7 +287,7 @@ namespace Brinofen.Common.PerformanceMonitoring
         public static void DecrementCounter(string CategoryName, string CounterName)
         {
             // DOESN'T Decrement any secondary counters like BASE_SUFFIX or ERROR_SUFFIX.
-            IncrementCounterBy(CategoryName, CounterName, -1);
+            DecrementCounterBy(CategoryName, CounterName, 1);
         }
 
         /// <summary>
@@ -289,7 +299,8 @@ namespace Brinofen.Common.PerformanceMonitoring
         public static void DecrementCounterBy(string CategoryName, string CounterName, long Value)
         {
             // DOESN'T Decrement any secondary counters like BASE_SUFFIX or ERROR_SUFFIX.
-            IncrementCounterBy(CategoryName, CounterName, Value * -1);
+            ValidateCounter(CategoryName, CounterName);
+            PerformanceCounters[GetPerformanceCounterKey(CategoryName, CounterName)].IncrementBy(Value * -1);
         }
 
         /// <summary>

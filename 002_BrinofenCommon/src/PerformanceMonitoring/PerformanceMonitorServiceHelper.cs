@@ -57,8 +57,8 @@ namespace Brinofen.Common.PerformanceMonitoring
                         {
                             try
                             {
-                                // LogError stops the timer but does not reset it; the dictionary
-                                // itself is not modified during this loop.
+                                // LogError stops and resets the timer; the dictionary itself is
+                                // not modified during this loop.
                                 LogError(Timer.Key);
                             }
                             catch (Exception ex)
@@ -206,9 +206,9 @@ namespace Brinofen.Common.PerformanceMonitoring
         {
             if (_timers.ContainsKey(CounterName) && _timers[CounterName].IsRunning)
             {
-                // The timer is stopped without reset, so its elapsed time is not added to the
-                // timing counter.
-                _timers[CounterName].Stop();
+                // The timer is stopped and reset, so its elapsed time is neither added to the
+                // timing counter nor carried into the next run.
+                _timers[CounterName].Reset();
             }
             IncrementCounter(CounterName + " Error");
         }

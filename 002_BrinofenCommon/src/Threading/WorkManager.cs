@@ -82,6 +82,7 @@ namespace Brinofen.Common.Threading
         public void RunAll(int batchSize, int threads, object state)
         {
             PrepareWorkers(batchSize);
+            CompletedWorkers.Clear();
 
             Logger.LogInformationToTrace(LogPriority.Medium, "Running all workers in batches of {0} concurrent threads. Total Workers {1}", threads, Workers.Count);
             // DateTime.Now is used only to time the run for the log message below.
@@ -103,10 +104,11 @@ namespace Brinofen.Common.Threading
                     ThreadPool.QueueUserWorkItem(work.DoWorkAsync, state);
                 }
 
-                // Busy-waits on the calling thread until every worker in the round sets Done. A
-                // worker that never sets Done blocks RunAll forever.
+                // Waits, polling every 10 ms, until every worker in the round sets Done. A worker
+                // that never sets Done blocks RunAll forever.
                 while (runningWorkers.Any(x => !x.Done))
                 {
+                    Thread.Sleep(10);
                 }
 
                 CompletedWorkers.AddRange(runningWorkers);
