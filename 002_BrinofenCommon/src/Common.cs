@@ -302,12 +302,12 @@ namespace Brinofen.Common
                     {
                         // With deletion on, files left under the temp name by an interrupted run
                         // are also listed, e.g. "*.csv" also lists "*.csv.sftp~", so they are
-                        // picked up again.
+                        // picked up again, once where the pattern (e.g. "*") already listed them.
                         var sftpDeleteItemCollection = sftp.GetList(_remotePath + TEMPSFTPEXTENSION);
 
                         foreach (var remoteDeleteItem in sftpDeleteItemCollection)
                         {
-                            if (remoteDeleteItem.IsFile)
+                            if (remoteDeleteItem.IsFile && !remoteFileCollection.Contains(remoteDeleteItem.Name))
                                 remoteFileCollection.Add(remoteDeleteItem.Name);
                         }
                     }
