@@ -28,6 +28,7 @@ Public Class TaskFTP
     Public MaxRunTime As Integer = 15
     Private _useSFTP As Boolean
     Private _sftpCertificatePath As String
+    Private _transferEnded As System.Threading.ManualResetEvent
 
     Public Property UseSFTP() As Boolean
         Get
@@ -156,7 +157,11 @@ Public Class TaskFTP
             'Sets up the FTP object with specific FTP informations 
             FTPObj = New Brinofen.Common.FTP(Me.Name, Me.UserName, Me.Password, Me.Address, Me.Port, Me.LocalPath, Me.RemotePath, Me.DeleteFiles, Me.ArchiveFiles, Me.RecreateFolderStructure, Me.SafeSend, Me.TransferType, Me.DataTransferMethod, UseSFTP, SftpCertificatePath, AddressOf Me.CallBack, AddressOf Me.LogCallBack, AddressOf Me.SetStatusMsg)
 
+            ' SFTP transfers in line; plain FTP returns at once and ends through CallBack, which
+            ' is awaited here (at most MaxRunTime), so the task completes once, on its own thread.
+            _transferEnded = New System.Threading.ManualResetEvent(UseSFTP)
             FTPObj.Transfer()
+            _transferEnded.WaitOne(TimeSpan.FromMinutes(Me.MaxRunTime))
             ' Success and failure both complete the task, so it does not stay Running.
             Me.SetTaskCompleted()
 
@@ -168,8 +173,7 @@ Public Class TaskFTP
     End Sub
 
     ''' <summary>
-    ''' Maps the transfer status to text for the log. Every status, success or error, marks the
-    ''' task completed.
+    ''' Maps the transfer's final status to text for the log and ends the wait in ProcessTask.
     ''' </summary>
     Public Function CallBack(ByVal TransferStatus As ftpTransferStatus) As Boolean
         Dim sTransferStatusMsg As String = String.Empty
@@ -187,12 +191,13 @@ Public Class TaskFTP
             Case ftpTransferStatus.SuccessChangingFolder : sTransferStatusMsg = "Success Changing Folder"
             Case ftpTransferStatus.SuccessReceiving : sTransferStatusMsg = "Success Receiving"
             Case ftpTransferStatus.SuccessSending : sTransferStatusMsg = "Success Sending"
+            Case ftpTransferStatus.Complete : sTransferStatusMsg = "Complete"
             Case ftpTransferStatus.None : sTransferStatusMsg = "None"
             Case Else
                 sTransferStatusMsg = "Unknown"
         End Select
         Me.Log(TaskLoggingLevel.Information, "Info: FTP callback function. FTP Status=[" & sTransferStatusMsg & "]")
-        Me.SetTaskCompleted()
+        _transferEnded?.Set()
     End Function
 
     ''' <summary>
