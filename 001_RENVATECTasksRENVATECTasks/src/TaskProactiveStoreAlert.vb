@@ -1,17 +1,17 @@
 Imports System.Collections.Generic
 Imports Brinofen.Common
 Imports Brinofen.Common.Domain
-Imports Mx.BusinessObjects
-Imports Mx.BusinessObjects.BaseSystem.AutoNotification
-Imports Mx.BusinessObjects.BaseSystem.Rules
-Imports Mx.BusinessObjects.Labour
+Imports Brinofen.BusinessObjects
+Imports Brinofen.BusinessObjects.BaseSystem.AutoNotification
+Imports Brinofen.BusinessObjects.BaseSystem.Rules
+Imports Brinofen.BusinessObjects.Labour
 Imports Mx.BusinessObjects.Labour.DTOs
-Imports Mx.Services
-Imports Mx.Services.BaseSystem.AutoNotification
-Imports Mx.Services.BaseSystem.Rules
-Imports Mx.Services.Labour
-Imports Mx.Services.Labour.Rules
-Imports Mx.Services.Interfaces.Labour
+Imports Brinofen.Services
+Imports Brinofen.Services.BaseSystem.AutoNotification
+Imports Brinofen.Services.BaseSystem.Rules
+Imports Brinofen.Services.Labour
+Imports Brinofen.Services.Labour.Rules
+Imports Brinofen.Services.Interfaces.Labour
 
 ''' <summary>
 ''' Runs a single pass per start. For every online store it validates the attended shifts of the

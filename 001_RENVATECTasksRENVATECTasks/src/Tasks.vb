@@ -1,6 +1,6 @@
-Imports Mx.Services
-Imports Mx.Configuration
-Imports Mx.Data
+Imports Brinofen.Services
+Imports Brinofen.Configuration
+Imports Brinofen.Common.Data
 Imports Mx.MessageQueuing
 Imports System.Messaging
 Imports Brinofen.Common
@@ -15,7 +15,7 @@ Imports Mx.Services.AssetManagement
 Imports Mx.Exports.Interfaces
 Imports Mx.BusinessObjects.AssetManagement
 Imports System.Collections.Generic
-Imports Mx.BusinessObjects
+Imports Brinofen.BusinessObjects
 Imports System.Text
 Imports RENVATEC.Utilities
 
@@ -369,7 +369,7 @@ Public Class TaskCubeSecurity
 					If (Not bSuppressStatusMessage) Then
 						SetStatusMsg("Adding user (" & nCurrentStore & "/" & objEntitiesDataset.Rows.Count & "): " & strEntityName)
 					End If
-					Dim integration As New RENVATECReportPortalIntegration(MxAppSettings.ReportPortalNtGroup, drEntityRow("EntityID"), MxAppSettings.ReportPortalDomain)
+					Dim integration As New Brinofen.Common.Security.ReportPortalIntegration(MxAppSettings.ReportPortalNtGroup, drEntityRow("EntityID"), MxAppSettings.ReportPortalDomain)
 					For Each rId As String In hostList
 						If (rId.Length > 0) Then
 

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On 
 Imports RENVATEC.Generic
-Imports Mx.BusinessObjects
+Imports Brinofen.BusinessObjects
 Imports System.Data.SqlClient
 Imports System.Messaging
 Imports System.Web.Mail
@@ -477,10 +477,10 @@ Module mod_RENVATEC_LeaseNotification
                 sTempBody = sTempBody & "Lease Name : " & RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("LeaseName")) & vbNewLine.ToString
                 sTempBody = sTempBody & "Entity : " & RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("Entity")) & vbNewLine.ToString
                 sTempBody = sTempBody & "Group : " & RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("GroupName")) & vbNewLine.ToString() & vbNewLine.ToString
-                sTempBody = sTempBody & "ReviewDate : " & Format(CDate(RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("ReviewDate"))), "dd-MMM-yyyy") & vbNewLine.ToString
-                sTempBody = sTempBody & "SubLease ReviewDate : " & Format(CDate(RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("SubLeaseReviewDate"))), "dd-MMM-yyyy") & vbNewLine.ToString
-                sTempBody = sTempBody & "OptionDate: " & Format(CDate(RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("LeaseOptionDate"))), "dd-MMM-yyyy") & vbNewLine.ToString
-                sTempBody = sTempBody & "SubLease OptionDate: " & Format(CDate(RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("SubLeaseOptionDate"))), "dd-MMM-yyyy") & vbNewLine.ToString
+                sTempBody = sTempBody & "ReviewDate : " & FormatDate(myRow.Item("ReviewDate")) & vbNewLine.ToString
+                sTempBody = sTempBody & "SubLease ReviewDate : " & FormatDate(myRow.Item("SubLeaseReviewDate")) & vbNewLine.ToString
+                sTempBody = sTempBody & "OptionDate: " & FormatDate(myRow.Item("LeaseOptionDate")) & vbNewLine.ToString
+                sTempBody = sTempBody & "SubLease OptionDate: " & FormatDate(myRow.Item("SubLeaseOptionDate")) & vbNewLine.ToString
                 varTempSubject = sModuleName & " " & sModuleDateType & " Reminder for: " & RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("LeaseName"))
             Case "Contract"
                 sTempBody = "This is a reminder that the " & sModuleDateType & " for the following contract "
@@ -489,8 +489,8 @@ Module mod_RENVATEC_LeaseNotification
                 sTempBody = sTempBody & "Contract Type : " & RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("ContractType")) & vbNewLine.ToString
                 sTempBody = sTempBody & "Entity : " & RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("Entity")) & vbNewLine.ToString
                 sTempBody = sTempBody & "Group : " & RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("GroupName")) & vbNewLine.ToString() & vbNewLine.ToString
-                sTempBody = sTempBody & "ReviewDate : " & Format(CDate(RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("ReviewDate"))), "dd-MMM-yyyy") & vbNewLine.ToString
-                sTempBody = sTempBody & "OptionDate: " & Format(CDate(RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("ContractOptionDate"))), "dd-MMM-yyyy") & vbNewLine.ToString
+                sTempBody = sTempBody & "ReviewDate : " & FormatDate(myRow.Item("ReviewDate")) & vbNewLine.ToString
+                sTempBody = sTempBody & "OptionDate: " & FormatDate(myRow.Item("ContractOptionDate")) & vbNewLine.ToString
                 varTempSubject = sModuleName & " " & sModuleDateType & " Reminder for: " & RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(myRow.Item("ContractTitle"))
         End Select
 
@@ -499,6 +499,12 @@ Module mod_RENVATEC_LeaseNotification
         sEMailSubject = CStr(varTempSubject)
         sEMailBody = sTempBody
     End Sub
+
+    ''' <summary>The date as dd-MMM-yyyy; an empty date (DBNull) gives "".</summary>
+    Private Function FormatDate(ByVal value As Object) As String
+        Dim sDate As String = RENVATEC.Generic.RENVATECMiscFunctions.EvalNull(value)
+        Return If(sDate = "", "", Format(CDate(sDate), "dd-MMM-yyyy"))
+    End Function
 
     Private Function SystemEMail(ByVal sEMailAddress As String, ByVal sSystemEMailSubject As String, ByVal sSystemEMailBody As String, ByRef sEMailError As String) As Boolean
         Dim bResult As Boolean
@@ -509,6 +515,8 @@ Module mod_RENVATEC_LeaseNotification
         lMessage.Cc = ""
         lMessage.Bcc = ""
         lMessage.From = "DoNotReply@notifications.example"
+        SmtpMail.SmtpServer = Brinofen.Configuration.MxAppSettings.SmtpServer
+        lMessage.Fields("http://schemas.microsoft.com/cdo/configuration/smtpserverport") = Brinofen.Configuration.MxAppSettings.SmtpPort
 
         lMessage.Subject = sSystemEMailSubject
         lMessage.Body = sSystemEMailBody

@@ -96,6 +96,9 @@ namespace Brinofen.Configuration
         public static string InternalServiceBaseUrl { get { return GetStringValue("InternalServiceBaseUrl", ""); } }
         public static string SMSUser { get { return GetStringValue("SMSUser", ""); } }
         public static string SMSPassword { get { return GetStringValue("SMSPassword", ""); } }
+        public static string SmtpServer { get { return GetStringValue("SmtpServer", "localhost"); } }
+        public static int SmtpPort { get { return GetIntegerValue("SmtpPort", 25); } }
+        public static string SmtpFrom { get { return GetStringValue("SmtpFrom", "DoNotReply@notifications.example"); } }
         public static bool IncidentLoggingEnabled { get { return GetBooleanValue("IncidentLoggingEnabled", false); } }
         public static string IncidentLoggingEntityFilter { get { return GetStringValue("IncidentLoggingEntityFilter", ""); } }
         public static string IncidentLoggingEmailNotification { get { return GetStringValue("IncidentLoggingEmailNotification", ""); } }

@@ -1,0 +1,15 @@
+Imports Brinofen.Common.Domain
+
+Namespace Global.Brinofen.BusinessObjects.Labour
+    ''' <summary>A shift an employee attended; EndTime is Nothing while the employee is clocked on.</summary>
+    Public Interface IWorkedShift
+        Property StartTime As Date?
+        Property EndTime As Date?
+        Property EntityId As Long?
+        Property SystemEmployeeId As Long?
+        Property LabourDay As Date
+        ReadOnly Property EmployeeName As String
+        ''' <summary>What the last validation of rules found.</summary>
+        ReadOnly Property ValidationResults As List(Of ValidationResult)
+    End Interface
+End Namespace
