@@ -2,13 +2,13 @@
 Imports System.Data.SqlClient
 Imports Brinofen.Common
 Imports Brinofen.Common.IoC
-Imports Mx.Services
-Imports Mx.BusinessObjects
-Imports Mx.Services.Interfaces
-Imports Mx.Data
+Imports Brinofen.Services
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Services.Interfaces
+Imports Brinofen.Common.Data
 Imports RENVATEC.Utilities
-Imports Mx.Ordering.Services.Interfaces
-Imports Mx.Ordering.BusinessObjects
+Imports Brinofen.Ordering.Services.Interfaces
+Imports Brinofen.Ordering.BusinessObjects
 Imports System.Globalization
 #End Region
 
@@ -78,7 +78,7 @@ Public Class TaskRemoveUnusedItems
         Dim dateFormat As String = String.Format("{0} {1} ", culture.DateTimeFormat.ShortDatePattern.ToString, culture.DateTimeFormat.LongTimePattern.ToString)
         ' One transaction per store, so a store's deactivations and discontinuations commit or
         ' roll back together.
-        Dim transaction As SqlTransaction = DataUtility.BeginTransaction("", IsolationLevel.RepeatableRead)
+        Dim transaction As SqlTransaction = DataHelper.BeginTransaction("", IsolationLevel.RepeatableRead)
 
         Try
             ' These buffers are shared across methods and build one store's notification. They
@@ -109,11 +109,11 @@ Public Class TaskRemoveUnusedItems
             End If
 
             AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Processing, "Success", String.Format("Remove Unused Items Complete. EntityID: {0} Compare Date: {1}", entityID, Format(compareDate, dateFormat)))))
-            DataUtility.CommitTransaction(transaction)
+            DataHelper.CommitTransaction(transaction)
         Catch ex As Exception
             ' A failure rolls back every change for this store only. The exception is
             ' swallowed, so the loop moves on to the next store.
-            DataUtility.RollbackTransaction(transaction)
+            DataHelper.RollbackTransaction(transaction)
             AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Error, "Fail", String.Format("Remove Unused Items Failed. EntityID: {0} Error: {1} Compare Date: {2}", entityID, ex.ToString, Format(compareDate, dateFormat)))))
         End Try
 

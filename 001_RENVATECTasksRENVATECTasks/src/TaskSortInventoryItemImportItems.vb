@@ -58,7 +58,7 @@ Public Class TaskSortInventoryItemImportItems
         End Try
     End Sub
 
-    Private Sub ShowProgress(ByVal sender As Object, ByVal e As BusinessObjects.Labour.ProcessingProgress)
+    Private Sub ShowProgress(ByVal sender As Object, ByVal e As Labour.ProcessingProgress)
         Dim msg As String = String.Format("Current Entity: {0}, Last Entity: {1}, Shifts/Sec: {2:0.0}, Total Processed: {3}", e.CurrentEntityId, e.LastEntityIdProcessed, e.ShiftsPerSecond, e.NumberShiftsProcessed)
         SetStatusMsg(msg)
         ' Passes cancellation on only once, and marks the status message when it does.

@@ -1,6 +1,6 @@
 Imports RENVATEC.Provider
 Imports RENVATEC.Utilities
-Imports Mx.Configuration
+Imports Brinofen.Configuration
 
 
 ''' <summary>

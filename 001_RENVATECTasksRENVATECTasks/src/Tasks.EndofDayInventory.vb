@@ -1,8 +1,8 @@
-Imports Mx.Polling
-Imports Mx.Services
-Imports Mx.BusinessObjects
-Imports Mx.Polling.POSixml
-Imports Mx.Data
+Imports Brinofen.Polling
+Imports Brinofen.Services
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Polling.POSixml
+Imports Brinofen.Common.Data
 Imports System.Data.SqlClient
 
 Imports System.Threading
@@ -68,7 +68,7 @@ Public Class TaskEndOfDayInventory
         Dim transaction As SqlTransaction
         ' RepeatableRead keeps the rows this adjustment reads from changing until commit or
         ' rollback.
-        transaction = Mx.Data.DataUtility.BeginTransaction("", IsolationLevel.RepeatableRead)
+        transaction = DataHelper.BeginTransaction("", IsolationLevel.RepeatableRead)
 
         Dim result As Boolean = False
         Try
@@ -76,14 +76,14 @@ Public Class TaskEndOfDayInventory
             Dim invItem As RegularInventoryItem
             invItem = New RegularInventoryItem(entityID, itemID, transactionDate, Nothing)
             invItem.UpdateInventory_EODAdjust(transaction)
-            DataUtility.CommitTransaction(transaction)
+            DataHelper.CommitTransaction(transaction)
             result = True
             ' The message is sent only after the commit.
             invItem.SendInventoryMessage()
 
         Catch
             ' Errors are swallowed here, and the caller ignores the returned result.
-            DataUtility.RollbackTransaction(transaction)
+            DataHelper.RollbackTransaction(transaction)
         End Try
 
         Return result

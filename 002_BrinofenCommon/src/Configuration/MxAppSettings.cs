@@ -92,6 +92,9 @@ namespace Brinofen.Configuration
         public static string JDEDir { get { return GetStringValue("JDEDir", ""); } }
         public static string SyscoAckDir { get { return GetStringValue("SyscoAckDir", ""); } }
         public static string StockTakeFileDir { get { return GetStringValue("StockTakeFileDir", ""); } }
+        public static string SmtpServer { get { return GetStringValue("SmtpServer", "localhost"); } }
+        public static int SmtpPort { get { return GetIntegerValue("SmtpPort", 25); } }
+        public static string MailFrom { get { return GetStringValue("MailFrom", "servermanager@localhost"); } }
         public static string TempReportFolder { get { return GetStringValue("TempReportFolder", System.IO.Path.GetTempPath()); } }
         public static string InternalServiceBaseUrl { get { return GetStringValue("InternalServiceBaseUrl", ""); } }
         public static string SMSUser { get { return GetStringValue("SMSUser", ""); } }

@@ -1,0 +1,19 @@
+Namespace Global.Brinofen.BusinessObjects
+    Partial Public Class AuditItem
+        Public Enum AuditCategory
+            System
+            Cost
+            POSImport
+        End Enum
+
+        Public Enum AuditEvent
+            Task_Processing
+            Task_Error
+            Remove_Unused_Item_Item_Inactive
+            Remove_Unused_Item_VendorCode_Discontinued
+            Update
+            Generate
+            GenerateFail
+        End Enum
+    End Class
+End Namespace
