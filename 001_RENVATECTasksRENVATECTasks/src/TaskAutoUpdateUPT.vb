@@ -33,7 +33,7 @@ Public Class TaskAutoUpdateUPT
 
     Protected Overrides Sub GetSettings()
         MyBase.LogEnabled = ServerManagerConfiguration.LogAutoUpdateUPT
-        MyBase.AutoMode = ServerManagerConfiguration.AutoStartTransfers
+        MyBase.AutoMode = ServerManagerConfiguration.AutoStartAutoUpdateUPT
     End Sub
 
 

@@ -51,7 +51,7 @@ Public Class TaskRemoveUnusedItems
 
             AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Processing, "Success", "Remove Unused Items.")))
         Catch ex As Exception
-            AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Error, "Fail", Err.ToString)))
+            AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Error, "Fail", ex.ToString)))
         Finally
             SetTaskCompleted()
         End Try
@@ -181,9 +181,8 @@ Public Class TaskRemoveUnusedItems
 
                                 ' This runs whether or not the code was just discontinued,
                                 ' copying the log's received date and costs onto the vendor
-                                ' item. Unlike the other updates here, it is not given the
-                                ' store transaction.
-                                VendorEntityItemService.UpdatePurchaseInfo(vei.VendorID, vei.EntityID, vei.ItemID, vei.VendorCode, latestReceivedLog.ReceivedDate, latestReceivedLog.InventoryUnitCost, latestReceivedLog.InventoryAmt)
+                                ' item.
+                                VendorEntityItemService.UpdatePurchaseInfo(vei.VendorID, vei.EntityID, vei.ItemID, vei.VendorCode, latestReceivedLog.ReceivedDate, latestReceivedLog.InventoryUnitCost, latestReceivedLog.InventoryAmt, transaction)
                             Else
                                 AuditAdditionalInfo(vei, ei, compareDate, "No Purchase Has Occured For Vendor Item. (No Receive Log found.)")
                                 DiscontinueVendorEntityItem(vei, False, transaction)
