@@ -55,21 +55,14 @@ ALTER TABLE dbo.tbItem ADD COLUMN IF NOT EXISTS GroupID int;
 CREATE TABLE IF NOT EXISTS dbo.tbEntityItem (EntityItemID serial PRIMARY KEY);
 ALTER TABLE dbo.tbEntityItem ADD COLUMN IF NOT EXISTS EntityID int;
 ALTER TABLE dbo.tbEntityItem ADD COLUMN IF NOT EXISTS ItemID int;
-ALTER TABLE dbo.tbEntityItem ADD COLUMN IF NOT EXISTS InUse int;
+ALTER TABLE dbo.tbEntityItem ADD COLUMN IF NOT EXISTS InUse boolean DEFAULT true;
 ALTER TABLE dbo.tbEntityItem ADD COLUMN IF NOT EXISTS InventoryUnitCost numeric(18, 4);
 
 -- What an entity sells: an item sold as it is (ItemID), and the items its recipes use.
 CREATE TABLE IF NOT EXISTS dbo.tbEntitySalesItem (EntitySalesItemID serial PRIMARY KEY);
 ALTER TABLE dbo.tbEntitySalesItem ADD COLUMN IF NOT EXISTS EntityID int;
-ALTER TABLE dbo.tbEntitySalesItem ADD COLUMN IF NOT EXISTS ItemID int;
 ALTER TABLE dbo.tbEntitySalesItem ADD COLUMN IF NOT EXISTS Cost numeric(18, 4);
 
-CREATE TABLE IF NOT EXISTS dbo.tbEntityRecipeItem (EntityRecipeItemID serial PRIMARY KEY);
-ALTER TABLE dbo.tbEntityRecipeItem ADD COLUMN IF NOT EXISTS EntityID int;
-ALTER TABLE dbo.tbEntityRecipeItem ADD COLUMN IF NOT EXISTS EntitySalesItemID int;
-ALTER TABLE dbo.tbEntityRecipeItem ADD COLUMN IF NOT EXISTS ItemID int;
-ALTER TABLE dbo.tbEntityRecipeItem ADD COLUMN IF NOT EXISTS Quantity numeric(18, 4);
-ALTER TABLE dbo.tbEntityRecipeItem ADD COLUMN IF NOT EXISTS Cost numeric(18, 4);
 
 CREATE TABLE IF NOT EXISTS dbo.tbVendor (VendorID serial PRIMARY KEY);
 ALTER TABLE dbo.tbVendor ADD COLUMN IF NOT EXISTS VendorName varchar(100);
@@ -209,28 +202,17 @@ $$;
 
 CREATE OR REPLACE FUNCTION dbo.qryMxEntityItem_GetByEntityIDItemID(entityid int, itemid int)
 RETURNS TABLE ("EntityItemID" int, "EntityID" int, "ItemID" int, "InUse" int, "InventoryUnitCost" numeric) LANGUAGE sql AS $$
-    SELECT e.EntityItemID, e.EntityID, e.ItemID, e.InUse, e.InventoryUnitCost FROM dbo.tbEntityItem e
+    SELECT e.EntityItemID, e.EntityID, e.ItemID, e.InUse::int, e.InventoryUnitCost FROM dbo.tbEntityItem e
     WHERE e.EntityID = $1 AND e.ItemID = $2;
 $$;
 
 CREATE OR REPLACE FUNCTION dbo.qryMxEntityItem_UpdateByEntityIDItemID(entityid int, itemid int, inuse int, inventoryunitcost numeric)
 RETURNS void LANGUAGE sql AS $$
-    UPDATE dbo.tbEntityItem SET InUse = $3, InventoryUnitCost = $4 WHERE EntityID = $1 AND ItemID = $2;
+    UPDATE dbo.tbEntityItem SET InUse = $3 <> 0, InventoryUnitCost = $4 WHERE EntityID = $1 AND ItemID = $2;
 $$;
 
 -- The entity's sales item that is the item itself gets its cost; its recipe lines that use the
 -- item cost their quantity at the entity item's unit cost.
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECEntitySalesItem_UpdateCost(entityid int, itemid int, cost numeric)
-RETURNS void LANGUAGE sql AS $$
-    UPDATE dbo.tbEntitySalesItem SET Cost = $3 WHERE EntityID = $1 AND ItemID = $2;
-$$;
-
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECEntityRecipeItem_UpdateCost(entityid int, itemid int)
-RETURNS void LANGUAGE sql AS $$
-    UPDATE dbo.tbEntityRecipeItem r SET Cost = r.Quantity * e.InventoryUnitCost FROM dbo.tbEntityItem e
-    WHERE r.EntityID = $1 AND r.ItemID = $2 AND e.EntityID = $1 AND e.ItemID = $2;
-$$;
-
 -- Vendors -------------------------------------------------------------------------------------
 CREATE OR REPLACE FUNCTION dbo.qryMxVendor_GetByName(vendorname varchar)
 RETURNS TABLE ("VendorID" int, "VendorName" varchar) LANGUAGE sql AS $$

@@ -2,13 +2,13 @@
 Imports System.Data.SqlClient
 Imports Brinofen.Common
 Imports Brinofen.Common.IoC
-Imports Mx.Services
-Imports Mx.BusinessObjects
-Imports Mx.Services.Interfaces
-Imports Mx.Data
+Imports Brinofen.Services
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Services.Interfaces
+Imports Brinofen.Common.Data
 Imports RENVATEC.Utilities
-Imports Mx.Ordering.Services.Interfaces
-Imports Mx.Ordering.BusinessObjects
+Imports Brinofen.Ordering.Services.Interfaces
+Imports Brinofen.Ordering.BusinessObjects
 Imports System.Globalization
 #End Region
 
@@ -51,7 +51,7 @@ Public Class TaskRemoveUnusedItems
 
             AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Processing, "Success", "Remove Unused Items.")))
         Catch ex As Exception
-            AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Error, "Fail", Err.ToString)))
+            AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Error, "Fail", ex.ToString)))
         Finally
             SetTaskCompleted()
         End Try
@@ -78,7 +78,7 @@ Public Class TaskRemoveUnusedItems
         Dim dateFormat As String = String.Format("{0} {1} ", culture.DateTimeFormat.ShortDatePattern.ToString, culture.DateTimeFormat.LongTimePattern.ToString)
         ' One transaction per store, so a store's deactivations and discontinuations commit or
         ' roll back together.
-        Dim transaction As SqlTransaction = DataUtility.BeginTransaction("", IsolationLevel.RepeatableRead)
+        Dim transaction As SqlTransaction = DataHelper.BeginTransaction("", IsolationLevel.RepeatableRead)
 
         Try
             ' These buffers are shared across methods and build one store's notification. They
@@ -109,11 +109,11 @@ Public Class TaskRemoveUnusedItems
             End If
 
             AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Processing, "Success", String.Format("Remove Unused Items Complete. EntityID: {0} Compare Date: {1}", entityID, Format(compareDate, dateFormat)))))
-            DataUtility.CommitTransaction(transaction)
+            DataHelper.CommitTransaction(transaction)
         Catch ex As Exception
             ' A failure rolls back every change for this store only. The exception is
             ' swallowed, so the loop moves on to the next store.
-            DataUtility.RollbackTransaction(transaction)
+            DataHelper.RollbackTransaction(transaction)
             AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Error, "Fail", String.Format("Remove Unused Items Failed. EntityID: {0} Error: {1} Compare Date: {2}", entityID, ex.ToString, Format(compareDate, dateFormat)))))
         End Try
 
@@ -181,9 +181,8 @@ Public Class TaskRemoveUnusedItems
 
                                 ' This runs whether or not the code was just discontinued,
                                 ' copying the log's received date and costs onto the vendor
-                                ' item. Unlike the other updates here, it is not given the
-                                ' store transaction.
-                                VendorEntityItemService.UpdatePurchaseInfo(vei.VendorID, vei.EntityID, vei.ItemID, vei.VendorCode, latestReceivedLog.ReceivedDate, latestReceivedLog.InventoryUnitCost, latestReceivedLog.InventoryAmt)
+                                ' item.
+                                VendorEntityItemService.UpdatePurchaseInfo(vei.VendorID, vei.EntityID, vei.ItemID, vei.VendorCode, latestReceivedLog.ReceivedDate, latestReceivedLog.InventoryUnitCost, latestReceivedLog.InventoryAmt, transaction)
                             Else
                                 AuditAdditionalInfo(vei, ei, compareDate, "No Purchase Has Occured For Vendor Item. (No Receive Log found.)")
                                 DiscontinueVendorEntityItem(vei, False, transaction)

@@ -79,8 +79,8 @@ Public Class JiwaTests
         Dim entity = CInt(Scalar("INSERT INTO tbEntity (StoreNumber, Country) VALUES (@p0, 'Australia') RETURNING EntityID", code))
         Dim known = CInt(Scalar("INSERT INTO tbItem (ItemCode) VALUES (@p0) RETURNING ItemID", code & "A"))
         Dim stale = CInt(Scalar("INSERT INTO tbItem (ItemCode) VALUES (@p0) RETURNING ItemID", code & "X"))
-        Scalar("INSERT INTO tbEntityItem (EntityID, ItemID, InUse, InventoryUnitCost) VALUES (@p0, @p1, 0, 0)", entity, known)
-        Scalar("INSERT INTO tbEntitySalesItem (EntityID, ItemID, Cost) VALUES (@p0, @p1, 0)", entity, known)
+        Scalar("INSERT INTO tbEntityItem (EntityID, ItemID, InUse, InventoryUnitCost) VALUES (@p0, @p1, false, 0)", entity, known)
+        Scalar("INSERT INTO tbEntitySalesItem (EntityID, SalesItemID, Cost) VALUES (@p0, @p1, 0)", entity, Scalar("INSERT INTO tbSalesItem (ItemID) VALUES (@p0) RETURNING SalesItemID", known))
         Scalar("INSERT INTO tbVendorItem (VendorID, ItemID) VALUES (@p0, @p1)", vendorID, stale)
         Scalar("INSERT INTO tbVendorEntityItem (VendorID, EntityID, ItemID) VALUES (@p0, @p1, @p2)", vendorID, entity, stale)
         JiwaScalar("DELETE FROM Products")
@@ -94,6 +94,6 @@ Public Class JiwaTests
                                                       "FROM tbVendorItem v JOIN tbItem i ON i.ItemID = v.ItemID WHERE v.VendorID = @p0 AND i.ItemCode LIKE @p1", vendorID, code & "%"))
         Assert.Equal("A:BAG:12.5000 B:CTN:30.0000", Scalar("SELECT string_agg(right(i.ItemCode, 1) || ':' || v.PurchaseUnit || ':' || v.PurchasePrice, ' ' ORDER BY i.ItemCode) " &
                                                            "FROM tbVendorEntityItem v JOIN tbItem i ON i.ItemID = v.ItemID WHERE v.VendorID = @p0 AND v.EntityID = @p1", vendorID, entity))
-        Assert.Equal("1 12.5000 12.5000", Scalar("SELECT concat_ws(' ', e.InUse, e.InventoryUnitCost, s.Cost) FROM tbEntityItem e JOIN tbEntitySalesItem s USING (EntityID, ItemID) WHERE e.EntityID = @p0", entity))
+        Assert.Equal("1 12.5000 12.5000", Scalar("SELECT concat_ws(' ', e.InUse::int, e.InventoryUnitCost, s.Cost) FROM tbEntityItem e JOIN tbSalesItem i USING (ItemID) JOIN tbEntitySalesItem s ON s.SalesItemID = i.SalesItemID AND s.EntityID = e.EntityID WHERE e.EntityID = @p0", entity))
     End Sub
 End Class
