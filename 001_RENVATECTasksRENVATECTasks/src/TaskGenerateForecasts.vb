@@ -1,9 +1,9 @@
 #Region "Namespaces"
 
 Imports Mx.ARTS
-Imports Mx.BusinessObjects
+Imports Brinofen.BusinessObjects
 Imports Mx.Generic
-Imports Mx.Services
+Imports Brinofen.Services
 
 #End Region
 

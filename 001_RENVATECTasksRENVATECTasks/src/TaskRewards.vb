@@ -1,13 +1,13 @@
 Option Explicit On
 Option Strict On
 
-Imports Mx.BusinessObjects
+Imports Brinofen.BusinessObjects
 Imports Mx.BusinessObjects.Labour
 Imports Brinofen.Common.EnumsUI
 Imports Brinofen.Common.EnumsUI.MxEnumsUIAssetManagement
 Imports Mx.Exports.Interfaces
 Imports Mx.Ordering.BusinessObjects
-Imports Mx.Services
+Imports Brinofen.Services
 Imports Mx.Services.Interfaces
 Imports Mx.Services.Labour
 Imports RENVATEC.POS

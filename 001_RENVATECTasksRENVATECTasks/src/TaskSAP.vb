@@ -52,8 +52,7 @@ Public Class TaskSAP : Inherits Task
 
             If BPOSExport Then
                 SetStatusMsg("Exporting BPOS")
-                Str(ValCInt(TradingDay))
-                RENVATEC.Generic.mod_SAP_Export.ProcessSAPExportForMannedBPOSSites()
+                RENVATEC.Generic.mod_SAP_Export.ProcessSAPExportForMannedBPOSSites(Str(ValCInt(TradingDay)))
             End If
 
             ' Post-processing runs once after any selected export, even when DCA was skipped

@@ -1,6 +1,6 @@
 Imports System
-Imports Mx.BusinessObjects
-Imports Mx.Services
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Services
 Imports RENVATEC.Utilities
 
 Partial Public Class TaskTradingDay

@@ -1,4 +1,4 @@
-Imports Mx.BusinessObjects
+Imports Brinofen.BusinessObjects
 
 Public Class TaskUpdateForecastingCache
     Inherits Task

@@ -1,6 +1,6 @@
 Imports RENVATEC.Utilities.MxLogger
-Imports Mx.BusinessObjects
-Imports Mx.Services
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Services
 
 ''' <summary>
 ''' Fetch task whose settings are kept as a database record. Each run hands all of them to

@@ -96,6 +96,10 @@ namespace Brinofen.Configuration
         public static string InternalServiceBaseUrl { get { return GetStringValue("InternalServiceBaseUrl", ""); } }
         public static string SMSUser { get { return GetStringValue("SMSUser", ""); } }
         public static string SMSPassword { get { return GetStringValue("SMSPassword", ""); } }
+        public static string SmtpServer { get { return GetStringValue("SmtpServer", "localhost"); } }
+        public static int SmtpPort { get { return GetIntegerValue("SmtpPort", 25); } }
+        public static string LoyaltyEmailFrom { get { return GetStringValue("LoyaltyEmailFrom", "loyalty@localhost"); } }
+        public static string SAPExportDir { get { return GetStringValue("SAPExportDir", ""); } }
         public static bool IncidentLoggingEnabled { get { return GetBooleanValue("IncidentLoggingEnabled", false); } }
         public static string IncidentLoggingEntityFilter { get { return GetStringValue("IncidentLoggingEntityFilter", ""); } }
         public static string IncidentLoggingEmailNotification { get { return GetStringValue("IncidentLoggingEmailNotification", ""); } }

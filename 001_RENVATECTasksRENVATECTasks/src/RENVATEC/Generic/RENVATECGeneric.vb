@@ -41,6 +41,11 @@ Namespace Global.RENVATEC.Generic
             Return value.ToString()
         End Function
 
+        ''' <summary>The leading number of the text (Val), as an Integer; no number gives 0.</summary>
+        Public Function ValCInt(ByVal sValue As String) As Integer
+            Return CInt(Val(sValue))
+        End Function
+
         ''' <summary>Doubles the quotes; with bQuote the text is also wrapped in quotes.</summary>
         Public Function SQLEncode(ByVal sValue As String, Optional ByVal bQuote As Boolean = True) As String
             Dim encoded = Replace(sValue, "'", "''")

@@ -1,0 +1,5 @@
+Namespace Global.Brinofen.BusinessObjects
+    Partial Public Class SimpleEntityList
+        Inherits List(Of SimpleEntity)
+    End Class
+End Namespace

@@ -1,0 +1,9 @@
+Namespace Global.Brinofen.Services
+    ''' <summary>The rewards (loyalty) customer cards (tbLoyaltyCard).</summary>
+    Public Class RewardsCustomerCardsService
+        ''' <summary>Makes the new cards active from now.</summary>
+        Public Shared Sub InitialiseNewCards()
+            ForecastDb.Table("qryRENVATECLoyaltyCard_InitialiseNew")
+        End Sub
+    End Class
+End Namespace
