@@ -59,8 +59,8 @@ Public Class TaskWebService
         Me.ZoneId = zoneId
         Me.TargetFolder = targetFolder
         Me.FileName = fileName
-        ForecastingNumOfDays = forecastingNumOfDays
-        ForecastingOffsetDays = forecastingOffsetDays
+        Me.ForecastingNumOfDays = forecastingNumOfDays
+        Me.ForecastingOffsetDays = forecastingOffsetDays
         LogStart()
 
         ' Every property is assigned before this point because WriteToDatabase reads them. taskId
