@@ -9,7 +9,6 @@ ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS Online boolean NOT NULL DEFAUL
 ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS GroupName varchar(100);
 -- The store's clock: minutes ahead of UTC (NULL: the server's clock); its labour day starts at
 -- LabourDayStartHour.
-ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS UtcOffsetMinutes int;
 ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS LabourDayStartHour int NOT NULL DEFAULT 0;
 
 CREATE OR REPLACE FUNCTION dbo.qryRENVATECEntity_GetByID(entityid bigint)
@@ -24,11 +23,6 @@ RETURNS TABLE ("EntityID" int, "Entity" varchar, "EntityTypeID" int) LANGUAGE sq
     WHERE ($1 = 0 OR e.EntityTypeID = $1) AND (NOT $2 OR e.Online) ORDER BY e.EntityID;
 $$;
 
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECEntity_GetLocalTime(entityid bigint)
-RETURNS TABLE ("LocalTime" timestamp) LANGUAGE sql AS $$
-    SELECT coalesce((SELECT (now() AT TIME ZONE 'UTC') + make_interval(mins => e.UtcOffsetMinutes)
-                     FROM dbo.tbEntity e WHERE e.EntityID = $1), localtimestamp);
-$$;
 
 -- The site's name for an entity: the entity's own row, else the row for every entity (NULL).
 CREATE TABLE IF NOT EXISTS dbo.tbSiteIdentity (

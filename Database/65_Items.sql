@@ -10,7 +10,7 @@ ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS Entity varchar(100);
 ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS EntityTypeID int;            -- 4: store
 ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS Online boolean DEFAULT true;
 ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS StoreNumber varchar(20);
-ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS TimeZoneID varchar(100);     -- empty: the server's
+ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS TimeZone varchar(64);     -- empty: the server's
 ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS Culture varchar(20);         -- empty: the server's
 
 CREATE TABLE IF NOT EXISTS dbo.tbItem (ItemID serial PRIMARY KEY);
@@ -200,7 +200,7 @@ $$;
 
 CREATE OR REPLACE FUNCTION dbo.qryRENVATECEntity_GetByEntityID(entityid int)
 RETURNS TABLE ("Entity" varchar, "TimeZoneID" varchar, "Culture" varchar) LANGUAGE sql AS $$
-    SELECT e.Entity, e.TimeZoneID, e.Culture FROM dbo.tbEntity e WHERE e.EntityID = $1;
+    SELECT e.Entity, e.TimeZone, e.Culture FROM dbo.tbEntity e WHERE e.EntityID = $1;
 $$;
 
 CREATE OR REPLACE FUNCTION dbo.qryRENVATECItem_GetByItemID(itemid int)

@@ -1,6 +1,6 @@
 Imports RENVATEC.Utilities.MxLogger
-Imports Mx.BusinessObjects
-Imports Mx.Services
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Services
 
 ''' <summary>
 ''' Fetch task whose settings are kept as a database record. Each run hands all of them to
@@ -59,8 +59,8 @@ Public Class TaskWebService
         Me.ZoneId = zoneId
         Me.TargetFolder = targetFolder
         Me.FileName = fileName
-        ForecastingNumOfDays = forecastingNumOfDays
-        ForecastingOffsetDays = forecastingOffsetDays
+        Me.ForecastingNumOfDays = forecastingNumOfDays
+        Me.ForecastingOffsetDays = forecastingOffsetDays
         LogStart()
 
         ' Every property is assigned before this point because WriteToDatabase reads them. taskId

@@ -99,6 +99,8 @@ namespace Brinofen.Configuration
         public static string SmtpServer { get { return GetStringValue("SmtpServer", "localhost"); } }
         public static int SmtpPort { get { return GetIntegerValue("SmtpPort", 25); } }
         public static string SmtpFrom { get { return GetStringValue("SmtpFrom", "DoNotReply@notifications.example"); } }
+        public static string LoyaltyEmailFrom { get { return GetStringValue("LoyaltyEmailFrom", "loyalty@localhost"); } }
+        public static string SAPExportDir { get { return GetStringValue("SAPExportDir", ""); } }
         public static bool IncidentLoggingEnabled { get { return GetBooleanValue("IncidentLoggingEnabled", false); } }
         public static string IncidentLoggingEntityFilter { get { return GetStringValue("IncidentLoggingEntityFilter", ""); } }
         public static string IncidentLoggingEmailNotification { get { return GetStringValue("IncidentLoggingEmailNotification", ""); } }

@@ -1,10 +1,16 @@
 Namespace Global.Brinofen.BusinessObjects
     Partial Public Class MxCustomisation
-        ''' <summary>The customisations (tbCustomisation, by name), each a number per store or for all (0).</summary>
+        ''' <summary>The customisations, kept in tbCustomisation under these names.</summary>
         Public Enum CustomisationFunction
-            InactiveItemMoveNumberOfDays
-            NumberInactiveDaysCheckStateAgainstLastStockCount
             ClosingStockCalculationPeriod
+            DaysToForecast
+            InactiveItemMoveNumberOfDays
+            MessageQueueMaximumNumberQueues
+            NumberInactiveDaysCheckStateAgainstLastStockCount
+            PendingOrderNotificationAdvance
+            RegenerateDaysAndShiftsRangeForEntity
+            SchedOrderPurgeOnAgeDays
+            TaskPollingMaxRunTime
         End Enum
     End Class
 End Namespace

@@ -23,11 +23,6 @@ Namespace Global.Brinofen.Services
             Return New SimpleEntityList(ListEntities(entityTypeId, True).Tables(0))
         End Function
 
-        ''' <summary>The time on the entity's clock (UtcOffsetMinutes; the server's clock when unset).</summary>
-        Public Shared Function GetLocalEntityTime(ByVal entityId As Long) As Date
-            Return CDate(NotificationData.Query("qryRENVATECEntity_GetLocalTime", "@EntityID", entityId).Rows(0)(0))
-        End Function
-
         Private Shared Function ListEntities(ByVal entityTypeId As Integer, ByVal onlineOnly As Boolean) As DataSet
             Dim ds As New DataSet
             ds.Tables.Add(NotificationData.Query("qryRENVATECEntity_List", "@EntityTypeID", entityTypeId, "@OnlineOnly", onlineOnly))
