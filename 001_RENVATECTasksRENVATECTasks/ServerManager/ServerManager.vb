@@ -94,6 +94,8 @@ Public Module ServerManager
 
     Private Function ConvertTo(ByVal text As String, ByVal type As Type) As Object
         If type.IsEnum Then Return [Enum].Parse(type, text)
+        ' A list argument (String()) is written as one comma-separated Arg.
+        If type.IsArray Then Return text.Split(","c)
         Return Convert.ChangeType(text, type, Globalization.CultureInfo.InvariantCulture)
     End Function
 End Module

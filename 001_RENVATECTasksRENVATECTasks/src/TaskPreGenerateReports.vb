@@ -1,5 +1,5 @@
-Imports Mx.Services
-Imports Mx.BusinessObjects
+Imports Brinofen.Services
+Imports Brinofen.BusinessObjects
 
 ''' -----------------------------------------------------------------------------
 ''' <summary>

@@ -88,7 +88,7 @@ Partial Public Class TaskReports : Inherits Task
         ReportFilenameZip = Replace(sReportFilePath, ".xls", ".zip")
         ' Each path is wrapped in Chr(34) quotes so folder names containing spaces stay a
         ' single argument.
-        Command = Chr(34) & "C:\Program Files\winzip\" & "wzzip.exe" & Chr(34) & " -o " & Chr(34) & "C:\SiteData\RENVATEC\" & Brinofen.Configuration.MxAppSettings.ReportDBName & "\AdvancedReports\" & ReportFilenameZip & Chr(34) & " " & Chr(34) & "C:\SiteData\RENVATEC\" & Brinofen.Configuration.MxAppSettings.ReportDBName & "\AdvancedReports\" & sReportFilePath & Chr(34)
+        Command = Chr(34) & Brinofen.Configuration.MxAppSettings.WinZipPath & Chr(34) & " -o " & Chr(34) & "C:\SiteData\RENVATEC\" & Brinofen.Configuration.MxAppSettings.ReportDBName & "\AdvancedReports\" & ReportFilenameZip & Chr(34) & " " & Chr(34) & "C:\SiteData\RENVATEC\" & Brinofen.Configuration.MxAppSettings.ReportDBName & "\AdvancedReports\" & sReportFilePath & Chr(34)
 
         Try
 

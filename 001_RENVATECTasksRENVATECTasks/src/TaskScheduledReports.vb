@@ -1,11 +1,11 @@
 Option Strict On
 Option Explicit Off
 
-Imports Mx.Services
+Imports Brinofen.Services
 Imports RENVATEC.Utilities
-Imports Mx.BusinessObjects
+Imports Brinofen.BusinessObjects
 Imports System.Collections.Generic
-Imports Mx.Reporting
+Imports Brinofen.Reporting
 
 ''' -----------------------------------------------------------------------------
 ''' <summary>

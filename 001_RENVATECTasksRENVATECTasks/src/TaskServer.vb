@@ -4,9 +4,9 @@ Imports RENVATEC.Generic
 Imports RENVATEC.Utilities
 Imports RENVATEC.Utilities.MMSftp
 Imports RENVATEC.POS.XSLTExport
-Imports Mx.Services
-Imports Mx.BusinessObjects
-Imports Mx.Reporting
+Imports Brinofen.Services
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Reporting
 
 Public Class TaskServer
     Inherits Task
@@ -334,11 +334,14 @@ Public Class TaskServer
                         Me.SetStatusMsg("Weekly Invoice")
                         ' Parameter6 carries the billing ID and goes first, ahead of
                         ' Parameter1 to Parameter5.
-                        SubmitInvoiceForWeek(CLng(EvalNull(dRow("Parameter6"))), EvalNull(dRow("Parameter1")), EvalNull(dRow("Parameter2")), _
+                        If SubmitInvoiceForWeek(CLng(EvalNull(dRow("Parameter6"))), EvalNull(dRow("Parameter1")), EvalNull(dRow("Parameter2")), _
                                                                             Format(CDate(dRow("Parameter3")), "dd-MMM-yyyy"), _
                                                                             Format(CDate(dRow("Parameter4")), "dd-MMM-yyyy"), _
-                                                                            EvalNull(dRow("Parameter5")), EvalNull(dRow("SessionUserID")), EvalNull(dRow("SessionUserName")))
-                        mod_RENVATEC_ServerRequest.RENVATECServerRequest_UpdateStatus(CStr(dRow("ServerRequestID")), mod_RENVATEC_ServerRequest.ServerRequest_Status.Complete)
+                                                                            EvalNull(dRow("Parameter5")), EvalNull(dRow("SessionUserID")), EvalNull(dRow("SessionUserName"))) Then
+                            mod_RENVATEC_ServerRequest.RENVATECServerRequest_UpdateStatus(CStr(dRow("ServerRequestID")), mod_RENVATEC_ServerRequest.ServerRequest_Status.Complete)
+                        Else
+                            mod_RENVATEC_ServerRequest.RENVATECServerRequest_UpdateStatus(CStr(dRow("ServerRequestID")), mod_RENVATEC_ServerRequest.ServerRequest_Status.Failed)
+                        End If
 
                     Case "ClearOnHandValuesForAStore"
                         Me.SetStatusMsg("Clear OnHand Values For A Store")

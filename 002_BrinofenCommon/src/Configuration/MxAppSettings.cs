@@ -93,6 +93,12 @@ namespace Brinofen.Configuration
         public static string SyscoAckDir { get { return GetStringValue("SyscoAckDir", ""); } }
         public static string StockTakeFileDir { get { return GetStringValue("StockTakeFileDir", ""); } }
         public static string TempReportFolder { get { return GetStringValue("TempReportFolder", System.IO.Path.GetTempPath()); } }
+        public static string ReportFilePath { get { return GetStringValue("ReportFilePath", ""); } }
+        public static string SmtpServer { get { return GetStringValue("SmtpServer", "localhost"); } }
+        public static int SmtpPort { get { return GetIntegerValue("SmtpPort", 25); } }
+        public static string MailFrom { get { return GetStringValue("MailFrom", "servermanager@localhost"); } }
+        /// <summary>WinZip's command line; a relative path is taken from the program's folder.</summary>
+        public static string WinZipPath { get { return System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, GetStringValue("WinZipPath", @"C:\Program Files\winzip\wzzip.exe")); } }
         public static string InternalServiceBaseUrl { get { return GetStringValue("InternalServiceBaseUrl", ""); } }
         public static string SMSUser { get { return GetStringValue("SMSUser", ""); } }
         public static string SMSPassword { get { return GetStringValue("SMSPassword", ""); } }

@@ -1,0 +1,8 @@
+Namespace Global.Brinofen.Services
+    Partial Public Class EntityService
+        ''' <summary>Every store: EntityID, Entity, Contact_Email.</summary>
+        Public Shared Function ListAll() As DataSet
+            Return ServicesUtility.Fill("qryRENVATECEntity_ListAll")
+        End Function
+    End Class
+End Namespace
