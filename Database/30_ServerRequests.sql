@@ -235,7 +235,8 @@ RETURNS TABLE ("ExceptionCode" varchar, "ExceptionReport" varchar, "PreviousDay"
     FROM dbo.tbException x WHERE x.NotifyHO OR x.NotifyStores ORDER BY x.ExceptionID;
 $$;
 
--- Polled rows of one exception kind whose amount reaches the exception amount.
+-- Polled rows of one exception kind whose amount reaches the exception amount. A report that sets
+-- no amount or store gets the defaults: 0, and store 0 means every store.
 CREATE OR REPLACE FUNCTION dbo.exception_polleddata(pollitem varchar, begindate timestamp, enddate timestamp,
     exceptionamount numeric, storeid int)
 RETURNS TABLE ("EntityID" int, "TransactionDate" timestamp, "PollItem" varchar, "Amount" numeric) LANGUAGE sql AS $$
@@ -245,29 +246,29 @@ RETURNS TABLE ("EntityID" int, "TransactionDate" timestamp, "PollItem" varchar, 
     ORDER BY p.EntityID, p.TransactionDate;
 $$;
 
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionRefund_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric, storeid int)
+CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionRefund_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric DEFAULT 0, storeid int DEFAULT 0)
 RETURNS TABLE ("EntityID" int, "TransactionDate" timestamp, "PollItem" varchar, "Amount" numeric) LANGUAGE sql AS $$
     SELECT * FROM dbo.exception_polleddata('Refunds', $1, $2, $3, $4);
 $$;
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionTrainingMode_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric, storeid int)
+CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionTrainingMode_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric DEFAULT 0, storeid int DEFAULT 0)
 RETURNS TABLE ("EntityID" int, "TransactionDate" timestamp, "PollItem" varchar, "Amount" numeric) LANGUAGE sql AS $$
     SELECT * FROM dbo.exception_polleddata('Training Mode', $1, $2, $3, $4);
 $$;
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionDeletionBefore_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric, storeid int)
+CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionDeletionBefore_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric DEFAULT 0, storeid int DEFAULT 0)
 RETURNS TABLE ("EntityID" int, "TransactionDate" timestamp, "PollItem" varchar, "Amount" numeric) LANGUAGE sql AS $$
     SELECT * FROM dbo.exception_polleddata('Deletion Before', $1, $2, $3, $4);
 $$;
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionDeletionAfter_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric, storeid int)
+CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionDeletionAfter_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric DEFAULT 0, storeid int DEFAULT 0)
 RETURNS TABLE ("EntityID" int, "TransactionDate" timestamp, "PollItem" varchar, "Amount" numeric) LANGUAGE sql AS $$
     SELECT * FROM dbo.exception_polleddata('Deletion After', $1, $2, $3, $4);
 $$;
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionUndefinedSalesItem_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric, storeid int)
+CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionUndefinedSalesItem_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric DEFAULT 0, storeid int DEFAULT 0)
 RETURNS TABLE ("EntityID" int, "TransactionDate" timestamp, "PollItem" varchar, "Amount" numeric) LANGUAGE sql AS $$
     SELECT * FROM dbo.exception_polleddata('Undefined Sales', $1, $2, $3, $4);
 $$;
 
 -- An opening reading that differs from the store's previous closing reading by the amount or more.
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionClosingOpening_ListDifference(begindate timestamp, enddate timestamp, exceptionamount numeric, storeid int)
+CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionClosingOpening_ListDifference(begindate timestamp, enddate timestamp, exceptionamount numeric DEFAULT 0, storeid int DEFAULT 0)
 RETURNS TABLE ("EntityID" int, "TransactionDate" timestamp, "PollItem" varchar, "Amount" numeric) LANGUAGE sql AS $$
     SELECT r.EntityID, r.TransactionDate, r.PollItem, r.Amount - r.PreviousClosing FROM (
         SELECT p.EntityID, p.TransactionDate, p.PollItem, p.Amount,
@@ -282,7 +283,7 @@ RETURNS TABLE ("EntityID" int, "TransactionDate" timestamp, "PollItem" varchar, 
 $$;
 
 -- A gap of the amount in hours or more between two polled transactions of a store.
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionTime_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric, storeid int)
+CREATE OR REPLACE FUNCTION dbo.qryRENVATECExceptionTime_ListByPolledDate(begindate timestamp, enddate timestamp, exceptionamount numeric DEFAULT 0, storeid int DEFAULT 0)
 RETURNS TABLE ("EntityID" int, "TransactionDate" timestamp, "PollItem" varchar, "Amount" numeric) LANGUAGE sql AS $$
     SELECT g.EntityID, g.TransactionDate, g.PollItem, g.Hours FROM (
         SELECT p.EntityID, p.TransactionDate, p.PollItem, (extract(epoch FROM p.TransactionDate

@@ -59,13 +59,15 @@ Public Module ServerManager
                 Thread.Sleep(100)
             End While
         End If
+        ' The outcome is taken before Close, which may end a task's own worker thread.
+        Dim failed = started.Any(Function(t) t.GetCurrentStatus() = TaskStatus.Err)
         For Each task In tasks
+            Console.WriteLine("Server Manager: {0} {1} {2}", task.Name, task.GetCurrentStatus(), task.LastMessage)
             task.Cancel()
             task.Close()
             task.LogEnd()
-            Console.WriteLine("Server Manager: {0} {1} {2}", task.Name, task.GetCurrentStatus(), task.LastMessage)
         Next
-        Return If(started.Any(Function(t) t.GetCurrentStatus() = TaskStatus.Err), 1, 0)
+        Return If(failed, 1, 0)
     End Function
 
     ''' <summary>

@@ -19,7 +19,7 @@ namespace ReportRenderer
             lines.Add("");
             lines.Add(string.Join(" | ", rows.Columns.Cast<DataColumn>().Select(c => c.ColumnName)));
             foreach (DataRow row in rows.Rows)
-                lines.Add(string.Join(" | ", row.ItemArray.Select(v => v is System.DateTime d ? d.ToString("yyyy-MM-dd HH:mm", CultureInfo.InvariantCulture)
+                lines.Add(string.Join(" | ", row.ItemArray.Select(v => v is System.DateTime d ? d.ToString(d.TimeOfDay.Ticks == 0 ? "yyyy-MM-dd" : "yyyy-MM-dd HH:mm", CultureInfo.InvariantCulture)
                     : System.Convert.ToString(v, CultureInfo.InvariantCulture))));
             var pages = Enumerable.Range(0, (lines.Count + 49) / 50).Select(i => lines.Skip(i * 50).Take(50).ToList()).ToList();
 

@@ -28,13 +28,14 @@ Namespace Global.Brinofen.Reporting
 
         ''' <summary>
         ''' Fills the parameters that have a fill function, runs the report's procedure with every
-        ''' parameter as @Name and has the renderer write the title, parameters and rows to file.
+        ''' parameter that has a value as @Name (the procedure's default stands for the others) and
+        ''' has the renderer write the title, parameters and rows to file.
         ''' </summary>
         Friend Shared Sub Render(ByVal report As IMxReport, ByVal file As String, ByVal requestedBy As String)
             For Each parameter In report.ParameterSet.Values
                 If parameter.FillParameter IsNot Nothing Then parameter.Value = parameter.FillParameter(report.ParameterSet)
             Next
-            Dim values = report.ParameterSet.Values.SelectMany(Function(p) New Object() {"@" & p.Type.ToString(), p.Value}).ToArray()
+            Dim values = report.ParameterSet.Values.Where(Function(p) p.Value IsNot Nothing).SelectMany(Function(p) New Object() {"@" & p.Type.ToString(), p.Value}).ToArray()
             Dim rows = ServicesUtility.Fill(report.DataProcedure, values).Tables(0)
             Dim shown = report.ParameterSet.Values.Select(Function(p) New KeyValuePair(Of String, String)(p.Type.ToString(), p.Value)).ToList()
             shown.Add(New KeyValuePair(Of String, String)("Requested by", requestedBy))
