@@ -39,13 +39,13 @@ Public Module ServerManager
                                                Stopping = True
                                            End Sub
 
-        Dim started As New List(Of Task)
+        Dim started As New Dictionary(Of Task, Integer)  ' a started task and its RunCount then
         Do
             For Each task In tasks
                 If task.ReadyToProcess() Then
                     Console.WriteLine("Server Manager: running {0}", task.Name)
                     task.ProcessTaskThread()
-                    started.Add(task)
+                    started(task) = task.RunCount
                 End If
             Next
             If once Then Exit Do
@@ -53,14 +53,15 @@ Public Module ServerManager
         Loop Until Stopping
 
         If once Then
-            ' A started task is busy until its thread leaves the ready and running states.
+            ' A started task is busy until its thread leaves the ready and running states; one that
+            ' runs on a worker thread of its own (Idle between passes) until its pass has counted.
             Dim busy() As TaskStatus = {TaskStatus.Ready, TaskStatus.Immediate, TaskStatus.Running, TaskStatus.Cancelling, TaskStatus.WaitingForLock}
-            While started.Any(Function(t) busy.Contains(t.GetCurrentStatus()))
+            While started.Any(Function(t) busy.Contains(t.Key.GetCurrentStatus()) OrElse (t.Key.GetCurrentStatus() = TaskStatus.Idle AndAlso t.Key.RunCount = t.Value))
                 Thread.Sleep(100)
             End While
         End If
         ' The outcome is taken before Close, which may end a task's own worker thread.
-        Dim failed = started.Any(Function(t) t.GetCurrentStatus() = TaskStatus.Err)
+        Dim failed = started.Keys.Any(Function(t) t.GetCurrentStatus() = TaskStatus.Err)
         For Each task In tasks
             Console.WriteLine("Server Manager: {0} {1} {2}", task.Name, task.GetCurrentStatus(), task.LastMessage)
             task.Cancel()
