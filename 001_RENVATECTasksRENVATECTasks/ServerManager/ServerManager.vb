@@ -39,13 +39,13 @@ Public Module ServerManager
                                                Stopping = True
                                            End Sub
 
-        Dim started As New List(Of Task)
+        Dim started As New Dictionary(Of Task, Integer)  ' a started task and its RunCount then
         Do
             For Each task In tasks
                 If task.ReadyToProcess() Then
                     Console.WriteLine("Server Manager: running {0}", task.Name)
                     task.ProcessTaskThread()
-                    started.Add(task)
+                    started(task) = task.RunCount
                 End If
             Next
             If once Then Exit Do
@@ -53,19 +53,22 @@ Public Module ServerManager
         Loop Until Stopping
 
         If once Then
-            ' A started task is busy until its thread leaves the ready and running states.
+            ' A started task is busy until its thread leaves the ready and running states; one that
+            ' runs on a worker thread of its own (Idle between passes) until its pass has counted.
             Dim busy() As TaskStatus = {TaskStatus.Ready, TaskStatus.Immediate, TaskStatus.Running, TaskStatus.Cancelling, TaskStatus.WaitingForLock}
-            While started.Any(Function(t) busy.Contains(t.GetCurrentStatus()))
+            While started.Any(Function(t) busy.Contains(t.Key.GetCurrentStatus()) OrElse (t.Key.GetCurrentStatus() = TaskStatus.Idle AndAlso t.Key.RunCount = t.Value))
                 Thread.Sleep(100)
             End While
         End If
+        ' The outcome is taken before Close, which may end a task's own worker thread.
+        Dim failed = started.Keys.Any(Function(t) t.GetCurrentStatus() = TaskStatus.Err)
         For Each task In tasks
+            Console.WriteLine("Server Manager: {0} {1} {2}", task.Name, task.GetCurrentStatus(), task.LastMessage)
             task.Cancel()
             task.Close()
             task.LogEnd()
-            Console.WriteLine("Server Manager: {0} {1} {2}", task.Name, task.GetCurrentStatus(), task.LastMessage)
         Next
-        Return If(started.Any(Function(t) t.GetCurrentStatus() = TaskStatus.Err), 1, 0)
+        Return If(failed, 1, 0)
     End Function
 
     ''' <summary>
@@ -94,6 +97,8 @@ Public Module ServerManager
 
     Private Function ConvertTo(ByVal text As String, ByVal type As Type) As Object
         If type.IsEnum Then Return [Enum].Parse(type, text)
+        ' A list argument (String()) is written as one comma-separated Arg.
+        If type.IsArray Then Return text.Split(","c)
         Return Convert.ChangeType(text, type, Globalization.CultureInfo.InvariantCulture)
     End Function
 End Module

@@ -112,6 +112,7 @@ Public Class ForecastTests
         Scalar("INSERT INTO tbDayShiftMarker (EntityID, DayType, BusinessDate, ShiftNo, StartTime, EndTime, CreatedTime) VALUES (@p0, 'MarketHoursDay', current_date - 3, 0, now(), now(), now())", market)
 
         Assert.Equal(0, Run(Plain("TaskTradingDay", "TradingDay")))
+        Scalar("UPDATE tbEntity SET TimeZone = NULL WHERE EntityID = @p0", broken)
 
         Assert.Equal(15, CInt(Scalar("SELECT count(*) FROM tbDayShiftMarker WHERE EntityID = @p0 AND BusinessDate BETWEEN current_date - 2 AND current_date + 2", trading)))
         Assert.Equal(CDate(Date.Today.AddDays(-1).ToString("yyyy-MM-dd") & " 18:00"),

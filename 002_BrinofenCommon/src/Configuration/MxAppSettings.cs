@@ -93,6 +93,9 @@ namespace Brinofen.Configuration
         public static string SyscoAckDir { get { return GetStringValue("SyscoAckDir", ""); } }
         public static string StockTakeFileDir { get { return GetStringValue("StockTakeFileDir", ""); } }
         public static string TempReportFolder { get { return GetStringValue("TempReportFolder", System.IO.Path.GetTempPath()); } }
+        public static string ReportFilePath { get { return GetStringValue("ReportFilePath", ""); } }
+        /// <summary>WinZip's command line; a relative path is taken from the program's folder.</summary>
+        public static string WinZipPath { get { return System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, GetStringValue("WinZipPath", @"C:\Program Files\winzip\wzzip.exe")); } }
         public static string InternalServiceBaseUrl { get { return GetStringValue("InternalServiceBaseUrl", ""); } }
         public static string SMSUser { get { return GetStringValue("SMSUser", ""); } }
         public static string SMSPassword { get { return GetStringValue("SMSPassword", ""); } }

@@ -11,10 +11,6 @@ Namespace Global.Brinofen.Services
         End Function
 
         ''' <summary>Columns EntityID, Entity, EntityTypeID.</summary>
-        Public Shared Function ListAll() As DataSet
-            Return ListEntities(0, False)
-        End Function
-
         Public Shared Function ListByEntityTypeID(ByVal entityTypeId As Integer) As DataSet
             Return ListEntities(entityTypeId, False)
         End Function
