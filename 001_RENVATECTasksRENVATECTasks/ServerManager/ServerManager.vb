@@ -65,7 +65,11 @@ Public Module ServerManager
             task.LogEnd()
             Console.WriteLine("Server Manager: {0} {1} {2}", task.Name, task.GetCurrentStatus(), task.LastMessage)
         Next
-        Return If(started.Any(Function(t) t.GetCurrentStatus() = TaskStatus.Err), 1, 0)
+        Dim exitCode = If(started.Any(Function(t) t.GetCurrentStatus() = TaskStatus.Err), 1, 0)
+        ' Run as the program, it ends here even where a library keeps threads of its own running
+        ' (Mono's RabbitMQ messaging keeps its connections open).
+        If Assembly.GetEntryAssembly() Is GetType(ServerManager).Assembly Then Environment.Exit(exitCode)
+        Return exitCode
     End Function
 
     ''' <summary>

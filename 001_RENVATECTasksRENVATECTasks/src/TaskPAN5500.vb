@@ -1,15 +1,15 @@
 ' Description  : This task reads flat files on Panasonic servers
 
 Imports RENVATEC.Utilities
-Imports Mx.BusinessObjects
+Imports Brinofen.BusinessObjects
 Imports Mx.MessageQueuing
-Imports Mx.MessageQueuing.Queues
+Imports Brinofen.MessageQueuing.Queues
 Imports Mx.Polling
 Imports Mx.Polling.BusinessObjects
-Imports Mx.Services
+Imports Brinofen.Services
 Imports Mx.Services.BaseSystem
-Imports Mx.Services.BaseSystem.Queues
-Imports renvatecData
+Imports Brinofen.Services.BaseSystem.Queues
+Imports RENVATEC.Generic
 Imports System.Data
 Imports System.IO
 Imports Mx.BusinessObjects.PointOfSale

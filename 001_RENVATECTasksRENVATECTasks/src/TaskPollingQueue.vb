@@ -347,9 +347,9 @@ Public Class TaskPollingQueue
                     If pollQueueDef.ReceiveNextAndLeave(msg, Me.QueueTimeout, polledMsg) Then
                         reprocess = False
                         Try
-                            ' Adds the queue's format name to LookupId, so the same LookupId
+                            ' Adds the queue's format name to the message Id, so the same Id
                             ' in two queues gives different ids.
-                            Dim uniqueMessageId As Object = String.Format("{0}-{1}", polledMsg.LookupId, fullQueueName)
+                            Dim uniqueMessageId As Object = String.Format("{0}-{1}", polledMsg.Id, fullQueueName)
                             ' A Nothing message is neither purged nor moved. It is still
                             ' counted as processed below.
                             If Not msg Is Nothing Then
@@ -367,7 +367,7 @@ Public Class TaskPollingQueue
                                     Else
                                         pollQueueDef.MoveMessageToErrorQueue(polledMsg, Me._queueName)
 
-                                        Log(LogLevels.LogBasic, "Error: Failed to process POS transaction:[" & polledMsg.LookupId & "]")
+                                        Log(LogLevels.LogBasic, "Error: Failed to process POS transaction:[" & polledMsg.Id & "]")
                                     End If
                                 ElseIf TypeOf (msg) Is mxPolledData_TA_Message Then
                                     ' Handle T&A Messages
@@ -377,7 +377,7 @@ Public Class TaskPollingQueue
                                         MonitorService.LogData(msg.EntityId, MonitorService.ServiceType.Polling, MonitorService.ServiceFunction.ProcessPollPOS, Format(msg.PolledDate, "dd-MMM-yyyy HH:mm"), MonitorService.LogMethod.Appended, True)
                                     Else
                                         pollQueueDef.MoveMessageToErrorQueue(polledMsg, msg.UserInfo)
-                                        Log(LogLevels.LogBasic, "Error: Failed to process POS transaction:[" & polledMsg.LookupId & "]")
+                                        Log(LogLevels.LogBasic, "Error: Failed to process POS transaction:[" & polledMsg.Id & "]")
                                     End If
 
 
@@ -388,7 +388,7 @@ Public Class TaskPollingQueue
                                         pollQueueDef.PurgeMessage(polledMsg)
                                         MonitorService.LogData(msg.EntityId, MonitorService.ServiceType.Polling, MonitorService.ServiceFunction.ProcessPollPOS, Format(msg.PolledDate, "dd-MMM-yyyy HH:mm"), MonitorService.LogMethod.Appended, True)
                                     Else
-                                        Log(LogLevels.LogBasic, "Error: Failed to process POS transaction:[" & polledMsg.LookupId & "]")
+                                        Log(LogLevels.LogBasic, "Error: Failed to process POS transaction:[" & polledMsg.Id & "]")
                                     End If
                                 ElseIf TypeOf (msg) Is MxPolledData_Summary_Message Then
                                     ' Handle ARTS & Standardized POS Summary messages
@@ -398,7 +398,7 @@ Public Class TaskPollingQueue
                                         MonitorService.LogData(msg.EntityId, MonitorService.ServiceType.Polling, MonitorService.ServiceFunction.ProcessPollPOS, Format(msg.PolledDate, "dd-MMM-yyyy HH:mm"), MonitorService.LogMethod.Appended, True)
                                     Else
                                         pollQueueDef.MoveMessageToErrorQueue(polledMsg, Me._queueName)
-                                        Log(LogLevels.LogBasic, "Error: Failed to process POS transaction:[" & polledMsg.LookupId & "]")
+                                        Log(LogLevels.LogBasic, "Error: Failed to process POS transaction:[" & polledMsg.Id & "]")
                                     End If
 
                                 Else

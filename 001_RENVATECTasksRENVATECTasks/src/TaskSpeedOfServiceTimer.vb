@@ -124,8 +124,8 @@ MyBase.New(Name, LogPath, LockFilePath, LockTask)
 End Sub
 
 Protected Overrides Sub GetSettings()
-LogEnabled = ServerManagerConfiguration.LogAutoUpdateUPT
-AutoMode = ServerManagerConfiguration.AutoStartTransfers
+LogEnabled = ServerManagerConfiguration.LogSpeedOfServiceTimer
+AutoMode = ServerManagerConfiguration.AutoStartSpeedOfServiceTimer
 End Sub
 
     Public Overrides Sub ProcessTask()

@@ -45,11 +45,14 @@ namespace RENVATEC.Utilities.RENVATECUtils
 
         /// <summary>
         /// Moves the file and returns its new path. A relative archive folder is taken from the
-        /// file's own folder; the default is "Archive".
+        /// file's own folder; the default is "Archive". A file that is not there is left alone
+        /// (null).
         /// </summary>
         public static string ArchiveFile(string filePath, ArchiveFolderStyle folderStyle, ArchiveFileNameStyle fileNameStyle, string archiveDir = "Archive")
         {
             var file = new FileInfo(filePath);
+            if (!file.Exists)
+                return null;
             var now = DateTime.Now;
             var folder = Path.Combine(file.DirectoryName, archiveDir);
             switch (folderStyle)
