@@ -61,6 +61,9 @@ Public Class PollingTests
         Scalar("INSERT INTO tbCustomisation VALUES ('TaskPollingMaxRunTime', 0, '1') ON CONFLICT DO NOTHING")
         Scalar("INSERT INTO tbConfiguration VALUES ('Version', @p0, '2')", labourEntity)
         Dim errors = MessageUtility.CountMessageQueue(queue.ErrorQueueName(New mxPolledData_Message))
+        Using raw As New MessageQueue(queue.QueueName)
+            raw.Send("no message of ours", "t")
+        End Using
         queue.Send(New mxPolledData_Message(Polled({"I", "2024-03-15 12:30", "COKE", 2, 5.5, 7}), "PAN5500", 1, "x"), "t")
         queue.Send(New mxPolledData_Message(Polled({"I", "no date", "COKE", 1, 1, 8}), "PAN5500", 1, "x"), "t")
         For Each amount In {10, 20}
@@ -75,7 +78,7 @@ Public Class PollingTests
 
         Assert.Equal(0, Run("TaskPollingQueue", "PollingQueue", "Sales", queue.QueueName, "1", "False", "True", "2", "x", "1", "True"))
 
-        Assert.Equal(0L, MessageUtility.CountMessageQueue(queue.QueueName))
+        Assert.Equal(1L, MessageUtility.CountMessageQueue(queue.QueueName))
         Assert.Equal(errors + 1, MessageUtility.CountMessageQueue(queue.ErrorQueueName(New mxPolledData_Message)))
         Assert.Equal("COKE 2 5.5", Scalar("SELECT string_agg(PollItem || ' ' || Quantity::float || ' ' || Amount::float, ',') FROM tbPolledData WHERE EntityID = @p0", Entity))
         Assert.Equal(20, CInt(Scalar("SELECT sum(Amount) FROM tbPolledSummary WHERE EntityID = @p0 AND SummaryDate = '2024-03-15'", Entity)))
@@ -84,6 +87,13 @@ Public Class PollingTests
         Assert.Equal(1, CInt(Scalar("SELECT count(*) FROM tbTimePunch WHERE EntityID = @p0", labourEntity)))
         Assert.Equal(4.5, CDbl(Scalar("SELECT Amount FROM tbEmployeeTip WHERE EntityID = @p0", labourEntity)))
         Assert.Equal(0, CInt(Scalar("SELECT count(*) FROM tbQueueToken WHERE QueueName = @p0", Environment.MachineName.Trim().ToLower() & queue.QueueName.Substring(1))))
+    End Sub
+
+    <Fact>
+    Public Sub QueuesAreNamedByTheirPathsInLowerCase()
+        Assert.Equal("10.1.1.1\private$\sales", New MxMessageQueue(Of IMxMessage)("FormatName:DIRECT=TCP:10.1.1.1\private$\Sales").QueueName)
+        Assert.Equal("DIRECT=OS:.\private$\sales", New MxMessageQueue(Of IMxMessage)("Sales").FormatName)
+        Assert.Equal(".\private$\mxsession-3", New MxMessageQueue(Of IMxMessage)(MxQueueType.Session, 3).QueueName)
     End Sub
 
     <Fact>
