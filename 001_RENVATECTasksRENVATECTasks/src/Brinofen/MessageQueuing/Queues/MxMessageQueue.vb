@@ -10,7 +10,8 @@ Namespace Global.Brinofen.MessageQueuing.Queues
     ''' A message queue (System.Messaging; on Mono its RabbitMQ provider, where the path
     ''' "machine\private$\q" is the queue "private$\q" of the broker on that machine) whose
     ''' messages are T objects written with the binary formatter. Each message type has its
-    ''' error queue, ".\private$\{type}_error".
+    ''' error queue, ".\private$\{type}_error". Messages past the first are reached through
+    ''' GetMessageEnumerator, as Mono has neither cursors nor GetMessageEnumerator2.
     ''' </summary>
     Partial Public Class MxMessageQueue(Of T)
         ''' <summary>The ids of the messages this instance has handed out.</summary>
