@@ -68,7 +68,11 @@ Public Module ServerManager
             task.Close()
             task.LogEnd()
         Next
-        Return If(failed, 1, 0)
+        Dim exitCode = If(failed, 1, 0)
+        ' Run as the program, it ends here even where a library keeps threads of its own running
+        ' (Mono's RabbitMQ messaging keeps its connections open).
+        If Assembly.GetEntryAssembly() Is GetType(ServerManager).Assembly Then Environment.Exit(exitCode)
+        Return exitCode
     End Function
 
     ''' <summary>
