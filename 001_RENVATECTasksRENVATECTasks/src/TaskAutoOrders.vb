@@ -4,7 +4,7 @@
 ''' action.
 ''' </summary>
 Public Class TaskAutoOrders
-    Inherits Tasks.Task
+    Inherits Task
 
     Public Sub New()
         MyBase.New()
@@ -32,8 +32,8 @@ Public Class TaskAutoOrders
     End Sub
 
     Protected Overrides Sub GetSettings()
-        Me.LogEnabled = Mx.Services.ServerManagerConfiguration.LogAutoOrders
-        Me.AutoMode = Mx.Services.ServerManagerConfiguration.AutoStartAutoOrders
+        Me.LogEnabled = ServerManagerConfiguration.LogAutoOrders
+        Me.AutoMode = ServerManagerConfiguration.AutoStartAutoOrders
     End Sub
 
 #Region " Auto Scheduled Orders "

@@ -1,5 +1,5 @@
-Imports Mx.BusinessObjects
-Imports Mx.Services
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Services
 Imports RENVATEC.Utilities
 Imports System.Text
 

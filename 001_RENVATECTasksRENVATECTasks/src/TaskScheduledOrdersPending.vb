@@ -1,7 +1,9 @@
 Imports RENVATEC.Utilities
-Imports Mx.Services
+Imports Brinofen.Services
 Imports System.Text
-Imports Mx.BusinessObjects
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Common.Data
+Imports RENVATEC.Generic
 
 ''' -----------------------------------------------------------------------------
 ''' <summary>

@@ -2,6 +2,7 @@ Imports Brinofen.BusinessObjects
 Imports Brinofen.BusinessObjects.Interfaces
 Imports Brinofen.Services
 Imports Brinofen.Configuration
+Imports Brinofen.Common.Data
 
 Imports RENVATEC.Utilities
 

@@ -4,6 +4,8 @@ Namespace Global.Brinofen.BusinessObjects
             System
             Cost
             POSImport
+            Orders
+            Transfers
         End Enum
 
         Public Enum AuditEvent
@@ -14,6 +16,10 @@ Namespace Global.Brinofen.BusinessObjects
             Update
             Generate
             GenerateFail
+            EmailPurchaseOrder
+            AutomaticOrderCreation
+            AutomaticReceiveOrder
+            TransferOpenAutoDeleted
         End Enum
     End Class
 End Namespace

@@ -7,7 +7,7 @@ Namespace Global.Brinofen.Services
         Public Shared Function GetEntityByEntityID(ByVal entityId As Long) As Entity
             Dim table = NotificationData.Query("qryRENVATECEntity_GetByID", "@EntityID", entityId)
             If table.Rows.Count = 0 Then Return Nothing
-            Return New Entity With {.EntityID = entityId, .Entity = Convert.ToString(table.Rows(0)("Entity"))}
+            Return WithContact(New Entity With {.EntityID = entityId, .Entity = Convert.ToString(table.Rows(0)("Entity"))})
         End Function
 
         ''' <summary>Columns EntityID, Entity, EntityTypeID.</summary>

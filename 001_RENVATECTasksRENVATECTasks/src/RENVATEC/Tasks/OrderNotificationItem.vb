@@ -1,7 +1,7 @@
 Imports RENVATEC.Tasks.RENVATECTasks
-Imports Mx.BusinessObjects
-Imports Mx.Exceptions
-Imports Mx.Services
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Exceptions
+Imports Brinofen.Services
 Imports System.Data.SqlClient
 
 Namespace Global.RENVATEC.Tasks
