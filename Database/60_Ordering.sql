@@ -330,12 +330,12 @@ RETURNS void LANGUAGE sql AS $$
     DELETE FROM dbo.tbTransactionTransfer WHERE TransactionTransferID = $1;
 $$;
 
--- Completes a transfer of the entity that is in one of fromstatuses: Received puts its lines on
+-- Completes a transfer of the entity (0: any) that is in one of fromstatuses: Received puts its lines on
 -- hand at the receiving store, Cancelled of a Sent transfer back at the sending store.
 CREATE OR REPLACE FUNCTION dbo.qryRENVATECTransactionTransfer_Complete(transactiontransferid bigint, entityid bigint, fromstatuses varchar,
     tostatus varchar, completeddate timestamp, completedby varchar)
 RETURNS TABLE ("RowCount" int) LANGUAGE sql AS $$
-    WITH t AS (SELECT * FROM dbo.tbTransactionTransfer WHERE TransactionTransferID = $1 AND $2 IN (TransferFromEntityID, TransferToEntityID)
+    WITH t AS (SELECT * FROM dbo.tbTransactionTransfer WHERE TransactionTransferID = $1 AND ($2 = 0 OR $2 IN (TransferFromEntityID, TransferToEntityID))
         AND TransferStatus = ANY (string_to_array($3, ','))),
     u AS (UPDATE dbo.tbTransactionTransfer x SET TransferStatus = $4, CompletedDate = $5, CompletedBy = $6 FROM t
         WHERE x.TransactionTransferID = t.TransactionTransferID RETURNING t.TransferStatus AS OldStatus, t.TransferFromEntityID, t.TransferToEntityID),

@@ -82,9 +82,10 @@ ALTER TABLE dbo.tbVendorEntityItem ADD COLUMN IF NOT EXISTS PurchasePrice numeri
 ALTER TABLE dbo.tbVendorEntityItem ADD COLUMN IF NOT EXISTS PurchaseUnit varchar(50);
 
 -- Entities ------------------------------------------------------------------------------------
+DROP FUNCTION IF EXISTS dbo.qryMxEntity_GetByEntityID(int);
 CREATE OR REPLACE FUNCTION dbo.qryMxEntity_GetByEntityID(entityid int)
-RETURNS TABLE ("EntityID" int, "StoreNumber" varchar, "EntityTypeID" int, "Country" varchar) LANGUAGE sql AS $$
-    SELECT e.EntityID, e.StoreNumber, e.EntityTypeID, e.Country FROM dbo.tbEntity e WHERE e.EntityID = $1;
+RETURNS TABLE ("EntityID" int, "StoreNumber" varchar, "EntityTypeID" int, "Country" varchar, "Entity" varchar) LANGUAGE sql AS $$
+    SELECT e.EntityID, e.StoreNumber, e.EntityTypeID, e.Country, e.Entity FROM dbo.tbEntity e WHERE e.EntityID = $1;
 $$;
 
 CREATE OR REPLACE FUNCTION dbo.qryMxEntity_ListByEntityTypeID(entitytypeid int)

@@ -34,6 +34,9 @@ Namespace Global.Brinofen.Services
             Try
                 Using message As New MailMessage With {.From = New MailAddress(MxAppSettings.SmtpFrom), .Subject = subject, .Body = body},
                       client As New SmtpClient(MxAppSettings.SmtpServer, MxAppSettings.SmtpPort)
+                    ' SMTP carries lines of at most 998 characters: a body with longer ones (HTML notices) goes
+                    ' in Latin-1, which the mail client sends quoted-printable (wrapped).
+                    If body.Split(ChrW(10)).Any(Function(l) l.Length > 998) Then message.BodyEncoding = Text.Encoding.GetEncoding("iso-8859-1")
                     For Each address In recipients.Select(Function(r) r.Trim()).Where(Function(r) r <> "").Distinct()
                         message.To.Add(address)
                     Next

@@ -36,7 +36,7 @@ Namespace Global.Brinofen.Services
     Public Class GeneralTransactionService
         ''' <summary>Cancels a requested (not yet sent) transfer; the number of transfers cancelled.</summary>
         Public Shared Function Transfer_Cancel(ByVal transferID As Long, ByVal userName As String, ByVal localTime As Date, ByVal transaction As SqlTransaction) As Integer
-            Return CInt(ItemsDb.Query("qryRENVATECTransactionTransfer_Complete", transaction, "@TransactionTransferID", transferID, "@EntityID", DBNull.Value,
+            Return CInt(ItemsDb.Query("qryRENVATECTransactionTransfer_Complete", transaction, "@TransactionTransferID", transferID, "@EntityID", 0,
                                       "@FromStatuses", "Requested", "@ToStatus", "Cancelled", "@CompletedDate", localTime, "@CompletedBy", userName).Rows(0)(0))
         End Function
     End Class
