@@ -210,9 +210,8 @@ Public Class TaskServer
             ' Both Complete and VerifyCheckPassed count as success; every other transfer
             ' status is recorded as Failed.
             Case ftpTransferStatus.Complete, ftpTransferStatus.VerifyCheckPassed
-                ' The status is recorded against the ftpRequest field, which
-                ' ProcessNextFtpRequest sets to the request it starts. This depends on only
-                ' one transfer running at a time.
+                ' The status is recorded against the ftpRequest field, which is set to each
+                ' request before it starts. This depends on only one transfer running at a time.
                 mod_RENVATEC_ServerRequest.RENVATECServerRequest_UpdateStatus(ftpRequest.ServerRequestID, _
                             mod_RENVATEC_ServerRequest.ServerRequest_Status.Complete)
             Case Else
@@ -366,9 +365,9 @@ Public Class TaskServer
                         ' and started in turn from the transfer callback, so transfers never
                         ' overlap.
                         If Not isFtpProcessStarted Then
+                            ' The transfer's callback records its status against the ftpRequest field.
+                            ftpRequest = newFtpReq
                             If ProcessFtp(newFtpReq) Then
-                                mod_RENVATEC_ServerRequest.RENVATECServerRequest_UpdateStatus(newFtpReq.ServerRequestID, _
-                                    mod_RENVATEC_ServerRequest.ServerRequest_Status.Complete)
                                 isFtpProcessStarted = True
                             Else
                                 mod_RENVATEC_ServerRequest.RENVATECServerRequest_UpdateStatus(newFtpReq.ServerRequestID, _
