@@ -99,6 +99,9 @@ Public Module ServerManager
         If type.IsEnum Then Return [Enum].Parse(type, text)
         ' A list argument (String()) is written as one comma-separated Arg.
         If type.IsArray Then Return text.Split(","c)
+        If type Is GetType(List(Of Integer)) Then Return text.Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(id) CInt(id)).ToList()
+        ' An XSLT export task is built from its stored definition of that name (a bare one when none is stored).
+        If type Is GetType(Brinofen.BusinessObjects.XSLTExportTask) Then Return If(Brinofen.Services.TaskService.GetXSLTExport(text), New Brinofen.BusinessObjects.XSLTExportTask With {.TaskName = text})
         Return Convert.ChangeType(text, type, Globalization.CultureInfo.InvariantCulture)
     End Function
 End Module

@@ -1,15 +1,13 @@
 Imports System.Threading
-Imports Mx.Services
-Imports Mx.XmlSerialization
-Imports Mx.Configuration
-Imports Mx.Data
+Imports Brinofen.Services
+Imports Brinofen.Configuration
 Imports System.Data.SqlClient
 Imports RENVATEC.Utilities
 Imports RENVATEC.Utilities.General
 Imports System.Messaging
 Imports System.Collections.Generic
-Imports Mx.BusinessObjects
-Imports Mx.Exports.Interfaces
+Imports Brinofen.BusinessObjects
+Imports Brinofen.Exports.Interfaces
 Imports Brinofen.Common
 ''' <summary>
 ''' Runs one configured XSLT export. In queue mode it queues one export per eligible store.
@@ -268,8 +266,8 @@ Public Class TaskXSLTExport
         Dim success As Boolean = True
 
         ' Both id lists are sent as strings joined with ','.
-        Dim exportDetails As String = SplitIds(exportTaskDetails, ",")
-        Dim exportZones As String = SplitIds(exportTaskZones, ",")
+        Dim exportDetails As String = ExtensionMethods.EnumerableExtensions.SplitIds(exportTaskDetails, ",")
+        Dim exportZones As String = ExtensionMethods.EnumerableExtensions.SplitIds(exportTaskZones, ",")
 
         ' Perform the database write operation
         NameId = TaskService.AddXSLTExport(Name, Description, ExportDestination, ExportMissingDays,
@@ -301,8 +299,8 @@ Public Class TaskXSLTExport
     Public Function UpdateDatabase(ByVal exportTaskDetails As List(Of Int32), ByVal exportTaskZones As List(Of Int32)) As Boolean
 
         Dim success As Boolean = True
-        Dim exportDetails As String = SplitIds(exportTaskDetails, ",")
-        Dim exportZones As String = SplitIds(exportTaskZones, ",")
+        Dim exportDetails As String = ExtensionMethods.EnumerableExtensions.SplitIds(exportTaskDetails, ",")
+        Dim exportZones As String = ExtensionMethods.EnumerableExtensions.SplitIds(exportTaskZones, ",")
 
         If TaskService.UpdateXSLTExport(NameId, Name, Description, ExportDestination, ExportMissingDays,
                                         Concatenation, ConcatenationXSLTManagerID, ConcatenationFileName, Compression,

@@ -18,7 +18,7 @@ Public Class XSLTExport
     Private m_storeNum As String
     Private m_currDate As Date
     Private m_outputDir As String
-    Private Const ZIPPER_PATH As String = "C:\Program Files\winzip\wzzip.exe"
+    Private ReadOnly ZIPPER_PATH As String = Brinofen.Configuration.MxAppSettings.WinZipPath
     Private Const ZIP_DIRECTORY As String = "Ready"
 
     Public Sub GeneratePendingExports()
