@@ -11,12 +11,12 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>Saves a definition under its name (the settings of XSLTExportParameters); returns its TaskNameId.</summary>
         Public Shared Function AddXSLTExport(ByVal ParamArray settings() As Object) As Integer
-            Return ExecuteFTP("qryRENVATECTaskXSLTExport_Add", XSLTExportParameters, settings)
+            Return UpdateXSLTExport(0, settings)
         End Function
 
-        ''' <summary>Saves the definition of the task with that id (and renames it); returns the rows changed.</summary>
+        ''' <summary>Saves the definition of the task with that id (and renames it); returns its TaskNameId, 0 when there is no such task.</summary>
         Public Shared Function UpdateXSLTExport(ByVal nameId As Integer, ByVal ParamArray settings() As Object) As Integer
-            Return ExecuteFTP("qryRENVATECTaskXSLTExport_Update", {"TaskNameId"}.Concat(XSLTExportParameters).ToArray(), {CObj(nameId)}.Concat(settings).ToArray())
+            Return ExecuteFTP("qryRENVATECTaskXSLTExport_Save", {"TaskNameId"}.Concat(XSLTExportParameters).ToArray(), {CObj(nameId)}.Concat(settings).ToArray())
         End Function
 
         ''' <summary>Deletes the task, its definition, profiles, zones and schedule; returns the rows deleted.</summary>

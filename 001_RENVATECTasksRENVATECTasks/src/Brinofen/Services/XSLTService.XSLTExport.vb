@@ -67,8 +67,8 @@ Namespace Global.Brinofen.Services
                                     For Each script As DataRow In ListAllScriptsByXSLTManagerID(xsltManagerID).Tables(0).Rows
                                         scripts.Add(New XmlTextReader(New StringReader(script("Script").ToString())) With {.XmlResolver = Nothing})
                                     Next
-                                    Using output = cls_RENVATEC_XsltUtil.TransformToStream(scripts, New XmlDataDocument(results)), file As New FileStream(name, FileMode.Create)
-                                        output.CopyTo(file)
+                                    Using output As New StreamReader(cls_RENVATEC_XsltUtil.TransformToStream(scripts, New XmlDataDocument(results)))
+                                        File.WriteAllText(name, output.ReadToEnd())
                                     End Using
                                     written.Add(name)
                                 End If
