@@ -33,6 +33,7 @@ Public Class OrderingTests
 
     ''' <summary>A daily order of the store from the vendor, due by cutoff minutes after midnight, delivered the next day.</summary>
     Private Function NewOrderItem(ByVal store As Integer, ByVal vendor As Integer, ByVal cutoff As Integer) As Integer
+        If Scalar("SELECT count(*) FROM tbOrderClass").Equals(0L) Then Scalar("INSERT INTO tbOrderClass (OrderClass) VALUES ('Daily')")
         Dim delivery = Scalar("INSERT INTO tbActionItem (ActionTypeID, Title, EntityID, StartDate) VALUES (2, 'Delivery', @p0, current_date) RETURNING ActionItemID", store)
         Return CInt(Scalar("INSERT INTO tbActionItem (ActionTypeID, Title, EntityID, StartDate, RecurDays, VendorID, OrderClassID, OrderCutoffMinutes, DerivedItemOffset, DerivedActionItemID)
             VALUES (1, @p0, @p1, current_date - 40, 1, @p2, (SELECT min(OrderClassID) FROM tbOrderClass), @p3, 1440, @p4) RETURNING ActionItemID", "Order" & Id, store, vendor, cutoff, delivery))
@@ -50,7 +51,6 @@ Public Class OrderingTests
 
     <Fact>
     Public Sub ScheduledOrdersTellLateStoresOnceAndVendorsWhoOrderedAndPurgeOldDays()
-        If Scalar("SELECT count(*) FROM tbOrderClass").Equals(0L) Then Scalar("INSERT INTO tbOrderClass (OrderClass) VALUES ('Daily')")
         Dim late = NewStore("Late"), placed = NewStore("Placed"), vendor = NewVendor()
         Dim lateItem = NewOrderItem(late, vendor, 1), placedItem = NewOrderItem(placed, vendor, 1)
         Dim po = SupplyOrder(placed, vendor, "Sent", 0, 1)
