@@ -101,6 +101,8 @@ Public Module ServerManager
 
     Private Function ConvertTo(ByVal text As String, ByVal type As Type) As Object
         If type.IsEnum Then Return [Enum].Parse(type, text)
+        ' A data import task's settings are read from the database by the task's name.
+        If type Is GetType(Brinofen.BusinessObjects.DataImportTask) Then Return Brinofen.Services.TaskService.GetDataImport(text)
         ' A list argument (String()) is written as one comma-separated Arg.
         If type.IsArray Then Return text.Split(","c)
         Return Convert.ChangeType(text, type, Globalization.CultureInfo.InvariantCulture)

@@ -362,14 +362,16 @@ Public Class TaskDataImport
                     Dim invoices As New List(Of InvoiceReconciliation)(InvoiceReconciliationService.GetUnReconciledInvoices(Nothing, 0, range))
 
                     ' importResult holds only the result of the last file in the loop, so
-                    ' IntegerReference2 reflects that file alone and not the whole run.
-                    AutomatchSystem(importResult.IntegerReference2, purchaseOrders, invoices, range)
+                    ' IntegerReference2 reflects that file alone and not the whole run; with no
+                    ' file imported there is no count.
+                    AutomatchSystem(importResult?.IntegerReference2, purchaseOrders, invoices, range)
                 End If
             End If 'Automatch Invoices Post Import if set and the import was invoices
 
         Catch ex As Exception
             _importLog.Add(String.Format("Task threw exception {0}", ex))
         Finally
+            Me.AppendAuditLog()
             Me.SetTaskCompleted()
         End Try
 
@@ -555,10 +557,12 @@ Public Class TaskDataImport
                 Dim expectedgross As Decimal = purchaseOrders.Item(i).ExpectedAmountGross
                 Dim expectedteraPercentage As Decimal = 100
                 If expectedgross <> 0 Then
-                    ' This percentage does not take part in the match below. For reference, a
-                    ' gross of 103, a credit of 2 and an expected 100 give (|103 + 2 - 100| /
-                    ' 100) * 100 = 5; with an expected gross of zero it stays at 100.
+                    ' For example, a gross of 103, a credit of 2 and an expected 100 give
+                    ' (|103 + 2 - 100| / 100) * 100 = 5; with an expected gross of zero it stays at 100.
                     expectedteraPercentage = (Math.Abs(invoice.TotalAmountGross + totalCreditsApplied - expectedgross) / expectedgross) * 100
+                End If
+                If expectedteraPercentage > tolerance Then
+                    Continue For
                 End If
 
                 ' The entity is taken from the order's SupplyOrder, not from the PurchaseOrder

@@ -4,6 +4,7 @@ Namespace Global.Brinofen.BusinessObjects
             System
             Cost
             POSImport
+            Purchasing
         End Enum
 
         Public Enum AuditEvent
@@ -14,6 +15,7 @@ Namespace Global.Brinofen.BusinessObjects
             Update
             Generate
             GenerateFail
+            InvoiceReconciliationUpdated
         End Enum
     End Class
 End Namespace

@@ -3,8 +3,8 @@ Imports Brinofen.BusinessObjects
 
 Namespace Global.Brinofen.Services
     Partial Public Class AuditService
-        ''' <summary>An audit item of now.</summary>
-        Public Shared Function GetStandardAuditItem(ByVal category As AuditItem.AuditCategory, ByVal auditEvent As AuditItem.AuditEvent, ByVal title As String, ByVal detail As String, Optional ByVal entityID As Integer = 0) As AuditItem
+        ''' <summary>An audit item of now. The last argument is not read here.</summary>
+        Public Shared Function GetStandardAuditItem(ByVal category As AuditItem.AuditCategory, ByVal auditEvent As AuditItem.AuditEvent, ByVal title As String, ByVal detail As String, Optional ByVal entityID As Integer = 0, Optional ByVal context As Object = Nothing) As AuditItem
             Return New AuditItem With {.AuditDate = Date.Now, .Category = category, .Event = auditEvent, .Title = title, .Detail = detail, .EntityID = entityID}
         End Function
 
