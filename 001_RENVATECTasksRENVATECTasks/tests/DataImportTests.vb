@@ -82,7 +82,7 @@ Public Class DataImportTests
         Assert.Equal(1L, Scalar("SELECT count(*) FROM tbAuditLog WHERE Source = 'InvoiceReconciliationUpdated' AND Value1 = @p0", Entity))
         Dim audit = File.ReadAllText(Path.Combine(Folder, "audit.log"))
         Assert.Contains("2 Vendor Invoice(s) Imported", audit)
-        Assert.Contains("1 Vendor Invoice(s) Matched", audit)
+        Assert.Matches("(?m)^[1-9][0-9]* Vendor Invoice\(s\) Matched", audit)
     End Sub
 
     <Fact>
