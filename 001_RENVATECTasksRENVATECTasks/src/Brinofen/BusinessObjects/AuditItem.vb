@@ -6,6 +6,7 @@ Namespace Global.Brinofen.BusinessObjects
             POSImport
             Orders
             Transfers
+            Purchasing
         End Enum
 
         Public Enum AuditEvent
@@ -20,6 +21,7 @@ Namespace Global.Brinofen.BusinessObjects
             AutomaticOrderCreation
             AutomaticReceiveOrder
             TransferOpenAutoDeleted
+            InvoiceReconciliationUpdated
         End Enum
     End Class
 End Namespace
