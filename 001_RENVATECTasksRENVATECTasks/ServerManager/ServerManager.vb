@@ -13,7 +13,8 @@ Imports RENVATEC.Tasks.RENVATECTasks
 ''' Core.xml: &lt;Core&gt;&lt;Task Class="TaskMaintenance" Key="Maintenance"&gt;&lt;Arg&gt;...&lt;/Arg&gt;...
 ''' &lt;Set Field="chkAutoCloseWeeks" Setting="AutoCloseWeeks" /&gt;&lt;/Task&gt;&lt;/Core&gt;: the Args are the
 ''' constructor's arguments in order; Key names the AutoStart/RunAsync/Log settings of the task;
-''' each Set copies a setting into a public field of the task.
+''' each Set copies a setting into a public field of the task. OnceSeconds="n" on a Task that polls
+''' until cancelled has --once cancel it after n seconds of running.
 ''' </summary>
 Public Module ServerManager
     Private ReadOnly TickMilliseconds As Integer = 5000
@@ -27,8 +28,10 @@ Public Module ServerManager
         core.Load(If(coreFile, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Core.xml")))
 
         Dim tasks As New List(Of Task)
+        Dim onceSeconds As New Dictionary(Of Task, Integer)  ' a task that polls until cancelled and its seconds under --once
         For Each node As XmlElement In core.SelectNodes("/Core/Task")
             tasks.Add(CreateTask(node))
+            If node.HasAttribute("OnceSeconds") Then onceSeconds(tasks.Last()) = CInt(node.GetAttribute("OnceSeconds"))
         Next
         For Each task In tasks.Where(Function(t) immediate.Contains(t.Name))
             task.Status = TaskStatus.Immediate
@@ -57,6 +60,10 @@ Public Module ServerManager
             ' runs on a worker thread of its own (Idle between passes) until its pass has counted.
             Dim busy() As TaskStatus = {TaskStatus.Ready, TaskStatus.Immediate, TaskStatus.Running, TaskStatus.Cancelling, TaskStatus.WaitingForLock}
             While started.Any(Function(t) busy.Contains(t.Key.GetCurrentStatus()) OrElse (t.Key.GetCurrentStatus() = TaskStatus.Idle AndAlso t.Key.RunCount = t.Value))
+                ' A poller is cancelled once it has run its OnceSeconds: it ends the pass it is in.
+                For Each poller In onceSeconds.Where(Function(p) started.ContainsKey(p.Key) AndAlso p.Key.GetCurrentStatus() = TaskStatus.Running AndAlso Date.Now >= p.Key.StartTime.AddSeconds(p.Value))
+                    poller.Key.Cancel()
+                Next
                 Thread.Sleep(100)
             End While
         End If
@@ -101,6 +108,8 @@ Public Module ServerManager
 
     Private Function ConvertTo(ByVal text As String, ByVal type As Type) As Object
         If type.IsEnum Then Return [Enum].Parse(type, text)
+        ' A Compris TLog task is given by the name of its definition (tbTaskComprisTLog).
+        If type Is GetType(Brinofen.BusinessObjects.ComprisTLogTask) Then Return Brinofen.Services.TaskService.GetComprisTLog().First(Function(t) t.TaskName = text)
         ' A list argument (String()) is written as one comma-separated Arg.
         If type.IsArray Then Return text.Split(","c)
         Return Convert.ChangeType(text, type, Globalization.CultureInfo.InvariantCulture)

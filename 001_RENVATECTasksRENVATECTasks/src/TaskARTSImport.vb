@@ -3,10 +3,10 @@ Imports System.Collections
 Imports System.IO
 Imports Brinofen.Common
 Imports Brinofen.Common.Exceptions
-Imports Mx.ARTS
-Imports Mx.ARTS.Exceptions
+Imports Brinofen.ARTS
+Imports Brinofen.ARTS.Exceptions
 Imports RENVATEC.Utilities
-Imports Mx.Services
+Imports Brinofen.Services
 
 ''' <summary>
 ''' Imports ARTS POSLog transaction files. Each transaction becomes sales and speed-of-service
@@ -75,7 +75,7 @@ Public Class TaskARTSImport
                 'Process Data
                 Process(_entityId)
                 'Give the machine a break 
-                Threading.Thread.Sleep(1000)
+                System.Threading.Thread.Sleep(1000)
             End While
         Finally
             ' There is no Catch here. An exception leaving Process ends the loop and propagates
@@ -164,7 +164,7 @@ Public Class TaskARTSImport
                                 End Try
                                 ' The pause follows every non-null transaction, whether it failed
                                 ' or not. The value is in milliseconds.
-                                Threading.Thread.Sleep(TransactionProcessDelay)
+                                System.Threading.Thread.Sleep(TransactionProcessDelay)
                             End If
                         Next
                     End If
@@ -192,7 +192,7 @@ Public Class TaskARTSImport
                 End If
             End Try
 
-            Threading.Thread.Sleep(FileProcessDelay)
+            System.Threading.Thread.Sleep(FileProcessDelay)
 
         Next
 

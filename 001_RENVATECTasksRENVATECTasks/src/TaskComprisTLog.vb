@@ -132,10 +132,10 @@ Public Class TaskComprisTLog
             Throw New Exception(String.Format("Invalid EntityID for StoreCode: {0}", storeCode))
         End If
 
-        ' POSSystem is used as the PollPOS id.
-        posSetup = Mx.Services.PollPOSService.GetEntityByPollPosId(CLng(pollConfig.POSSystem), pollConfig.EntityID)
+        ' The store's PollPOS id.
+        posSetup = Mx.Services.PollPOSService.GetEntityByPollPosId(CLng(pollConfig.PollPOSID), pollConfig.EntityID)
         If posSetup Is Nothing Then
-            Throw New Exception(String.Format("No matching Poll POS setup for EntityID:{0} PollPOSID:{1}", pollConfig.EntityID, pollConfig.POSSystem))
+            Throw New Exception(String.Format("No matching Poll POS setup for EntityID:{0} PollPOSID:{1}", pollConfig.EntityID, pollConfig.PollPOSID))
         End If
         ' Only stores whose register type is the Compris TLog type are accepted.
         If posSetup.RegisterType <> TlogData.ComprisTlogPOSType Then

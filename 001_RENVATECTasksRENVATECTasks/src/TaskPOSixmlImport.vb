@@ -3,8 +3,8 @@ Imports System.IO
 Imports Brinofen.Common
 Imports Brinofen.Common.Exceptions
 Imports RENVATEC.Utilities
-Imports Mx.Polling.POSixml
-Imports Mx.Services
+Imports Brinofen.Polling.POSixml
+Imports Brinofen.Services
 
 ''' <summary>
 ''' Polls DataDirectory for POSixml transaction files that match FileMask. Each file goes to
@@ -78,7 +78,7 @@ Public Class TaskPOSixmlImport
                 'Process Data
                 Process()
                 'Give the machine a break 
-                Threading.Thread.Sleep(1000)
+                System.Threading.Thread.Sleep(1000)
             End While
         Catch ex As Exception
             ' Any exception not handled in Process ends the polling loop. The task is then marked
@@ -156,7 +156,7 @@ Public Class TaskPOSixmlImport
             End If
             ' The delay is in milliseconds. Thread.Sleep rejects negative values other than -1,
             ' and -1 waits forever.
-            Threading.Thread.Sleep(FileProcessDelay)
+            System.Threading.Thread.Sleep(FileProcessDelay)
 
         Next
 

@@ -165,7 +165,7 @@ Public Class TaskQuest : Inherits Task
                         SetStatusMsg(questProcessor.QuestMessage(Me.numFilesProcessed, String.Empty, 0))
                     End If
                     ' Sleep for 1 second
-                    Threading.Thread.Sleep(1000)
+                    System.Threading.Thread.Sleep(1000)
                 End If
             End While
         Catch ex As Exception

@@ -3,9 +3,9 @@ Imports RENVATEC.Utilities.MxLogger
 Imports RENVATEC.POS
 Imports RENVATEC.Provider
 Imports Brinofen.Common
-Imports Mx.Configuration
-Imports Mx.Services
-Imports Mx.BusinessObjects
+Imports Brinofen.Configuration
+Imports Brinofen.Services
+Imports Brinofen.BusinessObjects
 ''' <summary>
 ''' Task that repeatedly runs an STM processor on one numbered message queue until cancelled,
 ''' and keeps its own settings row in the database.
@@ -48,7 +48,7 @@ Public Class TaskSTM
 
         ' Set log level and Start logging.
         LogDebugLevel = logLevel
-        LogEnabled = logEnabled
+        Me.LogEnabled = logEnabled
         ' Level and enabled flag are set first so logging starts with them.
         LogStart()
 

@@ -108,6 +108,7 @@ namespace Brinofen.Configuration
         public static string IncidentLoggingEntityFilter { get { return GetStringValue("IncidentLoggingEntityFilter", ""); } }
         public static string IncidentLoggingEmailNotification { get { return GetStringValue("IncidentLoggingEmailNotification", ""); } }
         public static bool IncidentLoggingEmailNotification_KeyExists { get { return Provider.AppSettings["IncidentLoggingEmailNotification"] != null; } }
+        public static string ServicePointTLDPath { get { return GetStringValue("ServicePointTLDPath", ""); } }
     }
 
     public static class ConfigurationHelper
