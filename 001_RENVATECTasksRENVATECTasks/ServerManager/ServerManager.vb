@@ -26,9 +26,12 @@ Public Module ServerManager
         Dim core As New XmlDocument()
         core.Load(If(coreFile, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Core.xml")))
 
+        ' The tasks' services resolve an NHibernate session (IoC.Resolve(Of NHibernate.ISession)).
+        Dim sessions As New Lazy(Of NHibernate.ISessionFactory)(Function() New Brinofen.Common.Data.SessionFactoryManager().CreateSessionFactory({GetType(Task).Assembly}))
+        StructureMap.ObjectFactory.Configure(Sub(x) x.For(Of NHibernate.ISession)().Use("NHibernate session", Function(c) sessions.Value.OpenSession()))
         Dim tasks As New List(Of Task)
         For Each node As XmlElement In core.SelectNodes("/Core/Task")
-            tasks.Add(CreateTask(node))
+            tasks.Add(CreateTask(node, tasks))
         Next
         For Each task In tasks.Where(Function(t) immediate.Contains(t.Name))
             task.Status = TaskStatus.Immediate
@@ -78,11 +81,14 @@ Public Module ServerManager
     ''' <summary>
     ''' Makes the task that one Core.xml element describes and sets it up from the settings.
     ''' </summary>
-    Public Function CreateTask(ByVal node As XmlElement) As Task
+    Public Function CreateTask(ByVal node As XmlElement, Optional ByVal taskLookUp As List(Of Task) = Nothing) As Task
         Dim taskType = GetType(Task).Assembly.GetTypes().First(Function(t) t.Name = node.GetAttribute("Class"))
         Dim args = node.SelectNodes("Arg").Cast(Of XmlNode)().Select(Function(a) a.InnerText).ToArray()
-        Dim constructor = taskType.GetConstructors().First(Function(c) c.GetParameters().Length = args.Length)
-        Dim values = constructor.GetParameters().Select(Function(p, i) ConvertTo(args(i), p.ParameterType)).ToArray()
+        ' Of two with as many parameters, the one that takes the task's Name (TaskLabourComplianceAlert's other takes options).
+        Dim constructor = taskType.GetConstructors().Where(Function(c) c.GetParameters().Length = args.Length).
+            OrderBy(Function(c) If(c.GetParameters().Any(Function(p) p.Name.Equals("Name", StringComparison.OrdinalIgnoreCase)), 0, 1)).First()
+        ' A task list argument (TaskProcessMulti's steps) is the list of all Core.xml tasks.
+        Dim values = constructor.GetParameters().Select(Function(p, i) If(p.ParameterType Is GetType(List(Of Task)), taskLookUp, ConvertTo(args(i), p.ParameterType))).ToArray()
         Dim task = CType(constructor.Invoke(values), Task)
 
         Dim key = node.GetAttribute("Key")
@@ -100,6 +106,17 @@ Public Module ServerManager
     End Function
 
     Private Function ConvertTo(ByVal text As String, ByVal type As Type) As Object
+        ' Options and a multi-task: WorkOrderTaskSettings (days: area manager, head office, approval),
+        ' LabourProcessingSettings (LastN,n: the n labour days to today), the multi-task named by the Arg.
+        If type Is GetType(Brinofen.BusinessObjects.WorkOrderTaskOptions) Then
+            Dim days = ServerManagerConfiguration.WorkOrderTaskSettings.Split(","c).Select(Function(d) CInt(d)).ToArray()
+            Return New Brinofen.BusinessObjects.WorkOrderTaskOptions With {.AreaManagerPeriod = days(0), .HeadOfficePeriod = days(1), .AutomaticApprovalPeriod = days(2)}
+        End If
+        If type Is GetType(Brinofen.BusinessObjects.Labour.LabourProcessingOptions) Then
+            Dim lastN = CInt(ServerManagerConfiguration.LabourProcessingSettings.Split(","c)(1))
+            Return New Brinofen.BusinessObjects.Labour.LabourProcessingOptions With {.SelectedStartDate = Date.Today.AddDays(1 - lastN), .SelectedEndDate = Date.Today}
+        End If
+        If type Is GetType(Brinofen.BusinessObjects.MultiTask) Then Return Brinofen.Services.MultiTaskService.GetByName(text)
         If type.IsEnum Then Return [Enum].Parse(type, text)
         ' A list argument (String()) is written as one comma-separated Arg.
         If type.IsArray Then Return text.Split(","c)

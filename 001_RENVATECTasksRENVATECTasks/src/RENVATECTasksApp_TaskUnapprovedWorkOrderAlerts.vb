@@ -1,6 +1,6 @@
 Imports System.Text
-Imports Mx.BusinessObjects.AssetManagement
-Imports Mx.BusinessObjects.AutoNotification
+Imports Brinofen.BusinessObjects.AssetManagement
+Imports Brinofen.BusinessObjects.AutoNotification
 
 
 ''' <summary>
@@ -71,7 +71,7 @@ Public Class TaskUnapprovedWorkOrderLevel1Alerts
             Dim bodyText As String = BuildEmailBody(notifications(storeId).WorkOrders)
             ' Assumes the entity lookup returns at least one row. An empty table throws and
             ' stops the sends for the remaining stores.
-            Dim email As String = CStr(Mx.Services.EntityService.GetByEntityID(storeId, Nothing).Tables(0).Rows(0).Item("Entity"))
+            Dim email As String = CStr(Mx.Services.EntityService.GetByEntityID(storeId, Nothing).Tables(0).Rows(0).Item("Contact_Email"))
             ' The subject argument is empty, and the body is the HTML table built above.
             Mx.Services.AutoNotificationService.SendAssetWorkOrderStatusChange(AutoNotificationType.UnapprovedWorkOrderLevel1Alert, "", email, bodyText, Nothing, notifications(storeId).UserID, storeId)
         End While
@@ -197,7 +197,7 @@ Public Class TaskUnapprovedWorkOrderLevel2Alerts
             Dim bodyText As String = BuildEmailBody(notifications(storeId).WorkOrders)
             ' Throws if the entity lookup returns no rows, which ends the run for the
             ' remaining stores.
-            Dim email As String = CStr(Mx.Services.EntityService.GetByEntityID(storeId, Nothing).Tables(0).Rows(0).Item("Entity"))
+            Dim email As String = CStr(Mx.Services.EntityService.GetByEntityID(storeId, Nothing).Tables(0).Rows(0).Item("Contact_Email"))
             Mx.Services.AutoNotificationService.SendAssetWorkOrderStatusChange(AutoNotificationType.UnapprovedWorkOrderLevel2Alert, "", email, bodyText, Nothing, notifications(storeId).UserID, storeId)
         End While
     End Sub

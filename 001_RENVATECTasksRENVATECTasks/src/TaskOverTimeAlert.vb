@@ -1,17 +1,16 @@
-Imports Mx.BusinessObjects
-Imports Mx.BusinessObjects.BaseSystem
-Imports Mx.BusinessObjects.Labour
-Imports Mx.BusinessObjects.Labour.Interfaces
-Imports Mx.Services.BaseSystem
-Imports Mx.Services.BaseSystem.Rules
-Imports Mx.Services.Labour
-Imports Mx.Services.Labour.Rules
-Imports Mx.Services.Labour.Rules.Enums
+Imports Brinofen.BusinessObjects
+Imports Brinofen.BusinessObjects.BaseSystem
+Imports Brinofen.BusinessObjects.Labour
+Imports Brinofen.BusinessObjects.Labour.Interfaces
+Imports Brinofen.Services.BaseSystem
+Imports Brinofen.Services.BaseSystem.Rules
+Imports Brinofen.Services.Labour
+Imports Brinofen.Services.Labour.Rules
+Imports Brinofen.Services.Labour.Rules.Enums
 Imports RENVATEC.Utilities
-Imports Mx.Services
-Imports Mx.BusinessObjects.AutoNotification
+Imports Brinofen.Services
+Imports Brinofen.BusinessObjects.AutoNotification
 Imports System.Text
-Imports Mx.BusinessObjects.Entity.Types
 
 ''' <summary>
 ''' Scheduled task that collects overtime alerts across all online stores and sends one
@@ -51,7 +50,7 @@ Public Class TaskOvertimeAlert
         Dim alertItems As New List(Of OverTimeAlert)
 
         'Get Stores
-        Dim allStores As SimpleEntityList = EntityService.ListByOnlineEntityTypeID(EntityTypeEnum.Store)
+        Dim allStores As SimpleEntityList = EntityService.ListByOnlineEntityTypeID(EntityType.Store)
 
         For Each store In allStores
 
@@ -64,13 +63,13 @@ Public Class TaskOvertimeAlert
             ' Every "today" below is the store's local clock, not the server's.
             timeConstrint = EntityService.GetLocalEntityTime(store.EntityID)
 
-            Dim pcr As DateRange
+            Dim pcr As Brinofen.Common.Utils.DateTimeRange
             ' The pay cycle containing the store's local date; its start opens the
             ' worked-shift window.
             pcr = AnalysisService.GetPayCycleForDate(store.EntityID, timeConstrint.Date)
 
             'Get Labour Rule Group
-            Dim labourRuleGroup As PayRuleGroup = RuleService.LoadRuleGroupByEntityId(Of PayRuleGroup)(RuleModule.Labour, store.EntityID, Nothing)
+            Dim labourRuleGroup As PayRuleGroup = RuleService.LoadRuleGroupByEntityId(Of PayRuleGroup)(Brinofen.BusinessObjects.BaseSystem.Rules.RuleModule.Labour, store.EntityID, Nothing)
 
             If labourRuleGroup Is Nothing Then
                 Log(String.Format("Pay Rule Group not configured for Entity: {0}", store.Entity))
@@ -276,7 +275,7 @@ Public Class TaskOvertimeAlert
     Private Class OverTimeAlert
 
         Private ReadOnly _teamMember As String
-        Private ReadOnly _week As DateRange
+        Private ReadOnly _week As Brinofen.Common.Utils.DateTimeRange
         Private ReadOnly _labourDay As DateTime
         ''' <summary>
         ''' Hours are stored as Integer, so the Double values passed in are rounded to the
@@ -289,7 +288,7 @@ Public Class TaskOvertimeAlert
 
         Public ReadOnly Entity As SimpleEntity
 
-        Public Sub New(ByVal teamMember As String, ByVal week As DateRange, ByVal labourDay As DateTime,
+        Public Sub New(ByVal teamMember As String, ByVal week As Brinofen.Common.Utils.DateTimeRange, ByVal labourDay As DateTime,
                        ByVal entity As SimpleEntity, ByVal hoursWorked As Integer, ByVal hoursScheduled As Integer, ByVal payType As PayScaleCategory, ByVal labourPay As LabourPayCategory)
             _teamMember = teamMember
             _week = week

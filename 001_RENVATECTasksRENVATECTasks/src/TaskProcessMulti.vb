@@ -109,7 +109,7 @@ End Class
 Public Class TaskLabourComplianceAlert
     Inherits Task
     Private Class LabourComplianceAlert
-        Public TeamMember As String, ShiftDate As Date, EntityID As Integer, ShiftHours As DateRange, Managers As String()
+        Public TeamMember As String, ShiftDate As Date, EntityID As Integer, ShiftHours As Brinofen.Common.Utils.DateTimeRange, Managers As String()
 
         ''' <summary>
         ''' The Double hours are rounded to an Integer on return, so 12h40m is shown as 13.
@@ -120,7 +120,7 @@ Public Class TaskLabourComplianceAlert
             End Get
         End Property
 
-        Public Sub New(ByVal teamMember As String, ByVal shiftDate As Date, ByVal shiftHours As DateRange, ByVal EntityID As Integer, ByVal managers As String())
+        Public Sub New(ByVal teamMember As String, ByVal shiftDate As Date, ByVal shiftHours As Brinofen.Common.Utils.DateTimeRange, ByVal EntityID As Integer, ByVal managers As String())
             Me.TeamMember = teamMember
             Me.ShiftDate = shiftDate
             Me.EntityID = EntityID
@@ -237,7 +237,7 @@ Public Class TaskLabourComplianceAlert
 
     Private Sub AddAlert(ByVal shift As Brinofen.BusinessObjects.Labour.IWorkedShift, ByVal entityId As Integer, ByRef alertItems As List(Of LabourComplianceAlert))
         Dim member As Brinofen.BusinessObjects.Labour.Employee = Brinofen.Services.Labour.EmployeeService.GetById(shift.SystemEmployeeId)
-        Dim period As New DateRange(shift.StartTime.Value, shift.EndTime.Value)
+        Dim period As New Brinofen.Common.Utils.DateTimeRange(shift.StartTime.Value, shift.EndTime.Value)
 
 
         ' find other managers in the area

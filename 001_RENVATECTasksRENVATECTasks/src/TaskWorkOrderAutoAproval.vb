@@ -1,5 +1,5 @@
-Imports Mx.BusinessObjects.AssetManagement
-Imports Mx.BusinessObjects.AutoNotification
+Imports Brinofen.BusinessObjects.AssetManagement
+Imports Brinofen.BusinessObjects.AutoNotification
 
 ''' <summary>
 ''' Passes the automatic approval period to the service, which closes overdue work orders. No

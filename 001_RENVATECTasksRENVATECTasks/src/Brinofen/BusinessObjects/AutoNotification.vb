@@ -39,6 +39,7 @@ Namespace Global.Brinofen.BusinessObjects
             EmployeeOvertimeAlert = 23
             UnapprovedWorkOrderLevel1Alert = 24
             UnapprovedWorkOrderLevel2Alert = 25
+            LabourScheduleNotConfirmed = 26
         End Enum
     End Class
 

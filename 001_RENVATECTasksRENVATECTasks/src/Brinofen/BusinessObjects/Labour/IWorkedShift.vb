@@ -11,5 +11,10 @@ Namespace Global.Brinofen.BusinessObjects.Labour
         ReadOnly Property EmployeeName As String
         ''' <summary>What the last validation of rules found.</summary>
         ReadOnly Property ValidationResults As List(Of ValidationResult)
+        Property Active As Boolean
+        Property ScheduledStartTime As Date?
+        Property ScheduledEndTime As Date?
+        ReadOnly Property Employee As Employee
+        ReadOnly Property NetPayHours As Double?
     End Interface
 End Namespace

@@ -1,0 +1,138 @@
+''' <summary>T7, T8, T33, T35-T39: labour pay, labour and overtime alerts, rosters, work orders, multi-tasks.</summary>
+Public Class LabourTests
+    Implements IClassFixture(Of MailServer)
+    Private ReadOnly Folder As String = NewFolder()
+    Private ReadOnly Mail As MailServer
+    Private ReadOnly Id As String = Guid.NewGuid().ToString("N").Substring(0, 10)
+
+    Public Sub New(ByVal mail As MailServer)
+        Me.Mail = mail
+    End Sub
+
+    Private Function Address(ByVal who As String) As String
+        Return who & Id & "@example.test"
+    End Function
+
+    ''' <summary>Schedules the tasks' first now and runs one Server Manager pass over them all.</summary>
+    Private Sub Run(ByVal settings() As String, ByVal ParamArray tasks() As XElement)
+        UseSettings({"AutoStart" & tasks(0).@Key, "True", "SmtpServer", "127.0.0.1", "SmtpPort", CStr(Mail.Port)}.Concat(settings).ToArray())
+        Scalar("INSERT INTO tbTaskSchedule (TaskNameId, NextStart) SELECT ""TaskNameId"", now() FROM qryRENVATECTask_GetTask(@p0)", tasks(0).<Arg>.First().Value)
+        Assert.Equal(0, RunServerManager(Folder, tasks))
+    End Sub
+
+    ''' <summary>An online store in the Labour zone whose notices of the types go to Address("store").</summary>
+    Private Function NewStore(ByVal ParamArray noticeTypes() As Integer) As Integer
+        Dim store = CInt(Scalar("INSERT INTO tbEntity (Entity, EntityTypeID, Online, Contact_Email) VALUES (@p0, 4, true, @p1) RETURNING EntityID", "Store " & Id, Address("contact")))
+        Scalar("INSERT INTO tbZone (Zone) SELECT 'Labour' WHERE NOT EXISTS (SELECT 1 FROM tbZone WHERE Zone = 'Labour')")
+        Scalar("INSERT INTO tbEntityZone (EntityID, ZoneID) SELECT @p0, min(ZoneID) FROM tbZone WHERE Zone = 'Labour'", store)
+        For Each type In noticeTypes
+            Scalar("INSERT INTO tbAutoNotification (NoticeTypeID, EntityID, EmailAddress) VALUES (@p0, @p1, @p2)", type, store, Address("store"))
+        Next
+        Return store
+    End Function
+
+    Private Function NewEmployee(ByVal name As String, Optional ByVal managerJob As Boolean = False) As Integer
+        Dim employee = CInt(Scalar("INSERT INTO tbEmployee (FirstName, LastName, PayRate) VALUES (@p0, @p1, 20) RETURNING EmployeeID", name, Id))
+        If managerJob Then Scalar("INSERT INTO tbEmployeeJob (EmployeeID, LabourJobID) SELECT @p0, LabourJobID FROM tbLabourJob WHERE ExcludePay LIMIT 1", employee)
+        Return employee
+    End Function
+
+    ''' <summary>A shift on today's labour day that started hours ago and ended endedAgo hours ago (Nothing: still open).</summary>
+    Private Sub NewShift(ByVal store As Integer, ByVal employee As Integer, ByVal hours As Integer, ByVal endedAgo As Integer?)
+        Scalar("INSERT INTO tbWorkedShift (EntityID, SystemEmployeeID, LabourDay, StartTime, EndTime) VALUES (@p0, @p1, current_date, localtimestamp - make_interval(hours => @p2), localtimestamp - make_interval(hours => @p3))",
+               store, employee, hours, If(endedAgo, CObj(DBNull.Value)))
+    End Sub
+
+    Private Sub Rules(ByVal store As Integer, ByVal maxShiftMinutes As Integer?, ByVal alertPercent As Integer?)
+        Scalar("INSERT INTO tbLabourRule (EntityID, MaxShiftLength, OvertimeAlertThreshold, WeeklyOTThreshold) VALUES (@p0, @p1, @p2, 40)", store, maxShiftMinutes, alertPercent)
+        Scalar("INSERT INTO tbPayScale (EntityID, Calculated, LabourPayCategory, ToHours, Rate) VALUES (@p0, 1, 2, 8, 1.5), (@p0, 1, 3, 12, 2)", store)
+    End Sub
+
+    <Fact>
+    Public Sub ProcessLabourAllocatesTheDaysHoursToThePayScalesAndSavesTheStoreIdle()
+        Dim store = NewStore(), employee = NewEmployee("Pat")
+        Rules(store, Nothing, 90)
+        NewShift(store, employee, 13, 0)
+
+        Run({}, TaskElement("TaskProcessLabour", "LabourProcess", "ProcessLabour" & Id, ""))
+
+        Assert.Equal("1:8.00:160.00 2:4.00:120.00 3:1.00:40.00", Scalar("SELECT string_agg(LabourPayCategory || ':' || Hours || ':' || Amount, ' ' ORDER BY LabourPayCategory) FROM tbLabourPayAllocation WHERE EntityID = @p0", store))
+        Assert.Equal(True, Scalar("SELECT PayAllocationStatus = 0 AND ProcessTime::date = current_date FROM tbLabourPayAllocationStatus WHERE EntityID = @p0", store))
+    End Sub
+
+    <Fact>
+    Public Sub OvertimeAlertMailsAMemberPastTheDailyAlertLevelOnly()
+        Dim store = NewStore(23)
+        Rules(store, Nothing, 90)
+        NewShift(store, NewEmployee("Long"), 8, Nothing)
+        NewShift(store, NewEmployee("Short"), 3, Nothing)
+
+        Run({}, TaskElement("TaskOvertimeAlert", "OvertimeAlert", "OvertimeAlert" & Id))
+
+        Dim sent = Mail.MailsTo(Address("store")).Single()
+        Assert.Contains("Team Member Long " & Id & " is Entering or has Entered Overtime Hours for the Day", sent)
+        Assert.DoesNotContain("Short", sent)
+    End Sub
+
+    <Fact>
+    Public Sub ComplianceAlertMailsShiftsPastTheLongestShiftWithTheManagersOnDuty()
+        Scalar("INSERT INTO tbLabourJob (LabourJob, ExcludePay) SELECT 'Manager', true WHERE NOT EXISTS (SELECT 1 FROM tbLabourJob WHERE ExcludePay)")
+        Dim store = NewStore(22)
+        Rules(store, 600, Nothing)
+        NewShift(store, NewEmployee("Tired"), 12, 0)
+        NewShift(store, NewEmployee("Fine"), 9, 0)
+        NewShift(store, NewEmployee("Boss", True), 5, Nothing)
+
+        Run({}, TaskElement("TaskLabourComplianceAlert", "LabourComplianceAlert", "LabourCompliance" & Id))
+
+        Dim sent = Mail.MailsTo(Address("store")).Single()
+        Assert.Contains("Team Member: Tired " & Id, sent)
+        Assert.Contains("Manager(s): Boss " & Id, sent)
+        Assert.DoesNotContain("Fine", sent)
+    End Sub
+
+    <Fact>
+    Public Sub SchedulerCheckMailsOnlyStoresWithoutAConfirmedNextRoster()
+        Dim open = NewStore(26), confirmed = NewStore(26)
+        Scalar("INSERT INTO tbResourceSchedule (EntityID, StartDate, Confirmed) SELECT @p0, ""StartDate"" + 7, true FROM qryRENVATECLabour_GetPayCycleForDate(@p0, localtimestamp)", confirmed)
+
+        Run({"AutoStartTaskLabourSchedulerConfirmedCheck", "True"}, TaskElement("TaskLabourSchedulerConfirmedCheck", "LabourSchedulerConfirmedCheck", "ScheduleCheck" & Id, Folder, Folder, "False"))
+
+        Dim mails = Mail.MailsTo(Address("store"))
+        Assert.Single(mails, Function(m) m.Contains("Subject: Labour schedule not confirmed"))
+    End Sub
+
+    ''' <summary>A work order of a new asset of the store, logged days ago; returns its ID.</summary>
+    Private Function NewWorkOrder(ByVal store As Integer, ByVal days As Integer, ByVal problem As String) As Integer
+        Dim asset = CInt(Scalar("INSERT INTO tbAsset (EntityID, UserID, Asset) VALUES (@p0, 1, 'Fryer') RETURNING AssetID", store))
+        Return CInt(Scalar("INSERT INTO tbAssetWorkOrder (AssetID, ProblemDescription, LoggedDate) VALUES (@p0, @p1, localtimestamp - make_interval(days => @p2)) RETURNING AssetWorkOrderID", asset, problem, days))
+    End Function
+
+    <Fact>
+    Public Sub UnapprovedWorkOrdersPastTheAreaManagerPeriodAreMailedToTheStore()
+        Dim store = NewStore(24)
+        NewWorkOrder(store, 5, "Fryer <cold>")
+        NewWorkOrder(store, 1, "Light out")
+
+        Run({"WorkOrderTaskSettings", "4,7,12"}, TaskElement("TaskUnapprovedWorkOrderLevel1Alerts", "UnapprovedWorkOrderLevel1", "WorkOrderLevel1" & Id, ""))
+
+        Dim sent = Mail.MailsTo(Address("contact")).Single()
+        Assert.Contains("Fryer &lt;cold&gt;", sent)
+        Assert.DoesNotContain("Light out", sent)
+    End Sub
+
+    <Fact>
+    Public Sub MultiTaskRunsItsStepsInSequenceAndAutoApprovalClosesOldWorkOrders()
+        Dim store = NewStore(), old = NewWorkOrder(store, 13, "Old"), recent = NewWorkOrder(store, 5, "Recent")
+        Dim first = "Approve" & Id, second = "ApproveAgain" & Id
+        Scalar("INSERT INTO tbMultiTask (Name) VALUES (@p0)", "Multi" & Id)
+        Scalar("INSERT INTO tbMultiTaskStep (MultiTaskID, Sequence, TaskNameId) SELECT m.MultiTaskID, s.n, (SELECT ""TaskNameId"" FROM qryRENVATECTask_GetTask(s.name)) FROM tbMultiTask m, (VALUES (1, @p1), (2, @p2)) s(n, name) WHERE m.Name = @p0",
+               "Multi" & Id, first, second)
+
+        Run({"WorkOrderTaskSettings", "4,7,12"}, TaskElement("TaskProcessMulti", "Multi", "Multi" & Id, "Multi" & Id, "", "True"),
+            TaskElement("TaskWorkOrderAutoAproval", "WorkOrderAutoApproval", second, ""), TaskElement("TaskWorkOrderAutoAproval", "WorkOrderAutoApproval", first, ""))
+
+        Assert.Equal("AutoApproved Logged", Scalar("SELECT string_agg(Status, ' ' ORDER BY AssetWorkOrderID) FROM tbAssetWorkOrder WHERE AssetWorkOrderID IN (@p0, @p1)", old, recent))
+        Assert.Equal(True, Scalar("SELECT a.LastRunTime < b.LastRunTime FROM tbTaskSchedule a, tbTaskSchedule b, tbTask ta, tbTask tb WHERE a.TaskNameId = ta.TaskNameId AND ta.TaskName = @p0 AND b.TaskNameId = tb.TaskNameId AND tb.TaskName = @p1", first, second))
+    End Sub
+End Class
