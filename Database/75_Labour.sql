@@ -123,7 +123,7 @@ RETURNS TABLE ("ProcessTime" timestamp) LANGUAGE sql AS $$
     INSERT INTO dbo.tbLabourPayAllocationStatus AS s (EntityID, PayAllocationStatus, ProcessTime)
     VALUES ($1, $2, CASE WHEN $2 = 0 THEN localtimestamp END)
     ON CONFLICT (EntityID) DO UPDATE SET PayAllocationStatus = $2, ProcessTime = CASE WHEN $2 = 0 THEN localtimestamp ELSE s.ProcessTime END
-    RETURNING coalesce(ProcessTime, '0001-01-01'::timestamp);
+    RETURNING ProcessTime;
 $$;
 
 CREATE OR REPLACE FUNCTION dbo.qryRENVATECLabourPayAllocation_Delete(entityid bigint, fromday timestamp, today timestamp)

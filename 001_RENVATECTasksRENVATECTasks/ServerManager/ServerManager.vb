@@ -31,7 +31,7 @@ Public Module ServerManager
         StructureMap.ObjectFactory.Configure(Sub(x) x.For(Of NHibernate.ISession)().Use("NHibernate session", Function(c) sessions.Value.OpenSession()))
         Dim tasks As New List(Of Task)
         For Each node As XmlElement In core.SelectNodes("/Core/Task")
-            tasks.Add(CreateTask(node, tasks))
+            tasks.Add(CreateTask(node))
         Next
         For Each task In tasks.Where(Function(t) immediate.Contains(t.Name))
             task.Status = TaskStatus.Immediate
@@ -81,14 +81,15 @@ Public Module ServerManager
     ''' <summary>
     ''' Makes the task that one Core.xml element describes and sets it up from the settings.
     ''' </summary>
-    Public Function CreateTask(ByVal node As XmlElement, Optional ByVal taskLookUp As List(Of Task) = Nothing) As Task
+    Public Function CreateTask(ByVal node As XmlElement) As Task
         Dim taskType = GetType(Task).Assembly.GetTypes().First(Function(t) t.Name = node.GetAttribute("Class"))
         Dim args = node.SelectNodes("Arg").Cast(Of XmlNode)().Select(Function(a) a.InnerText).ToArray()
         ' Of two with as many parameters, the one that takes the task's Name (TaskLabourComplianceAlert's other takes options).
         Dim constructor = taskType.GetConstructors().Where(Function(c) c.GetParameters().Length = args.Length).
             OrderBy(Function(c) If(c.GetParameters().Any(Function(p) p.Name.Equals("Name", StringComparison.OrdinalIgnoreCase)), 0, 1)).First()
-        ' A task list argument (TaskProcessMulti's steps) is the list of all Core.xml tasks.
-        Dim values = constructor.GetParameters().Select(Function(p, i) If(p.ParameterType Is GetType(List(Of Task)), taskLookUp, ConvertTo(args(i), p.ParameterType))).ToArray()
+        ' A task list argument (TaskProcessMulti's lookup) holds the Tasks nested in the element; they run only as its steps.
+        Dim values = constructor.GetParameters().Select(Function(p, i) If(p.ParameterType Is GetType(List(Of Task)),
+            node.SelectNodes("Task").Cast(Of XmlElement)().Select(AddressOf CreateTask).ToList(), ConvertTo(args(i), p.ParameterType))).ToArray()
         Dim task = CType(constructor.Invoke(values), Task)
 
         Dim key = node.GetAttribute("Key")

@@ -14,11 +14,20 @@ Public Class LabourTests
     End Function
 
     ''' <summary>Schedules the tasks' first now and runs one Server Manager pass over them all.</summary>
-    Private Sub Run(ByVal settings() As String, ByVal ParamArray tasks() As XElement)
+    Private Function Run(ByVal settings() As String, ByVal ParamArray tasks() As XElement) As String
         UseSettings({"AutoStart" & tasks(0).@Key, "True", "SmtpServer", "127.0.0.1", "SmtpPort", CStr(Mail.Port)}.Concat(settings).ToArray())
         Scalar("INSERT INTO tbTaskSchedule (TaskNameId, NextStart) SELECT ""TaskNameId"", now() FROM qryRENVATECTask_GetTask(@p0)", tasks(0).<Arg>.First().Value)
-        Assert.Equal(0, RunServerManager(Folder, tasks))
-    End Sub
+        Dim output As New StringWriter(), console = System.Console.Out
+        System.Console.SetOut(output)
+        Try
+            Dim code = RunServerManager(Folder, tasks)
+            System.Console.SetOut(console)
+            Assert.True(code = 0, output.ToString())
+        Finally
+            System.Console.SetOut(console)
+        End Try
+        Return output.ToString()
+    End Function
 
     ''' <summary>An online store in the Labour zone whose notices of the types go to Address("store").</summary>
     Private Function NewStore(ByVal ParamArray noticeTypes() As Integer) As Integer
@@ -94,7 +103,7 @@ Public Class LabourTests
     <Fact>
     Public Sub SchedulerCheckMailsOnlyStoresWithoutAConfirmedNextRoster()
         Dim open = NewStore(26), confirmed = NewStore(26)
-        Scalar("INSERT INTO tbResourceSchedule (EntityID, StartDate, Confirmed) SELECT @p0, ""StartDate"" + 7, true FROM qryRENVATECLabour_GetPayCycleForDate(@p0, localtimestamp)", confirmed)
+        Scalar("INSERT INTO tbResourceSchedule (EntityID, StartDate, Confirmed) SELECT @p0, ""StartDate"" + interval '7 days', true FROM qryRENVATECLabour_GetPayCycleForDate(@p0, localtimestamp)", confirmed)
 
         Run({"AutoStartTaskLabourSchedulerConfirmedCheck", "True"}, TaskElement("TaskLabourSchedulerConfirmedCheck", "LabourSchedulerConfirmedCheck", "ScheduleCheck" & Id, Folder, Folder, "False"))
 
@@ -129,8 +138,9 @@ Public Class LabourTests
         Scalar("INSERT INTO tbMultiTaskStep (MultiTaskID, Sequence, TaskNameId) SELECT m.MultiTaskID, s.n, (SELECT ""TaskNameId"" FROM qryRENVATECTask_GetTask(s.name)) FROM tbMultiTask m, (VALUES (1, @p1), (2, @p2)) s(n, name) WHERE m.Name = @p0",
                "Multi" & Id, first, second)
 
-        Run({"WorkOrderTaskSettings", "4,7,12"}, TaskElement("TaskProcessMulti", "Multi", "Multi" & Id, "Multi" & Id, "", "True"),
-            TaskElement("TaskWorkOrderAutoAproval", "WorkOrderAutoApproval", second, ""), TaskElement("TaskWorkOrderAutoAproval", "WorkOrderAutoApproval", first, ""))
+        Dim multi = TaskElement("TaskProcessMulti", "Multi", "Multi" & Id, "Multi" & Id, "", "True")
+        multi.Add(TaskElement("TaskWorkOrderAutoAproval", "WorkOrderAutoApproval", second, ""), TaskElement("TaskWorkOrderAutoAproval", "WorkOrderAutoApproval", first, ""))
+        Run({"WorkOrderTaskSettings", "4,7,12"}, multi)
 
         Assert.Equal("AutoApproved Logged", Scalar("SELECT string_agg(Status, ' ' ORDER BY AssetWorkOrderID) FROM tbAssetWorkOrder WHERE AssetWorkOrderID IN (@p0, @p1)", old, recent))
         Assert.Equal(True, Scalar("SELECT a.LastRunTime < b.LastRunTime FROM tbTaskSchedule a, tbTaskSchedule b, tbTask ta, tbTask tb WHERE a.TaskNameId = ta.TaskNameId AND ta.TaskName = @p0 AND b.TaskNameId = tb.TaskNameId AND tb.TaskName = @p1", first, second))

@@ -59,7 +59,8 @@ Namespace Global.Brinofen.Services.Labour
 
         ''' <summary>Saves the state; saving it idle (0) stamps ProcessTime with the time the run ended.</summary>
         Public Sub Save(ByVal status As LabourPayAllocationStatus) Implements ILabourPayAllocationStatusService.Save
-            status.ProcessTime = CDate(NotificationData.Query("qryRENVATECLabourPayAllocationStatus_Save", "@EntityID", status.EntityId, "@PayAllocationStatus", status.PayAllocationStatus).Rows(0)("ProcessTime"))
+            Dim time = NotificationData.Query("qryRENVATECLabourPayAllocationStatus_Save", "@EntityID", status.EntityId, "@PayAllocationStatus", status.PayAllocationStatus).Rows(0)("ProcessTime")
+            If time IsNot DBNull.Value Then status.ProcessTime = CDate(time)
         End Sub
     End Class
 
