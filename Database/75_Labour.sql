@@ -59,7 +59,7 @@ CREATE TABLE IF NOT EXISTS dbo.tbAssetWorkOrder (
 CREATE TABLE IF NOT EXISTS dbo.tbMultiTask (MultiTaskID serial PRIMARY KEY, Name varchar(100) UNIQUE);
 CREATE TABLE IF NOT EXISTS dbo.tbMultiTaskStep (MultiTaskStepID serial PRIMARY KEY, MultiTaskID int, Sequence int, TaskNameId int);
 
-CREATE OR REPLACE FUNCTION dbo.qryRENVATECEntity_GetByEntityID(entityid bigint)
+CREATE OR REPLACE FUNCTION dbo.qryRENVATECEntity_GetContactByEntityID(entityid bigint)
 RETURNS TABLE ("EntityID" int, "Entity" varchar, "Contact_Email" varchar) LANGUAGE sql AS $$
     SELECT e.EntityID, e.Entity, e.Contact_Email FROM dbo.tbEntity e WHERE e.EntityID = $1;
 $$;

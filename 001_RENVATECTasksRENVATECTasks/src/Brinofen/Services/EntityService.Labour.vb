@@ -5,7 +5,7 @@ Namespace Global.Brinofen.Services
         ''' <summary>The entity's row of tbEntity (EntityID, Entity, Contact_Email).</summary>
         Public Shared Function GetByEntityID(ByVal entityId As Long, ByVal transaction As Object) As DataSet
             Dim data As New DataSet
-            data.Tables.Add(NotificationData.Query("qryRENVATECEntity_GetByEntityID", "@EntityID", entityId))
+            data.Tables.Add(NotificationData.Query("qryRENVATECEntity_GetContactByEntityID", "@EntityID", entityId))
             Return data
         End Function
     End Class
