@@ -1,21 +1,9 @@
-Imports System.Data.SqlClient
-Imports Brinofen.Configuration
-
 Namespace Global.Brinofen.Services
     ''' <summary>Runs the polling part's procedures (Database/50_Polling.sql) on the main database.</summary>
     Friend Module PollingData
         ''' <summary>The procedure's rows; its values are given as name, value pairs ("@EntityID", 5, ...).</summary>
         Friend Function Procedure(ByVal name As String, ParamArray nameValues() As Object) As DataTable
-            Dim table As New DataTable
-            Using conn As New SqlConnection(MxAppSettings.ConnectionString), command As New SqlCommand(name, conn) With {.CommandType = CommandType.StoredProcedure}
-                For i = 0 To nameValues.Length - 1 Step 2
-                    command.Parameters.AddWithValue(CStr(nameValues(i)), If(nameValues(i + 1), DBNull.Value))
-                Next
-                Using adapter As New SqlDataAdapter(command)
-                    adapter.Fill(table)
-                End Using
-            End Using
-            Return table
+            Return NotificationData.Query(name, nameValues)
         End Function
 
         ''' <summary>The first value of the procedure's first row, or Nothing when it gives none.</summary>
