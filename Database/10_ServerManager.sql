@@ -67,7 +67,8 @@ RETURNS TABLE ("LastRunTime" timestamp, "NextStart" timestamp) LANGUAGE sql AS $
     SELECT s.LastRunTime, s.NextStart FROM dbo.tbTaskSchedule s WHERE s.TaskNameId = $1;
 $$;
 
--- Records the run and moves NextStart on by whole intervals to the first time after now; a
+-- Records the run and moves NextStart on by whole intervals to the first time after now (one
+-- interval when it is already ahead, as for a task started a moment early or run by hand); a
 -- task with no interval has no next start until one is set.
 CREATE OR REPLACE FUNCTION dbo.qryRENVATECTask_UpdateLastRunTime(tasknameid int)
 RETURNS void LANGUAGE sql AS $$
@@ -77,7 +78,7 @@ RETURNS void LANGUAGE sql AS $$
     UPDATE dbo.tbTaskSchedule s SET LastRunTime = now()::timestamp,
         NextStart = CASE WHEN coalesce(s.IntervalMinutes, 0) <= 0 OR s.NextStart IS NULL THEN NULL
             ELSE s.NextStart + make_interval(mins => s.IntervalMinutes
-                * (floor(extract(epoch FROM now()::timestamp - s.NextStart) / 60 / s.IntervalMinutes)::int + 1)) END
+                * (greatest(floor(extract(epoch FROM now()::timestamp - s.NextStart) / 60 / s.IntervalMinutes)::int, 0) + 1)) END
     WHERE s.TaskNameId = $1;
 $$;
 

@@ -56,13 +56,15 @@ CREATE TABLE IF NOT EXISTS dbo.tbFee (
 );
 INSERT INTO dbo.tbFee (FeeID, Fee) VALUES (1, 'Management Fee'), (2, 'Marketing Fee') ON CONFLICT DO NOTHING;
 
--- The store's sales of the week (tbPolledData) become its billing row for the period.
+-- The store's sales of the week (its item sale lines in tbPolledData, RecordType 'I') become its
+-- billing row for the period.
+ALTER TABLE dbo.tbPolledData ADD COLUMN IF NOT EXISTS RecordType varchar(10);
 CREATE OR REPLACE FUNCTION dbo.qryRENVATECTransactionHOBilling_Submit(entityid int, fiscalyear varchar,
     startdate timestamp, enddate timestamp, periodno int)
 RETURNS void LANGUAGE sql AS $$
     INSERT INTO dbo.tbTransactionHOBilling AS b (EntityID, FiscalYear, PeriodNo, StartDate, EndDate, SalesAmount, SubmittedDate)
     SELECT $1, $2, $5, $3, $4, coalesce(sum(p.Amount), 0), now()::timestamp FROM dbo.tbPolledData p
-    WHERE p.EntityID = $1 AND p.TransactionDate >= $3 AND p.TransactionDate < $4 + interval '1 day'
+    WHERE p.EntityID = $1 AND p.RecordType = 'I' AND p.TransactionDate >= $3 AND p.TransactionDate < $4 + interval '1 day'
     ON CONFLICT (EntityID, FiscalYear, PeriodNo) DO UPDATE SET StartDate = excluded.StartDate, EndDate = excluded.EndDate,
         SalesAmount = excluded.SalesAmount, SubmittedDate = excluded.SubmittedDate;
 $$;

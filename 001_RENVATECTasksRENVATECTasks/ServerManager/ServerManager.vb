@@ -37,6 +37,10 @@ Public Module ServerManager
             If node.HasAttribute("OnceSeconds") Then onceSeconds(tasks.Last()) = CInt(node.GetAttribute("OnceSeconds"))
         Next
         For Each task In tasks.Where(Function(t) immediate.Contains(t.Name))
+            ' A task that starts a worker thread of its own (TaskServer) sets Idle as that thread begins
+            ' to wait: Immediate comes after, or the thread would overwrite it.
+            Dim worker = CType(GetType(Task).GetField("ProcessThread", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(task), Thread)
+            SpinWait.SpinUntil(Function() worker Is Nothing OrElse Not worker.IsAlive OrElse task.GetCurrentStatus() = TaskStatus.Idle)
             task.Status = TaskStatus.Immediate
         Next
         Console.WriteLine("Server Manager: {0} task(s) from Core.xml", tasks.Count)

@@ -127,6 +127,7 @@ Public Class LabourTests
 
         Dim sent = Mail.MailsTo(Address("contact")).Single()
         Assert.Contains("Fryer &lt;cold&gt;", sent)
+        Assert.Contains("Content-Type: text/html", sent)
         Assert.DoesNotContain("Light out", sent)
     End Sub
 

@@ -29,9 +29,10 @@ Public Class ServerManagerTests
     End Sub
 
     <Fact>
-    Public Sub ImmediateRunsATaskThatIsNotDueAndSuspendStopsAnother()
+    Public Sub ImmediateRunsATaskThatIsNotDueMovingItsScheduleOnAndSuspendStopsAnother()
         Dim name = "Now" & Guid.NewGuid().ToString("N"), suspended = "Sus" & Guid.NewGuid().ToString("N")
-        Dim id = Schedule(name, 60), suspendedId = Schedule(suspended, -1)
+        Dim id = Schedule(name, 90), suspendedId = Schedule(suspended, -1)
+        Dim nextStart = CDate(Scalar("SELECT NextStart FROM tbTaskSchedule WHERE TaskNameId = @p0", id))
         UseSettings("AutoStartNow", "True", "AutoStartSus", "True", "Suspend", "True", "SuspendStartTime", "00:00", "SuspendEndTime", "23:59")
         Dim core = Path.Combine(Folder, "Core.xml")
         Call New XElement("Core", TaskElement("TaskEmployeeTransfer", "Now", name, Folder, Folder, "False"),
@@ -40,6 +41,8 @@ Public Class ServerManagerTests
         Assert.Equal(0, RENVATEC.ServerManager.ServerManager.Main({"--once", "--run", name, core}))
 
         Assert.NotEqual(DBNull.Value, Scalar("SELECT LastRunTime FROM tbTaskSchedule WHERE TaskNameId = @p0", id))
+        ' A run ahead of NextStart moves it on by one interval (60 minutes), never back.
+        Assert.Equal(nextStart.AddMinutes(60), CDate(Scalar("SELECT NextStart FROM tbTaskSchedule WHERE TaskNameId = @p0", id)))
         Assert.Equal(DBNull.Value, Scalar("SELECT LastRunTime FROM tbTaskSchedule WHERE TaskNameId = @p0", suspendedId))
     End Sub
 

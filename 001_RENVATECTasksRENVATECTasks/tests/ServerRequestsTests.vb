@@ -34,7 +34,9 @@ Public Class ServerRequestsTests
 
     <Fact>
     Public Sub WeeklyReturnBillsTheWeeksSales()
-        Scalar("INSERT INTO tbPolledData (EntityID, TransactionDate, Amount) VALUES (@p0, '2024-03-04 09:00', 100), (@p0, '2024-03-10 21:00', 50.5), (@p0, '2024-03-11 08:00', 7)", Entity)
+        ' Item sale lines count; a header, a payment and a reading of the week do not.
+        Scalar("INSERT INTO tbPolledData (EntityID, RecordType, TransactionDate, Amount) VALUES (@p0, 'I', '2024-03-04 09:00', 100), (@p0, 'I', '2024-03-10 21:00', 50.5), (@p0, 'I', '2024-03-11 08:00', 7),
+            (@p0, 'H', '2024-03-04 09:00', 100), (@p0, 'P', '2024-03-04 09:00', 100), (@p0, 'R', '2024-03-05 06:00', 1000)", Entity)
         Dim id = Request("Submit_Weekly_Return", Entity, "2024", "2024-03-04", "2024-03-10", 10)
 
         Assert.Equal(0, RunServer())

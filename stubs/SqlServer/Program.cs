@@ -4,8 +4,9 @@
 // sp_unprepare), transaction-manager requests and bulk load. Each statement goes to PostgreSQL
 // through Npgsql after a light T-SQL rewrite (TSql.cs); a procedure is a PostgreSQL function.
 // One PostgreSQL connection per client connection, to the database the client names (Initial
-// Catalog). Any login and password are accepted. Database/Create.sql makes schema dbo and the
-// helper functions (getdate(), dateadd(), ...).
+// Catalog), opened anew for each login (not pooled: the server may have ended a pooled one). Any
+// login and password are accepted. Database/Create.sql makes schema dbo and the helper functions
+// (getdate(), dateadd(), ...).
 //
 // Start:  dotnet run --project stubs/SqlServer -- 1433
 //   port: the first argument, else env TDS_PORT, else 1433; listens on 127.0.0.1
@@ -136,7 +137,7 @@ sealed class Session(TcpClient client, string pgConn)
         string db = new Rd(d, BitConverter.ToUInt16(d, 68)).Str(BitConverter.ToUInt16(d, 70));
         try
         {
-            pg = new NpgsqlConnection(new NpgsqlConnectionStringBuilder(pgConn) { Database = db }.ConnectionString);
+            pg = new NpgsqlConnection(new NpgsqlConnectionStringBuilder(pgConn) { Database = db, Pooling = false }.ConnectionString);
             pg.Open();
         }
         catch (Exception e)

@@ -21,18 +21,20 @@ Namespace Global.Brinofen.Services
         ''' <summary>
         ''' Mails the notice to the type's recipients for the entity (and those for every entity) and
         ''' to emailAddress (addresses separated by commas or semicolons), with the files of
-        ''' attachments (paths separated by commas). False when there is nobody to send to or the
-        ''' mail cannot be sent.
+        ''' attachments (paths separated by commas); an empty entity ("" or 0) gets those for every
+        ''' entity only. A body with HTML tags goes as HTML. False when there is nobody to send to or
+        ''' the mail cannot be sent.
         ''' </summary>
         Public Shared Function SendAutoNotificationByNoticeType(ByVal noticeType As AutoNotification.AutoNotificationType, ByVal subject As String, ByVal body As String, ByVal userId As Long,
-                                                                Optional ByVal entityId As Long = 0, Optional ByVal attachments As String = Nothing, Optional ByVal emailAddress As String = Nothing,
+                                                                Optional ByVal entityId As Object = 0, Optional ByVal attachments As String = Nothing, Optional ByVal emailAddress As String = Nothing,
                                                                 Optional ByVal transaction As Object = Nothing) As Boolean
-            Dim recipients = NotificationData.Query("qryRENVATECAutoNotification_ListForEntity", "@NoticeTypeID", CInt(noticeType), "@EntityID", entityId).Rows.
+            Dim recipients = NotificationData.Query("qryRENVATECAutoNotification_ListForEntity", "@NoticeTypeID", CInt(noticeType), "@EntityID", If(IsNumeric(entityId), CLng(entityId), 0L)).Rows.
                 Cast(Of DataRow).Select(Function(r) CStr(r("EmailAddress"))).ToList()
             recipients.AddRange(If(emailAddress, "").Split({","c, ";"c}, StringSplitOptions.RemoveEmptyEntries))
             If recipients.All(Function(r) r.Trim() = "") Then Return False
             Try
-                Using message As New MailMessage With {.From = New MailAddress(MxAppSettings.SmtpFrom), .Subject = subject, .Body = body},
+                Using message As New MailMessage With {.From = New MailAddress(MxAppSettings.SmtpFrom), .Subject = subject, .Body = body,
+                                                   .IsBodyHtml = Text.RegularExpressions.Regex.IsMatch(body, "</?[a-z][a-z0-9]*(\s[^<>]*)?/?>", Text.RegularExpressions.RegexOptions.IgnoreCase)},
                       client As New SmtpClient(MxAppSettings.SmtpServer, MxAppSettings.SmtpPort)
                     ' SMTP carries lines of at most 998 characters: a body with longer ones (HTML notices) goes
                     ' in Latin-1, which the mail client sends quoted-printable (wrapped).
