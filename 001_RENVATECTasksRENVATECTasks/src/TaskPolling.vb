@@ -78,12 +78,12 @@ Public Class TaskPolling
     ''' </summary>
     Private Sub BatchProcessRewards()
         SetStatusMsg("Processing rewards")
-        Brinofen.Services.PollingData.Procedure("qryRENVATECRewards_BatchProcess")
+        Brinofen.Services.ServicesDb.Query("qryRENVATECRewards_BatchProcess", Nothing)
     End Sub
 
     ''' <summary>Deletes the new rewards data that BatchProcessRewards has processed.</summary>
     Private Sub CleanNewRewardsData()
-        Brinofen.Services.PollingData.Procedure("qryRENVATECRewards_CleanNewData")
+        Brinofen.Services.ServicesDb.Query("qryRENVATECRewards_CleanNewData", Nothing)
     End Sub
 
     ''' <summary>
@@ -93,7 +93,7 @@ Public Class TaskPolling
     Private Sub PurgeSyncTokens()
         Dim minutes = CLng(Brinofen.Services.CustomisationService.GetCustomisation(Brinofen.BusinessObjects.MxCustomisation.CustomisationFunction.TaskPollingMaxRunTime, 0, Nothing))
         If minutes <= 0 Then minutes = 30
-        Brinofen.Services.PollingData.Procedure("qryRENVATECQueueToken_Purge", "@Minutes", CInt(2 * minutes))
+        Brinofen.Services.ServicesDb.Query("qryRENVATECQueueToken_Purge", Nothing, "@Minutes", CInt(2 * minutes))
     End Sub
 
 #End Region
@@ -115,7 +115,7 @@ Public Class TaskPolling
         If Not ListPollPOS(ds) Then Exit Sub
         For Each pos As DataRow In ds.Tables("tbPollPOS").Rows
             SetStatusMsg("Processing polled data: " & pos("RegisterType"))
-            Dim result = Brinofen.Services.PollingData.Procedure("qryRENVATECPolledData_Process", "@PollPOSID", pos("PollPOSID"), "@Translate", bTranslate,
+            Dim result = Brinofen.Services.ServicesDb.Query("qryRENVATECPolledData_Process", Nothing, "@PollPOSID", pos("PollPOSID"), "@Translate", bTranslate,
                 "@Transfer", bTransfer, "@Archive", bArchive, "@UpdateItem", bUpdateItem, "@ItemsPerSale", bItemsPerSale,
                 "@CheckForDupes", iCheckForDupes, "@MaxFiles", MaxFiles).Rows(0)
             Log(String.Format("Polled data {0}: {1} file(s), {2} record(s)", pos("RegisterType"), result("Files"), result("Records")))

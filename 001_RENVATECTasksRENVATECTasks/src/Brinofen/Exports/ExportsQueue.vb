@@ -13,7 +13,7 @@ Namespace Global.Brinofen.Exports
         Implements IExportsQueue
 
         Public Sub RunExportTaskFromExportQueue(ByVal taskNameId As Short, ByVal entityID As Long) Implements IExportsQueue.RunExportTaskFromExportQueue
-            ServicesUtility.Fill("qryRENVATECExportQueue_Add", "@TaskNameId", taskNameId, "@EntityID", entityID)
+            ServicesDb.Fill("qryRENVATECExportQueue_Add", Nothing, "@TaskNameId", taskNameId, "@EntityID", entityID)
         End Sub
     End Class
 End Namespace

@@ -12,9 +12,9 @@ Namespace Global.Brinofen.Polling
         Public Shared Function Process(ByVal msg As MxPolledData_Summary_Message, ByVal priority As MessagePriority) As Boolean
             Try
                 Dim day = msg.PolledDate.Date
-                PollingData.Procedure("qryRENVATECPolledSummary_Clear", "@EntityID", CInt(msg.EntityId), "@PollPOSID", msg.POSTypeId, "@SummaryDate", day)
+                ServicesDb.Query("qryRENVATECPolledSummary_Clear", Nothing, "@EntityID", CInt(msg.EntityId), "@PollPOSID", msg.POSTypeId, "@SummaryDate", day)
                 For Each row As DataRow In msg.GetTransaction().Tables(0).Rows
-                    PollingData.Procedure("qryRENVATECPolledSummary_Insert", "@EntityID", CInt(msg.EntityId), "@PollPOSID", msg.POSTypeId, "@SummaryDate", day,
+                    ServicesDb.Query("qryRENVATECPolledSummary_Insert", Nothing, "@EntityID", CInt(msg.EntityId), "@PollPOSID", msg.POSTypeId, "@SummaryDate", day,
                         "@RecordType", row("RecordType"), "@RecordSubType", RENVATEC.POS.POSProcessing.Value(row, "RecordSubType"),
                         "@PollItem", RENVATEC.POS.POSProcessing.Value(row, "PLUCode"), "@Quantity", RENVATEC.POS.POSProcessing.Value(row, "PollCount"),
                         "@Amount", RENVATEC.POS.POSProcessing.Value(row, "PollAmount"))

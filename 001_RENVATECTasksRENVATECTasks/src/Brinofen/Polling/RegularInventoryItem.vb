@@ -22,7 +22,7 @@ Namespace Global.Brinofen.Polling
         ''' hand at the time (the last count before it plus the adjustments since), so none is left.
         ''' </summary>
         Public Sub UpdateInventory_EODAdjust(ByVal transaction As SqlTransaction)
-            Quantity = ItemsDb.Query("qryRENVATECTransactionStockAdjust_EODAdjust", transaction, "@EntityID", EntityID, "@ItemID", ItemID, "@AdjustDate", TransactionDate).Rows(0)("Quantity")
+            Quantity = ServicesDb.Query("qryRENVATECTransactionStockAdjust_EODAdjust", transaction, "@EntityID", EntityID, "@ItemID", ItemID, "@AdjustDate", TransactionDate).Rows(0)("Quantity")
         End Sub
 
         ''' <summary>Reports the movement in the store's polled log (tbPolledLog).</summary>

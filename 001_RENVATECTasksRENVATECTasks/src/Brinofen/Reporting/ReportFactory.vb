@@ -30,7 +30,7 @@ Namespace Global.Brinofen.Reporting
         ''' The callers' further arguments ("" and False) are not used here.
         ''' </summary>
         Public Shared Function CreateReport(ByVal reportName As String, Optional ByVal reportPath As String = "", Optional ByVal cached As Boolean = False) As IMxReport
-            Dim rows = ServicesUtility.Fill("qryRENVATECReport_GetByName", "@ReportName", reportName).Tables(0).Rows
+            Dim rows = ServicesDb.Fill("qryRENVATECReport_GetByName", Nothing, "@ReportName", reportName).Tables(0).Rows
             If rows.Count = 0 Then Throw New ArgumentException("No report is defined under the name " & reportName)
             Dim report As New MxReport(reportName, CStr(rows(0)("Title")), CStr(rows(0)("DataProcedure")))
             For Each row As DataRow In rows

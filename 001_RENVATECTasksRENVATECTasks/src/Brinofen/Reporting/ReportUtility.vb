@@ -36,7 +36,7 @@ Namespace Global.Brinofen.Reporting
                 If parameter.FillParameter IsNot Nothing Then parameter.Value = parameter.FillParameter(report.ParameterSet)
             Next
             Dim values = report.ParameterSet.Values.Where(Function(p) p.Value IsNot Nothing).SelectMany(Function(p) New Object() {"@" & p.Type.ToString(), p.Value}).ToArray()
-            Dim rows = ServicesUtility.Fill(report.DataProcedure, values).Tables(0)
+            Dim rows = ServicesDb.Fill(report.DataProcedure, Nothing, values).Tables(0)
             Dim shown = report.ParameterSet.Values.Select(Function(p) New KeyValuePair(Of String, String)(p.Type.ToString(), p.Value)).ToList()
             shown.Add(New KeyValuePair(Of String, String)("Requested by", requestedBy))
             Directory.CreateDirectory(Path.GetDirectoryName(file))

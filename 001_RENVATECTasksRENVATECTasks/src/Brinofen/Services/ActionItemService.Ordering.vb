@@ -6,7 +6,7 @@ Namespace Global.Brinofen.Services
         ''' <summary>Saves the instance (a new one gets its ID), stamped modifiedDate or, with Date.MinValue, now.</summary>
         Public Shared Sub SaveInstance(ByVal instance As ActionItemInstance, ByVal modifiedDate As Date, ByVal transaction As SqlTransaction)
             With instance
-                .ActionItemInstanceID = CLng(ItemsDb.Query("qryRENVATECActionItemInstance_Save", transaction, "@ActionItemInstanceID", .ActionItemInstanceID,
+                .ActionItemInstanceID = CLng(ServicesDb.Query("qryRENVATECActionItemInstance_Save", transaction, "@ActionItemInstanceID", .ActionItemInstanceID,
                     "@ActionItemID", .ActionItemID, "@ActionItemDate", .ActionItemDate, "@EntityID", .EntityID, "@TransactionSalesOrderID", IdOrNothing(.TransactionSalesOrderID),
                     "@TransactionSupplyOrderID", IdOrNothing(.TransactionSupplyOrderID), "@DerivedInstanceID", If(.DerivedInstance Is Nothing, Nothing, CObj(.DerivedInstance.ActionItemInstanceID)),
                     "@NotRequired", .NotRequired, "@EntityNotifiedOverdueOrder", .EntityNotifiedOverdueOrder, "@VendorNotifiedPlaced", .VendorNotifiedPlaced,

@@ -8,7 +8,7 @@ Namespace Global.Brinofen.Services
         ''' </summary>
         Public Shared Function GetAllInstances(ByVal filter As ActionItemFilterArguments, ByVal activeOnly As Boolean) As Dictionary(Of DateTime, ActionItemInstanceList)
             Dim instances As New Dictionary(Of DateTime, ActionItemInstanceList)
-            For Each row As DataRow In ServicesUtility.Fill("qryRENVATECActionItem_ListInstances", "@StartDate", filter.StartDate, "@EndDate", filter.EndDate,
+            For Each row As DataRow In ServicesDb.Fill("qryRENVATECActionItem_ListInstances", Nothing, "@StartDate", filter.StartDate, "@EndDate", filter.EndDate,
                                                              "@ActionTypeID", filter.ActionTypeID, "@ActiveOnly", activeOnly).Tables(0).Rows
                 Dim item = If(CInt(row("ActionTypeID")) = 5, New ReportActionItem With {.ReportFileName = row("ReportFileName").ToString(),
                     .ReportTiming = row("ReportTiming").ToString(), .EMail = row("EMail").ToString()}, New ActionItem)

@@ -15,7 +15,7 @@ Namespace Global.Brinofen.Services
         ''' </summary>
         Public Shared Sub Audit(ByVal item As AuditableItem, Optional ByVal flag As Boolean = False, Optional ByVal transaction As SqlTransaction = Nothing)
             Dim a = item.Item
-            ItemsDb.Execute("qryRENVATECAuditLog_Insert", If(transaction, item.Transaction), "@AuditDate", a.AuditDate, "@Category", a.Category.ToString(),
+            ServicesDb.Execute("qryRENVATECAuditLog_Insert", If(transaction, item.Transaction), "@AuditDate", a.AuditDate, "@Category", a.Category.ToString(),
                             "@Title", a.Title, "@Message", a.Detail, "@Value1", a.EntityID, "@Value2", 0, "@Source", a.Event.ToString(),
                             "@UserName", "System", "@Application", "Server Manager")
         End Sub

@@ -11,7 +11,7 @@ Namespace Global.Brinofen.Services
         ''' <summary>Every recipient configured for the notice type.</summary>
         Public Shared Function GetByNoticeType(ByVal noticeType As AutoNotification.AutoNotificationType, ByVal transaction As Object) As AutoNotificationList
             Dim list As New AutoNotificationList
-            For Each row As DataRow In NotificationData.Query("qryRENVATECAutoNotification_ListByNoticeType", "@NoticeTypeID", CInt(noticeType)).Rows
+            For Each row As DataRow In ServicesDb.Query("qryRENVATECAutoNotification_ListByNoticeType", Nothing, "@NoticeTypeID", CInt(noticeType)).Rows
                 list.Add(New AutoNotification With {.AutoNotificationID = CInt(row("AutoNotificationID")), .NoticeType = noticeType,
                     .EntityID = If(row("EntityID") Is DBNull.Value, 0, CLng(row("EntityID"))), .EmailAddress = CStr(row("EmailAddress"))})
             Next
@@ -28,7 +28,7 @@ Namespace Global.Brinofen.Services
         Public Shared Function SendAutoNotificationByNoticeType(ByVal noticeType As AutoNotification.AutoNotificationType, ByVal subject As String, ByVal body As String, ByVal userId As Long,
                                                                 Optional ByVal entityId As Object = 0, Optional ByVal attachments As String = Nothing, Optional ByVal emailAddress As String = Nothing,
                                                                 Optional ByVal transaction As Object = Nothing) As Boolean
-            Dim recipients = NotificationData.Query("qryRENVATECAutoNotification_ListForEntity", "@NoticeTypeID", CInt(noticeType), "@EntityID", If(IsNumeric(entityId), CLng(entityId), 0L)).Rows.
+            Dim recipients = ServicesDb.Query("qryRENVATECAutoNotification_ListForEntity", Nothing, "@NoticeTypeID", CInt(noticeType), "@EntityID", If(IsNumeric(entityId), CLng(entityId), 0L)).Rows.
                 Cast(Of DataRow).Select(Function(r) CStr(r("EmailAddress"))).ToList()
             recipients.AddRange(If(emailAddress, "").Split({","c, ";"c}, StringSplitOptions.RemoveEmptyEntries))
             If recipients.All(Function(r) r.Trim() = "") Then Return False

@@ -6,7 +6,7 @@ Namespace Global.Brinofen.Services
         ''' since, valued at the item's unit cost.
         ''' </summary>
         Public Shared Sub GenerateClosingStockForDateRange(ByVal entityID As Long, ByVal fromDate As Date, ByVal toDate As Date)
-            ItemsDb.Execute("qryRENVATECClosingStock_GenerateForDateRange", Nothing, "@EntityID", entityID, "@FromDate", fromDate, "@ToDate", toDate)
+            ServicesDb.Execute("qryRENVATECClosingStock_GenerateForDateRange", Nothing, "@EntityID", entityID, "@FromDate", fromDate, "@ToDate", toDate)
         End Sub
     End Class
 End Namespace

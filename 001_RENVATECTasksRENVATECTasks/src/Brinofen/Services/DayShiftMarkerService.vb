@@ -9,7 +9,7 @@ Namespace Global.Brinofen.Services
         ''' <summary>Makes the trading-day markers of the days fromDate .. toDate anew.</summary>
         Public Shared Sub RebuildDaysAndShiftsForEntity(ByVal entityId As Long, ByVal fromDate As Date, ByVal toDate As Date)
             Dim dayType = MxDayRule.DayType.TradingDay.ToString()
-            ForecastDb.Table("qryRENVATECDayShiftMarker_Delete", "@EntityID", entityId, "@DayType", dayType, "@FromDate", fromDate.Date, "@ToDate", toDate.Date)
+            ServicesDb.Query("qryRENVATECDayShiftMarker_Delete", Nothing, "@EntityID", entityId, "@DayType", dayType, "@FromDate", fromDate.Date, "@ToDate", toDate.Date)
             Generate(entityId, dayType, fromDate, toDate)
         End Sub
 
@@ -20,11 +20,11 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>Makes the markers of the days after the entity's last marked day of the type, up to exportDate.</summary>
         Public Shared Sub PopulateMissingMarkers(ByVal entityId As Long, ByVal exportDate As Date, ByVal localTime As Date, ByVal dayType As MxDayRule.DayType)
-            ForecastDb.Table("qryRENVATECDayShiftMarker_PopulateMissing", "@EntityID", entityId, "@DayType", dayType.ToString(), "@ExportDate", exportDate.Date, "@EntityTime", localTime)
+            ServicesDb.Query("qryRENVATECDayShiftMarker_PopulateMissing", Nothing, "@EntityID", entityId, "@DayType", dayType.ToString(), "@ExportDate", exportDate.Date, "@EntityTime", localTime)
         End Sub
 
         Private Shared Sub Generate(ByVal entityId As Long, ByVal dayType As String, ByVal fromDate As Date, ByVal toDate As Date?)
-            ForecastDb.Table("qryRENVATECDayShiftMarker_Generate", "@EntityID", entityId, "@DayType", dayType, "@FromDate", fromDate.Date,
+            ServicesDb.Query("qryRENVATECDayShiftMarker_Generate", Nothing, "@EntityID", entityId, "@DayType", dayType, "@FromDate", fromDate.Date,
                              "@ToDate", If(toDate.HasValue, CObj(toDate.Value.Date), Nothing), "@CreatedTime", EntityService.GetLocalEntityTime(entityId))
         End Sub
     End Class

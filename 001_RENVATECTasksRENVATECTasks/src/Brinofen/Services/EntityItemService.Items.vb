@@ -7,26 +7,26 @@ Namespace Global.Brinofen.Services
         ''' <summary>The store's items in use that were introduced before the date (or have no introduction date).</summary>
         Public Shared Function ListInUseByIntroDate(ByVal entityID As Long, ByVal introducedBefore As Date, ByVal transaction As SqlTransaction) As EntityItemList
             Dim list As New EntityItemList
-            For Each row As DataRow In ItemsDb.Query("qryRENVATECEntityItem_ListInUseByIntroDate", transaction, "@EntityID", entityID, "@IntroDate", introducedBefore).Rows
+            For Each row As DataRow In ServicesDb.Query("qryRENVATECEntityItem_ListInUseByIntroDate", transaction, "@EntityID", entityID, "@IntroDate", introducedBefore).Rows
                 list.Add(New EntityItem With {.EntityID = row("EntityID"), .ItemID = row("ItemID"), .InUse = row("InUse"),
-                    .LastPurchaseDate = If(ItemsDb.DateOrNothing(row("LastPurchaseDate")), MxConstants.DATETIME_NULL),
-                    .LastSalesDate = If(ItemsDb.DateOrNothing(row("LastSalesDate")), MxConstants.DATETIME_NULL),
-                    .LastTransferDate = If(ItemsDb.DateOrNothing(row("LastTransferDate")), MxConstants.DATETIME_NULL),
-                    .LastStockAdjustDate = If(ItemsDb.DateOrNothing(row("LastStockAdjustDate")), MxConstants.DATETIME_NULL),
-                    .LastStockCountDate = ItemsDb.DateOrNothing(row("LastStockCountDate"))})
+                    .LastPurchaseDate = If(ServicesDb.DateOrNothing(row("LastPurchaseDate")), MxConstants.DATETIME_NULL),
+                    .LastSalesDate = If(ServicesDb.DateOrNothing(row("LastSalesDate")), MxConstants.DATETIME_NULL),
+                    .LastTransferDate = If(ServicesDb.DateOrNothing(row("LastTransferDate")), MxConstants.DATETIME_NULL),
+                    .LastStockAdjustDate = If(ServicesDb.DateOrNothing(row("LastStockAdjustDate")), MxConstants.DATETIME_NULL),
+                    .LastStockCountDate = ServicesDb.DateOrNothing(row("LastStockCountDate"))})
             Next
             Return list
         End Function
 
         ''' <summary>Saves the item's InUse for its store and item.</summary>
         Public Shared Sub UpdateByItemIDEntityID(ByVal entityItem As EntityItem, ByVal transaction As SqlTransaction)
-            ItemsDb.Execute("qryRENVATECEntityItem_UpdateByItemIDEntityID", transaction, "@EntityID", entityItem.EntityID, "@ItemID", entityItem.ItemID, "@InUse", entityItem.InUse)
+            ServicesDb.Execute("qryRENVATECEntityItem_UpdateByItemIDEntityID", transaction, "@EntityID", entityItem.EntityID, "@ItemID", entityItem.ItemID, "@InUse", entityItem.InUse)
         End Sub
 
         ''' <summary>Marks the bill-of-materials production not yet cleared as cleared; answers its stores and items (EntityID, ItemID).</summary>
         Public Shared Function ClearBOMProduction() As DataSet
             Dim ds As New DataSet
-            ds.Tables.Add(ItemsDb.Query("qryRENVATECEntityItem_ClearBOMProduction", Nothing))
+            ds.Tables.Add(ServicesDb.Query("qryRENVATECEntityItem_ClearBOMProduction", Nothing))
             Return ds
         End Function
 
@@ -35,13 +35,13 @@ Namespace Global.Brinofen.Services
         ''' date, from the polled sales and the sales items' recipes (EntityID, ItemID, BusinessDate, UPT).
         ''' </summary>
         Public Shared Function ListCalculatedUPTValues(ByVal day As Date) As DataTable
-            Return ItemsDb.Query("qryRENVATECEntityItem_ListCalculatedUPT", Nothing, "@BusinessDate", day)
+            Return ServicesDb.Query("qryRENVATECEntityItem_ListCalculatedUPT", Nothing, "@BusinessDate", day)
         End Function
 
         ''' <summary>Bulk-copies the values into tbEntityItemUPTTemp, then moves them onto the store items' UPT.</summary>
         Public Shared Sub InsertCalculatedUPTIntoTempTable(ByVal values As DataTable)
             DataHelper.BulkInsert(values.CreateDataReader(), "tbEntityItemUPTTemp", Nothing, Nothing)
-            ItemsDb.Execute("qryRENVATECEntityItem_UpdateUPTFromTemp", Nothing)
+            ServicesDb.Execute("qryRENVATECEntityItem_UpdateUPTFromTemp", Nothing)
         End Sub
     End Class
 End Namespace

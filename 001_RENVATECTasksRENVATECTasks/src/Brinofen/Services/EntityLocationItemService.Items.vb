@@ -5,7 +5,7 @@ Namespace Global.Brinofen.Services
         ''' last days come last, in description order; the others keep their order before them.
         ''' </summary>
         Public Shared Sub UpdateTravelPathSort(ByVal entityID As Long, ByVal entityLocationID As Long, ByVal days As Byte)
-            ItemsDb.Execute("qryRENVATECEntityLocationItem_UpdateTravelPathSort", Nothing, "@EntityID", entityID, "@EntityLocationID", entityLocationID, "@Days", CInt(days))
+            ServicesDb.Execute("qryRENVATECEntityLocationItem_UpdateTravelPathSort", Nothing, "@EntityID", entityID, "@EntityLocationID", entityLocationID, "@Days", CInt(days))
         End Sub
     End Class
 End Namespace

@@ -5,7 +5,7 @@ Namespace Global.Brinofen.Services
     Partial Public Class EntityService
         ''' <summary>Nothing when there is no such entity.</summary>
         Public Shared Function GetEntityByEntityID(ByVal entityId As Long) As Entity
-            Dim table = NotificationData.Query("qryRENVATECEntity_GetByID", "@EntityID", entityId)
+            Dim table = ServicesDb.Query("qryRENVATECEntity_GetByID", Nothing, "@EntityID", entityId)
             If table.Rows.Count = 0 Then Return Nothing
             Return WithContact(New Entity With {.EntityID = entityId, .Entity = Convert.ToString(table.Rows(0)("Entity"))})
         End Function
@@ -21,7 +21,7 @@ Namespace Global.Brinofen.Services
 
         Private Shared Function ListEntities(ByVal entityTypeId As Integer, ByVal onlineOnly As Boolean) As DataSet
             Dim ds As New DataSet
-            ds.Tables.Add(NotificationData.Query("qryRENVATECEntity_List", "@EntityTypeID", entityTypeId, "@OnlineOnly", onlineOnly))
+            ds.Tables.Add(ServicesDb.Query("qryRENVATECEntity_List", Nothing, "@EntityTypeID", entityTypeId, "@OnlineOnly", onlineOnly))
             Return ds
         End Function
     End Class

@@ -5,7 +5,7 @@ Namespace Global.Brinofen.Services
     Public Class ForecastService
         Public Shared Function ListEntriesForGeneration() As ForecastEntryList
             Dim entries As New ForecastEntryList
-            For Each row As DataRow In ForecastDb.Table("qryRENVATECForecast_ListEntriesForGeneration").Rows
+            For Each row As DataRow In ServicesDb.Query("qryRENVATECForecast_ListEntriesForGeneration", Nothing).Rows
                 entries.Add(New ForecastEntry With {.ForecastEntryId = row("ForecastEntryID"), .EntityId = row("EntityID"), .Name = row("Name"), .ForecastRuleName = row("ForecastRuleName")})
             Next
             Return entries
@@ -13,12 +13,12 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>Forecasts the days fromDate .. fromDate + days - 1 of the entry, replacing earlier forecasts of them.</summary>
         Public Shared Sub GenerateAdjusted(ByVal forecastEntryId As Integer, ByVal fromDate As Date, ByVal days As Integer)
-            ForecastDb.Table("qryRENVATECForecast_GenerateAdjusted", "@ForecastEntryID", forecastEntryId, "@FromDate", fromDate.Date, "@Days", days)
+            ServicesDb.Query("qryRENVATECForecast_GenerateAdjusted", Nothing, "@ForecastEntryID", forecastEntryId, "@FromDate", fromDate.Date, "@Days", days)
         End Sub
 
         ''' <summary>Deletes the forecasts of days already gone.</summary>
         Public Shared Sub Purge()
-            ForecastDb.Table("qryRENVATECForecast_Purge")
+            ServicesDb.Query("qryRENVATECForecast_Purge", Nothing)
         End Sub
     End Class
 End Namespace

@@ -6,7 +6,7 @@ Namespace Global.Brinofen.Services
         ''' </summary>
         Public Shared Sub EnterpriseReceiveSupplyOrder(ByVal transactionNum As Long, ByVal receiveDate As Date, ByVal userName As String, ByVal revenueCenter As String,
                                                        ByVal updateInventory As Boolean)
-            ItemsDb.Query("qryRENVATECInventory_ReceiveSupplyOrder", Nothing, "@iTransaction_num", transactionNum, "@ReceiveDate", receiveDate, "@UserName", userName,
+            ServicesDb.Query("qryRENVATECInventory_ReceiveSupplyOrder", Nothing, "@iTransaction_num", transactionNum, "@ReceiveDate", receiveDate, "@UserName", userName,
                           "@RevenueCenter", revenueCenter, "@UpdateInventory", updateInventory)
         End Sub
 
@@ -22,7 +22,7 @@ Namespace Global.Brinofen.Services
 
         Friend Shared Function CompleteTransfer(ByVal transferID As Long, ByVal entityID As Long, ByVal fromStatuses As String, ByVal toStatus As String,
                                                 ByVal completedDate As Date, ByVal userName As String) As Integer
-            Return CInt(ItemsDb.Query("qryRENVATECTransactionTransfer_Complete", Nothing, "@TransactionTransferID", transferID, "@EntityID", entityID,
+            Return CInt(ServicesDb.Query("qryRENVATECTransactionTransfer_Complete", Nothing, "@TransactionTransferID", transferID, "@EntityID", entityID,
                                       "@FromStatuses", fromStatuses, "@ToStatus", toStatus, "@CompletedDate", completedDate, "@CompletedBy", userName).Rows(0)(0))
         End Function
     End Class

@@ -6,7 +6,7 @@ Namespace Global.Brinofen.Services
         ''' </summary>
         Public Shared Sub ClearOnHandValuesForAStore(ByVal entityID As Long, ByVal clearDate As Date, ByVal userID As Long, ByVal userName As String,
                                                      ByVal comment As String, ByVal reasonID As Long)
-            ServicesUtility.Fill("qryRENVATECInventory_ClearOnHandValuesForAStore", "@EntityID", entityID, "@ClearDate", clearDate, "@UserID", userID,
+            ServicesDb.Fill("qryRENVATECInventory_ClearOnHandValuesForAStore", Nothing, "@EntityID", entityID, "@ClearDate", clearDate, "@UserID", userID,
                                  "@UserName", userName, "@Comment", comment, "@ReasonID", reasonID)
         End Sub
     End Class

@@ -4,7 +4,7 @@ Imports Brinofen.BusinessObjects
 Namespace Global.Brinofen.Services
     Partial Public Class ItemService
         Public Shared Function GetByItemID_Reader(ByVal itemID As Long, ByVal transaction As SqlTransaction) As Item
-            Dim rows = ItemsDb.Query("qryRENVATECItem_GetByItemID", transaction, "@ItemID", itemID).Rows
+            Dim rows = ServicesDb.Query("qryRENVATECItem_GetByItemID", transaction, "@ItemID", itemID).Rows
             Return If(rows.Count = 0, Nothing, New Item With {.ItemID = itemID, .ItemCode = rows(0)("ItemCode").ToString(), .Description = rows(0)("Description").ToString()})
         End Function
     End Class

@@ -9,20 +9,20 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>Past days not yet exported as daily sales: MXDayID, EntityID, CalendarDay.</summary>
         Public Shared Function GetPendingDaysForAccountsExport() As DataSet
-            Return ListProcedure("qryMxDay_ListPendingDailySales")
+            Return ServicesDb.Fill("qryMxDay_ListPendingDailySales", Nothing)
         End Function
 
         ''' <summary>Ended weeks not yet exported: MXDayID (the week's last day), EntityID, StartDate, EndDate.</summary>
         Public Shared Function GetPendingWeeksForAccountsExport(ByVal exportType As AccountsExportType) As DataSet
-            Return ListProcedure("qryMxDay_ListPendingWeeks", "@ExportType", CInt(exportType))
+            Return ServicesDb.Fill("qryMxDay_ListPendingWeeks", Nothing, "@ExportType", CInt(exportType))
         End Function
 
         Public Shared Sub UpdateAccountsExport(ByVal mxDayID As Long, ByVal exportType As AccountsExportType)
-            ExecuteProcedure("qryMxDay_UpdateAccountsExport", "@MXDayID", mxDayID, "@ExportType", CInt(exportType))
+            ServicesDb.Execute("qryMxDay_UpdateAccountsExport", Nothing, "@MXDayID", mxDayID, "@ExportType", CInt(exportType))
         End Sub
 
         Public Shared Function ListByEntityDateRange(ByVal entityID As Long, ByVal startDate As Date, ByVal endDate As Date) As DataSet
-            Return ListProcedure("qryMxDay_ListByEntityDateRange", "@EntityID", entityID, "@StartDate", startDate, "@EndDate", endDate)
+            Return ServicesDb.Fill("qryMxDay_ListByEntityDateRange", Nothing, "@EntityID", entityID, "@StartDate", startDate, "@EndDate", endDate)
         End Function
 
         Public Shared Function ListAllByCalendarDay(ByVal entityID As Long, ByVal calendarDay As Date) As DataRow
@@ -31,7 +31,7 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>The trading times of the calendar days startDate to endDate: the first day's start and the last day's end.</summary>
         Public Shared Sub GetForCalendarDayRange(ByVal entityID As Long, ByVal startDate As Date, ByVal endDate As Date, ByRef startTime As DateTime, ByRef endTime As DateTime)
-            Dim row = ServicesUtility.GetFirstRow(ListProcedure("qryMxDay_GetForCalendarDayRange", "@EntityID", entityID, "@StartDate", startDate, "@EndDate", endDate))
+            Dim row = ServicesUtility.GetFirstRow(ServicesDb.Fill("qryMxDay_GetForCalendarDayRange", Nothing, "@EntityID", entityID, "@StartDate", startDate, "@EndDate", endDate))
             startTime = CDate(row("StartTime"))
             endTime = CDate(row("EndTime"))
         End Sub

@@ -24,18 +24,18 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>Logs one event of an entity's monitor; the last argument is not used.</summary>
         Public Shared Sub LogData(ByVal entityId As Long, ByVal type As ServiceType, ByVal func As ServiceFunction, ByVal rawValue As String, ByVal method As LogMethod, ByVal unused As Boolean)
-            NotificationData.Execute("qryRENVATECMonitor_LogData", "@EntityID", entityId, "@ServiceType", type.ToString(),
+            ServicesDb.Execute("qryRENVATECMonitor_LogData", Nothing, "@EntityID", entityId, "@ServiceType", type.ToString(),
                                      "@ServiceFunction", EnumUtils(Of ServiceFunction).GetDescription(func), "@RawValue", rawValue)
         End Sub
 
         Public Shared Sub ProcessRawData()
-            NotificationData.Execute("qryRENVATECMonitor_ProcessRawData")
+            ServicesDb.Execute("qryRENVATECMonitor_ProcessRawData", Nothing)
         End Sub
 
         ''' <summary>The monitors in warning (status 1) or error (2).</summary>
         Public Shared Function GetStoresWithWarningOrError() As MonitorList
             Dim list As New MonitorList
-            For Each row As DataRow In NotificationData.Query("qryRENVATECMonitor_ListWarningOrError").Rows
+            For Each row As DataRow In ServicesDb.Query("qryRENVATECMonitor_ListWarningOrError", Nothing).Rows
                 list.Add(New Monitor With {.EntityID = CLng(row("EntityID")), .Entity = Convert.ToString(row("Entity")),
                     .ServiceType = CStr(row("ServiceType")), .ServiceFunction = CStr(row("ServiceFunction")), .InUse = CBool(row("InUse")),
                     .AlarmActive = CInt(row("AlarmActive")), .ReactivateAlarm = If(row("ReactivateAlarm") Is DBNull.Value, Brinofen.Common.Data.MxConstants.DATETIME_NULL, CDate(row("ReactivateAlarm"))),
@@ -47,7 +47,7 @@ Namespace Global.Brinofen.Services
         End Function
 
         Public Shared Sub UpdateAlertLastSent(ByVal entityId As Long, ByVal type As String, ByVal func As String)
-            NotificationData.Execute("qryRENVATECMonitor_UpdateAlertLastSent", "@EntityID", entityId, "@ServiceType", type, "@ServiceFunction", func)
+            ServicesDb.Execute("qryRENVATECMonitor_UpdateAlertLastSent", Nothing, "@EntityID", entityId, "@ServiceType", type, "@ServiceFunction", func)
         End Sub
     End Class
 End Namespace

@@ -5,7 +5,7 @@ Namespace Global.Brinofen.Services
         ''' <summary>The multi-task of that name with its steps (tbMultiTask, tbMultiTaskStep, tbTask).</summary>
         Public Shared Function GetByName(ByVal name As String) As MultiTask
             Dim multi As New MultiTask With {.Name = name}
-            multi.Steps.AddRange(NotificationData.Query("qryRENVATECMultiTask_ListSteps", "@Name", name).Rows.Cast(Of DataRow).Select(
+            multi.Steps.AddRange(ServicesDb.Query("qryRENVATECMultiTask_ListSteps", Nothing, "@Name", name).Rows.Cast(Of DataRow).Select(
                 Function(r) New MultiTaskStep With {.Sequence = CInt(r("Sequence")), .TaskNameId = CInt(r("TaskNameId")), .TaskDescription = Convert.ToString(r("TaskDescription"))}))
             Return multi
         End Function

@@ -29,7 +29,7 @@ Namespace Global.Brinofen.Services
         ''' <summary>The deliveries of supply orders due on the day.</summary>
         Public Shared Function GetScheduledDeliveriesForDay(ByVal day As Date) As ActionItemInstanceList
             Dim list As New ActionItemInstanceList
-            For Each row As DataRow In ItemsDb.Query("qryRENVATECOrder_ListScheduledDeliveries", Nothing, "@Day", day).Rows
+            For Each row As DataRow In ServicesDb.Query("qryRENVATECOrder_ListScheduledDeliveries", Nothing, "@Day", day).Rows
                 list.Add(New ActionItemInstance With {.ActionItemInstanceID = CLng(row("ActionItemInstanceID")), .ActionItemID = CLng(row("ActionItemID")),
                     .ActionItemDate = CDate(row("ActionItemDate")), .EntityID = CLng(row("EntityID")), .Title = row("Title").ToString(),
                     .TransactionSupplyOrderID = CLng(row("TransactionSupplyOrderID")), .ActionItem = New ActionItem With {.ActionItemID = CLng(row("ActionItemID"))}})
@@ -40,13 +40,13 @@ Namespace Global.Brinofen.Services
         ''' <summary>Deletes the saved instances dated fromDate to toDate; 0 for the item, store or type means any.</summary>
         Public Shared Function DeleteActionItem(ByVal actionItemID As Long, ByVal entityID As Long, ByVal actionTypeID As Integer, ByVal fromDate As Date,
                                                 ByVal toDate As Date, ByVal transaction As SqlTransaction) As Integer
-            Return CInt(ItemsDb.Query("qryRENVATECActionItemInstance_Delete", transaction, "@ActionItemID", actionItemID, "@EntityID", entityID,
+            Return CInt(ServicesDb.Query("qryRENVATECActionItemInstance_Delete", transaction, "@ActionItemID", actionItemID, "@EntityID", entityID,
                                       "@ActionTypeID", actionTypeID, "@FromDate", fromDate, "@ToDate", toDate).Rows(0)(0))
         End Function
 
         Private Shared Function ListOrders(ByVal fromDate As Date, ByVal toDate As Date) As ActionItemInstanceList
             Dim list As New ActionItemInstanceList
-            For Each row As DataRow In ItemsDb.Query("qryRENVATECOrder_ListScheduledOrders", Nothing, "@FromDate", fromDate, "@ToDate", toDate).Rows
+            For Each row As DataRow In ServicesDb.Query("qryRENVATECOrder_ListScheduledOrders", Nothing, "@FromDate", fromDate, "@ToDate", toDate).Rows
                 Dim item As New ActionItem With {.ActionItemID = CLng(row("ActionItemID")), .Title = row("Title").ToString(), .EntityID = CLng(row("EntityID")),
                     .VendorID = MxDataUtility.LongValue(row("VendorID"), 0), .OrderClassID = MxDataUtility.IntegerValue(row("OrderClassID"), 0),
                     .OrderCutoffMinutes = CInt(row("OrderCutoffMinutes")), .DerivedItemOffset = CInt(row("DerivedItemOffset")),

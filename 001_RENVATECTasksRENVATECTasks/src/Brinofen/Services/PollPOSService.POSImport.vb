@@ -4,7 +4,7 @@ Namespace Global.Brinofen.Services
     Partial Public Class PollPOSService
         ''' <summary>The POS pollPosId when the store polls it (tbPollConfiguration), or Nothing.</summary>
         Public Shared Function GetEntityByPollPosId(ByVal pollPosId As Long, ByVal entityID As Long) As PollPos
-            Dim rows = PollingData.Procedure("qryRENVATECPollPOS_GetByPollPOSIDEntityID", "@PollPOSID", CInt(pollPosId), "@EntityID", CInt(entityID)).Rows
+            Dim rows = ServicesDb.Query("qryRENVATECPollPOS_GetByPollPOSIDEntityID", Nothing, "@PollPOSID", CInt(pollPosId), "@EntityID", CInt(entityID)).Rows
             If rows.Count = 0 Then Return Nothing
             Return New PollPos With {.PollPOSID = CInt(rows(0)("PollPOSID")), .RegisterType = CStr(rows(0)("RegisterType"))}
         End Function
@@ -19,7 +19,7 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>The store of a POS's register (tbPollPOSRegister), 0 for none; kept until the cache is flushed.</summary>
         Public Shared Function GetEntityIDByRegister(ByVal pollPosId As Integer, ByVal registerId As Integer) As Long
-            Return _registerEntities.GetOrAdd(pollPosId & "/" & registerId, Function(k) CLng(If(PollingData.ProcedureValue("qryRENVATECPollPOSRegister_GetEntityID", "@PollPOSID", pollPosId, "@RegisterID", registerId), 0)))
+            Return _registerEntities.GetOrAdd(pollPosId & "/" & registerId, Function(k) CLng(If(ServicesDb.Scalar("qryRENVATECPollPOSRegister_GetEntityID", Nothing, "@PollPOSID", pollPosId, "@RegisterID", registerId), 0)))
         End Function
     End Class
 End Namespace

@@ -5,12 +5,12 @@ Namespace Global.Brinofen.Services
     Partial Public Class PollPOSService
         ''' <summary>0 when there is no such POS.</summary>
         Public Shared Function GetPollPosIdByRegisterType(ByVal registerType As String) As Integer
-            Return CInt(If(PollingData.ProcedureValue("qryRENVATECPollPOS_GetByRegisterType", "@RegisterType", registerType), 0))
+            Return CInt(If(ServicesDb.Scalar("qryRENVATECPollPOS_GetByRegisterType", Nothing, "@RegisterType", registerType), 0))
         End Function
 
         ''' <summary>The store's POS, or Nothing. context is not used.</summary>
         Public Shared Function GetPollPOSByEntityID(ByVal entityID As Long, ByVal context As Object) As PollPos
-            Dim rows = PollingData.Procedure("qryRENVATECPollPOS_GetByEntityID", "@EntityID", CInt(entityID)).Rows
+            Dim rows = ServicesDb.Query("qryRENVATECPollPOS_GetByEntityID", Nothing, "@EntityID", CInt(entityID)).Rows
             If rows.Count = 0 Then Return Nothing
             Return New PollPos With {.PollPOSID = CInt(rows(0)("PollPOSID")), .RegisterType = CStr(rows(0)("RegisterType"))}
         End Function
@@ -19,7 +19,7 @@ Namespace Global.Brinofen.Services
     Partial Public Class PollConfigurationService
         ''' <summary>The store that polls under that POS store code, or Nothing.</summary>
         Public Shared Function GetPollConfiguration_ByPOSStoreCode(ByVal posStoreCode As String) As PollConfiguration
-            Dim rows = PollingData.Procedure("qryRENVATECPollConfiguration_GetByPOSStoreCode", "@POSStoreCode", posStoreCode).Rows
+            Dim rows = ServicesDb.Query("qryRENVATECPollConfiguration_GetByPOSStoreCode", Nothing, "@POSStoreCode", posStoreCode).Rows
             If rows.Count = 0 Then Return Nothing
             Return New PollConfiguration With {.EntityID = CInt(rows(0)("EntityID")), .PollPOSID = CInt(rows(0)("PollPOSID")), .POSStoreCode = posStoreCode}
         End Function
@@ -29,7 +29,7 @@ Namespace Global.Brinofen.Services
         ''' <summary>The store's registers of that POS: RegisterID, RegisterPosition.</summary>
         Public Shared Function GetByEntityIDPollPOSID(ByVal entityID As Long, ByVal pollPosID As Integer) As DataSet
             Dim ds As New DataSet
-            ds.Tables.Add(PollingData.Procedure("qryRENVATECPollPOSRegister_GetByEntityIDPollPOSID", "@EntityID", CInt(entityID), "@PollPOSID", pollPosID))
+            ds.Tables.Add(ServicesDb.Query("qryRENVATECPollPOSRegister_GetByEntityIDPollPOSID", Nothing, "@EntityID", CInt(entityID), "@PollPOSID", pollPosID))
             Return ds
         End Function
     End Class

@@ -3,7 +3,7 @@ Namespace Global.Brinofen.Services
     Public Class RewardsCustomerCardsService
         ''' <summary>Makes the new cards active from now.</summary>
         Public Shared Sub InitialiseNewCards()
-            ForecastDb.Table("qryRENVATECLoyaltyCard_InitialiseNew")
+            ServicesDb.Query("qryRENVATECLoyaltyCard_InitialiseNew", Nothing)
         End Sub
     End Class
 End Namespace

@@ -5,7 +5,7 @@ Namespace Global.Brinofen.Services
         ''' one made to a recipe at the sum of its ingredients' quantities times their unit costs.
         ''' </summary>
         Public Shared Sub ProcessItemCosting()
-            ItemsDb.Execute("qryRENVATECEntitySalesItem_ProcessItemCosting", Nothing)
+            ServicesDb.Execute("qryRENVATECEntitySalesItem_ProcessItemCosting", Nothing)
         End Sub
     End Class
 End Namespace

@@ -7,7 +7,7 @@ Namespace Global.Brinofen.Services
     Public Class ServiceMethodTaskService
         ''' <summary>The service method of that name, or Nothing.</summary>
         Public Shared Function GetServiceMethod(ByVal name As String) As ServiceMethod
-            Dim rows = ForecastDb.Table("qryRENVATECServiceMethod_Get", "@ServiceMethodName", name).Rows
+            Dim rows = ServicesDb.Query("qryRENVATECServiceMethod_Get", Nothing, "@ServiceMethodName", name).Rows
             If rows.Count = 0 Then Return Nothing
             Return New ServiceMethod With {.Name = rows(0)("ServiceMethodName"), .TypeName = rows(0)("TypeName"), .MethodName = rows(0)("MethodName")}
         End Function

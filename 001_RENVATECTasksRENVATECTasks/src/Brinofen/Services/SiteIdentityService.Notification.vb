@@ -10,7 +10,7 @@ Namespace Global.Brinofen.Services
         End Function
 
         Private Shared Function SiteIdentityColumn(ByVal entityId As Long, ByVal column As String) As String
-            Dim table = NotificationData.Query("qryRENVATECSiteIdentity_GetByEntityID", "@EntityID", entityId)
+            Dim table = ServicesDb.Query("qryRENVATECSiteIdentity_GetByEntityID", Nothing, "@EntityID", entityId)
             Return If(table.Rows.Count = 0, "", CStr(table.Rows(0)(column)))
         End Function
     End Class

@@ -29,13 +29,13 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>The saved settings and stylesheets of the data import task of that name (for the Server Manager).</summary>
         Public Shared Function GetDataImport(ByVal name As String) As DataImportTask
-            Dim rows = ItemsDb.Query("qryRENVATECTaskDataImport_Get", Nothing, "@TaskName", name).Rows
+            Dim rows = ServicesDb.Query("qryRENVATECTaskDataImport_Get", Nothing, "@TaskName", name).Rows
             If rows.Count = 0 Then Throw New ArgumentException("No data import task is saved under the name " & name)
             Dim task As New DataImportTask
             For Each p In GetType(DataImportTask).GetProperties().Where(Function(x) rows(0).Table.Columns.Contains(x.Name) AndAlso Not IsDBNull(rows(0)(x.Name)))
                 p.SetValue(task, Convert.ChangeType(rows(0)(p.Name), p.PropertyType))
             Next
-            task.DataImportXSLTList = ItemsDb.Query("qryRENVATECTaskDataImportXSLT_List", Nothing, "@TaskNameId", rows(0)("TaskNameId")).Rows.Cast(Of DataRow)().
+            task.DataImportXSLTList = ServicesDb.Query("qryRENVATECTaskDataImportXSLT_List", Nothing, "@TaskNameId", rows(0)("TaskNameId")).Rows.Cast(Of DataRow)().
                 Select(Function(r) New DataImportXSLT With {.TaskNameId = CInt(r("TaskNameId")), .XSLT = CStr(r("XSLT"))}).ToList()
             Return task
         End Function
@@ -43,7 +43,7 @@ Namespace Global.Brinofen.Services
         Private Shared Sub AddDataImportXSLTs(ByVal nameId As Integer, ByVal xslts As List(Of DataImportXSLT))
             If nameId <= 0 OrElse xslts Is Nothing Then Exit Sub
             For i = 0 To xslts.Count - 1
-                ItemsDb.Execute("qryRENVATECTaskDataImportXSLT_Add", Nothing, "@TaskNameId", nameId, "@Sequence", i + 1, "@XSLT", xslts(i).XSLT)
+                ServicesDb.Execute("qryRENVATECTaskDataImportXSLT_Add", Nothing, "@TaskNameId", nameId, "@Sequence", i + 1, "@XSLT", xslts(i).XSLT)
             Next
         End Sub
     End Class

@@ -10,7 +10,7 @@ Namespace Global.Brinofen.Services
     Partial Public Class TaskService
         Friend Shared Function RunPOSImport(ByVal procedure As String, ByVal names As String, ByVal values() As Object) As Integer
             Dim nameValues = names.Split(","c).SelectMany(Function(n, i) New Object() {"@" & n, values(i)}).ToArray()
-            Return CInt(If(PollingData.ProcedureValue(procedure, nameValues), 0))
+            Return CInt(If(ServicesDb.Scalar(procedure, Nothing, nameValues), 0))
         End Function
 
         Private Const ARTSColumns = "DataDirectory,FileMask,MessageQueueNumber,LogLevel,LogEnabled,RunAsync,AutoMode,ArchiveDays,ErrorDays,FilesPerProcess,FileDelay,TransactionDelay,DBDelay,CompressArchiveTLD"
@@ -61,7 +61,7 @@ Namespace Global.Brinofen.Services
         ''' <summary>The Compris TLog tasks' definitions.</summary>
         Public Shared Function GetComprisTLog() As ComprisTLogTaskList
             Dim list As New ComprisTLogTaskList
-            For Each row As DataRow In PollingData.Procedure("qryRENVATECTaskComprisTLog_List").Rows
+            For Each row As DataRow In ServicesDb.Query("qryRENVATECTaskComprisTLog_List", Nothing).Rows
                 list.Add(New ComprisTLogTask With {.TaskName = CStr(row("TaskName")), .RunAsync = CBool(row("RunAsync")), .AutoStart = CBool(row("AutoStart")),
                     .PollingDirectory = CStr(row("PollingDirectory")), .MaxFiles = CInt(row("MaxFiles")), .MessageQueueNumber = CInt(row("MessageQueueNumber"))})
             Next

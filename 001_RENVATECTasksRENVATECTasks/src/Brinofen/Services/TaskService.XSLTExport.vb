@@ -26,17 +26,17 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>The task's profiles: XSLTManagerID.</summary>
         Public Shared Function GetXSLTExportDetails(ByVal taskNameId As Integer) As DataSet
-            Return ServicesUtility.Fill("qryRENVATECTaskXSLTExportDetail_ListByTaskNameId", "@TaskNameId", taskNameId)
+            Return ServicesDb.Fill("qryRENVATECTaskXSLTExportDetail_ListByTaskNameId", Nothing, "@TaskNameId", taskNameId)
         End Function
 
         ''' <summary>The task's zones: ZoneID.</summary>
         Public Shared Function GetXSLTExportZones(ByVal taskNameId As Integer) As DataSet
-            Return ServicesUtility.Fill("qryRENVATECTaskXSLTExportZone_ListByTaskNameId", "@TaskNameId", taskNameId)
+            Return ServicesDb.Fill("qryRENVATECTaskXSLTExportZone_ListByTaskNameId", Nothing, "@TaskNameId", taskNameId)
         End Function
 
         ''' <summary>The stored definition of that name, or Nothing.</summary>
         Public Shared Function GetXSLTExport(ByVal name As String) As XSLTExportTask
-            Dim row = ServicesUtility.GetFirstRow(ServicesUtility.Fill("qryRENVATECTaskXSLTExport_GetByName", "@TaskName", name))
+            Dim row = ServicesUtility.GetFirstRow(ServicesDb.Fill("qryRENVATECTaskXSLTExport_GetByName", Nothing, "@TaskName", name))
             If row Is Nothing Then Return Nothing
             Dim task As New XSLTExportTask
             For Each column As DataColumn In row.Table.Columns

@@ -12,7 +12,7 @@ Namespace Global.Brinofen.Services
         End Function
 
         Private Shared Function CountsSince(ByVal entityID As Long, ByVal itemID As Long, ByVal countedFrom As Date, ByVal transaction As SqlTransaction) As DataRow
-            Return ItemsDb.Query("qryRENVATECTransactionStockCount_CountsSince", transaction, "@EntityID", entityID, "@ItemID", itemID, "@CountDate", countedFrom).Rows(0)
+            Return ServicesDb.Query("qryRENVATECTransactionStockCount_CountsSince", transaction, "@EntityID", entityID, "@ItemID", itemID, "@CountDate", countedFrom).Rows(0)
         End Function
     End Class
 End Namespace

@@ -11,7 +11,7 @@ Namespace Global.Brinofen.Services
         Implements ITransactionSupplyOrderService
 
         Public Function GetUnReconciledPurchaseOrders(ByVal entityId As Integer, ByVal vendorId As Integer, ByVal supplyOrderId As Integer, ByVal range As DateTimeRange) As IEnumerable(Of PurchaseOrder) Implements ITransactionSupplyOrderService.GetUnReconciledPurchaseOrders
-            Dim rows = ItemsDb.Query("qryRENVATECTransactionSupplyOrder_ListUnReconciled", Nothing, "@EntityID", entityId, "@VendorID", vendorId, "@TransactionSupplyOrderID", supplyOrderId,
+            Dim rows = ServicesDb.Query("qryRENVATECTransactionSupplyOrder_ListUnReconciled", Nothing, "@EntityID", entityId, "@VendorID", vendorId, "@TransactionSupplyOrderID", supplyOrderId,
                                      "@StartDate", range.Start, "@EndDate", range.End).Rows.Cast(Of DataRow)()
             Return rows.GroupBy(Function(r) CInt(r("TransactionSupplyOrderID"))).Select(
                 Function(g)

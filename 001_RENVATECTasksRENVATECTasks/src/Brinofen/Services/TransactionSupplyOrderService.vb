@@ -19,7 +19,7 @@ Namespace Global.Brinofen.Services
         ''' with emailOrders each is mailed to its vendor. False when none is made.
         ''' </summary>
         Public Shared Function CreateSupplyOrders(ByVal entityID As Long, ByVal salesOrderID As Long, ByVal dateDue As Date, ByVal createdBy As String, ByVal emailOrders As Boolean) As Boolean
-            Dim made = ItemsDb.Query("qryRENVATECTransactionSupplyOrder_CreateFromSalesOrder", Nothing, "@EntityID", entityID, "@TransactionSalesOrderID", salesOrderID,
+            Dim made = ServicesDb.Query("qryRENVATECTransactionSupplyOrder_CreateFromSalesOrder", Nothing, "@EntityID", entityID, "@TransactionSalesOrderID", salesOrderID,
                                      "@RequiredDate", dateDue, "@CreatedBy", createdBy).Rows
             If emailOrders Then
                 For Each row As DataRow In made
@@ -31,12 +31,12 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>A vendor whose orders are received only once it has sent a shipping notice.</summary>
         Public Shared Function IsReceiveWithShippingNoticeOnlyVendor(ByVal vendorCode As String) As Boolean
-            Dim rows = ItemsDb.Query("qryRENVATECVendor_GetByVendorCode", Nothing, "@VendorCode", vendorCode).Rows
+            Dim rows = ServicesDb.Query("qryRENVATECVendor_GetByVendorCode", Nothing, "@VendorCode", vendorCode).Rows
             Return rows.Count > 0 AndAlso CBool(rows(0)("ReceiveWithShippingNoticeOnly"))
         End Function
 
         Private Shared Function List(ByVal transactionNum As Long, ByVal salesOrderID As Long, ByVal transaction As SqlTransaction) As List(Of TransactionSupplyOrder)
-            Return ItemsDb.Query("qryRENVATECTransactionSupplyOrder_List", transaction, "@iTransaction_num", transactionNum, "@TransactionSalesOrderID", salesOrderID).Rows.
+            Return ServicesDb.Query("qryRENVATECTransactionSupplyOrder_List", transaction, "@iTransaction_num", transactionNum, "@TransactionSalesOrderID", salesOrderID).Rows.
                 Cast(Of DataRow).Select(Function(r) New TransactionSupplyOrder With {.iTransaction_num = CLng(r("iTransaction_num")), .EntityID = CLng(r("EntityID")),
                     .VendorID = MxDataUtility.LongValue(r("VendorID"), 0), .TransactionSalesOrderID = MxDataUtility.LongValue(r("TransactionSalesOrderID"), Long.MinValue),
                     .sVendor_cd = MxDataUtility.StringValue(r("sVendor_cd")), .sVendor_nm = MxDataUtility.StringValue(r("sVendor_nm")), .sStatus = CStr(r("sStatus")),
@@ -49,14 +49,14 @@ Namespace Global.Brinofen.Services
     Public Class TransactionSalesOrderDetailService
         ''' <summary>The quantity of all the sales order's lines.</summary>
         Public Shared Function GetTotalOrderQty(ByVal salesOrderID As Long) As Decimal
-            Return CDec(ItemsDb.Query("qryRENVATECTransactionSalesOrderDetail_GetTotalOrderQty", Nothing, "@TransactionSalesOrderID", salesOrderID).Rows(0)(0))
+            Return CDec(ServicesDb.Query("qryRENVATECTransactionSalesOrderDetail_GetTotalOrderQty", Nothing, "@TransactionSalesOrderID", salesOrderID).Rows(0)(0))
         End Function
     End Class
 
     Public Class ItemQtyService
         ''' <summary>Sets each store item's quantity on order from the open supply orders (entityID 0: every store).</summary>
         Public Shared Sub UpdateFromSupplyOrderDetail(ByVal entityID As Long)
-            ItemsDb.Query("qryRENVATECItemQty_UpdateFromSupplyOrderDetail", Nothing, "@EntityID", entityID)
+            ServicesDb.Query("qryRENVATECItemQty_UpdateFromSupplyOrderDetail", Nothing, "@EntityID", entityID)
         End Sub
     End Class
 
@@ -66,7 +66,7 @@ Namespace Global.Brinofen.Services
         End Function
 
         Public Shared Function GetOrderClassText(ByVal orderClassID As Integer) As String
-            Dim rows = ItemsDb.Query("qryRENVATECOrderClass_GetByID", Nothing, "@OrderClassID", orderClassID).Rows
+            Dim rows = ServicesDb.Query("qryRENVATECOrderClass_GetByID", Nothing, "@OrderClassID", orderClassID).Rows
             Return If(rows.Count = 0, "", CStr(rows(0)(0)))
         End Function
     End Class

@@ -18,15 +18,15 @@ Namespace Global.Brinofen.Services
         ''' its zone; or, given a store and a profile, of those two alone.
         ''' </summary>
         Public Shared Function ListAllPendingExports(Optional ByVal entityID As Long? = Nothing, Optional ByVal xsltManagerID As Long? = Nothing, Optional ByVal currentDay As Boolean = False) As DataSet
-            Return ServicesUtility.Fill("qryRENVATECXSLTManager_ListPendingExports", "@EntityID", entityID, "@XSLTManagerID", xsltManagerID, "@CurrentDay", currentDay)
+            Return ServicesDb.Fill("qryRENVATECXSLTManager_ListPendingExports", Nothing, "@EntityID", entityID, "@XSLTManagerID", xsltManagerID, "@CurrentDay", currentDay)
         End Function
 
         Public Shared Function ListAllDetailsByXSLTManagerID(ByVal xsltManagerID As Long) As DataSet
-            Return ServicesUtility.Fill("qryRENVATECXSLTManagerDetail_ListByXSLTManagerID", "@XSLTManagerID", xsltManagerID)
+            Return ServicesDb.Fill("qryRENVATECXSLTManagerDetail_ListByXSLTManagerID", Nothing, "@XSLTManagerID", xsltManagerID)
         End Function
 
         Public Shared Function ListAllScriptsByXSLTManagerID(ByVal xsltManagerID As Long) As DataSet
-            Return ServicesUtility.Fill("qryRENVATECXSLTManagerScript_ListByXSLTManagerID", "@XSLTManagerID", xsltManagerID)
+            Return ServicesDb.Fill("qryRENVATECXSLTManagerScript_ListByXSLTManagerID", Nothing, "@XSLTManagerID", xsltManagerID)
         End Function
 
         ''' <summary>
@@ -58,7 +58,7 @@ Namespace Global.Brinofen.Services
                             Dim period = ServicesUtility.GetFirstRow(MXDayService.GetPeriodByTradingDayFrequency(CLng(pending("POSDayID")), pending("Frequency").ToString()))
                             If period IsNot Nothing Then
                                 Dim parameters = ListAllDetailsByXSLTManagerID(xsltManagerID).Tables(0).Rows.Cast(Of DataRow)().SelectMany(Function(p) {p("Name"), If(p("Name").ToString() = "@EntityID", entityID, period(p("Name").ToString().TrimStart("@"c)))})
-                                Dim results = ServicesUtility.Fill(pending("StoredProcedure").ToString(), parameters.ToArray())
+                                Dim results = ServicesDb.Fill(pending("StoredProcedure").ToString(), Nothing, parameters.ToArray())
                                 Dim name = Path.Combine(task.ExportDestination, ExportFileName(pending("FileName").ToString(), store, CDate(period("CurrentDate"))))
                                 If task.PeriodEndDateInFilename Then name = Path.ChangeExtension(name, Nothing) & Format(CDate(period("EndDate")), "_yyyyMMdd") & Path.GetExtension(name)
                                 If (results.Tables(0).Rows.Count > 0 OrElse task.CreateEmptyFiles) AndAlso (task.OverwriteExistingFiles OrElse Not File.Exists(name)) Then

@@ -15,7 +15,7 @@ Namespace Global.RENVATEC.Generic
             For Each line In IO.File.ReadAllLines(IO.Path.Combine(directory, fileName)).Where(Function(l) l.Trim() <> "")
                 Dim fields = line.Split(","c, ControlChars.Tab), quantity As Decimal
                 If fields.Length = 2 AndAlso Decimal.TryParse(fields(1), NumberStyles.Number, CultureInfo.InvariantCulture, quantity) AndAlso
-                   ItemsDb.Query("qryRENVATECTransactionStockCount_InsertByBarcode", Nothing, "@StoreNumber", IO.Path.GetFileName(directory), "@Barcode", fields(0).Trim(),
+                   ServicesDb.Query("qryRENVATECTransactionStockCount_InsertByBarcode", Nothing, "@StoreNumber", IO.Path.GetFileName(directory), "@Barcode", fields(0).Trim(),
                                  "@Quantity", quantity, "@CountDate", Date.Now, "@DeviceID", deviceID, "@FileName", fileName).Rows.Count > 0 Then
                     counted += 1
                 Else
@@ -27,12 +27,12 @@ Namespace Global.RENVATEC.Generic
 
         ''' <summary>Costs the store's sales items that are the item itself at the average cost.</summary>
         Public Shared Sub UpdateEntitySalesItem(ByVal entityID As String, ByVal itemID As String, ByVal averageCost As String)
-            ItemsDb.Execute("qryRENVATECEntitySalesItem_UpdateCost", Nothing, "@EntityID", CLng(entityID), "@ItemID", CLng(itemID), "@Cost", CDec(averageCost))
+            ServicesDb.Execute("qryRENVATECEntitySalesItem_UpdateCost", Nothing, "@EntityID", CLng(entityID), "@ItemID", CLng(itemID), "@Cost", CDec(averageCost))
         End Sub
 
         ''' <summary>Costs again the store's sales items whose recipe holds the item.</summary>
         Public Shared Sub UpdateEntityRecipeItems(ByVal entityID As String, ByVal itemID As String)
-            ItemsDb.Execute("qryRENVATECEntitySalesItem_UpdateRecipeCost", Nothing, "@EntityID", CLng(entityID), "@ItemID", CLng(itemID))
+            ServicesDb.Execute("qryRENVATECEntitySalesItem_UpdateRecipeCost", Nothing, "@EntityID", CLng(entityID), "@ItemID", CLng(itemID))
         End Sub
     End Class
 End Namespace

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports Brinofen.Configuration
 Imports Brinofen.Common.Data
 
@@ -54,21 +53,10 @@ Namespace Global.RENVATEC.Generic
 
         ''' <summary>Writes one row of the audit log (tbAuditLog).</summary>
         Public Sub SetAuditEntry(ByVal dDate As Date, ByVal sCategory As String, ByVal sTitle As String, ByVal sMessage As String, ByVal iValue1 As Integer, ByVal iValue2 As Integer, ByVal sSource As String, ByVal sUser As String, Optional ByVal sApplication As String = "")
-            RunProcedure("qryRENVATECAuditLog_Insert", New Dictionary(Of String, Object) From {
-                {"@AuditDate", dDate}, {"@Category", sCategory}, {"@Title", sTitle}, {"@Message", sMessage},
-                {"@Value1", iValue1}, {"@Value2", iValue2}, {"@Source", sSource}, {"@UserName", sUser}, {"@Application", sApplication}})
+            Brinofen.Services.ServicesDb.Execute("qryRENVATECAuditLog_Insert", Nothing, "@AuditDate", dDate, "@Category", sCategory, "@Title", sTitle, "@Message", sMessage,
+                "@Value1", iValue1, "@Value2", iValue2, "@Source", sSource, "@UserName", sUser, "@Application", sApplication)
         End Sub
 
-        Friend Sub RunProcedure(ByVal sProcedure As String, ByVal parameters As Dictionary(Of String, Object))
-            Using conn As New SqlConnection(MxAppSettings.ConnectionString), command As New SqlCommand(sProcedure, conn)
-                command.CommandType = CommandType.StoredProcedure
-                For Each parameter In parameters
-                    command.Parameters.AddWithValue(parameter.Key, If(parameter.Value, DBNull.Value))
-                Next
-                conn.Open()
-                command.ExecuteNonQuery()
-            End Using
-        End Sub
     End Module
 
     ''' <summary>The log of polling and processing runs (tbPolledLog).</summary>
@@ -76,10 +64,9 @@ Namespace Global.RENVATEC.Generic
         Public Shared Sub PolledLog_Insert(ByVal sEntityID As String, ByVal sPollDate As String, ByVal sPollTime As String, ByVal sFileName As String, ByVal sRegisterID As String,
                                            ByVal sPOSType As String, ByVal iStatus As Integer, ByVal sMessage As String, ByVal sUserName As String, ByVal iRecords As Integer,
                                            ByVal iErrors As Integer, ByVal sDetail As String, ByVal sPage As String, ByVal sProcedure As String, ByVal sExtra As String)
-            RunProcedure("qryRENVATECPolledLog_Insert", New Dictionary(Of String, Object) From {
-                {"@EntityID", sEntityID}, {"@PollDate", sPollDate}, {"@PollTime", sPollTime}, {"@FileName", sFileName}, {"@RegisterID", sRegisterID},
-                {"@POSType", sPOSType}, {"@Status", iStatus}, {"@Message", sMessage}, {"@UserName", sUserName}, {"@Records", iRecords},
-                {"@Errors", iErrors}, {"@Detail", sDetail}, {"@Page", sPage}, {"@ProcName", sProcedure}, {"@Extra", sExtra}})
+            Brinofen.Services.ServicesDb.Execute("qryRENVATECPolledLog_Insert", Nothing, "@EntityID", sEntityID, "@PollDate", sPollDate, "@PollTime", sPollTime, "@FileName", sFileName, "@RegisterID", sRegisterID,
+                "@POSType", sPOSType, "@Status", iStatus, "@Message", sMessage, "@UserName", sUserName, "@Records", iRecords,
+                "@Errors", iErrors, "@Detail", sDetail, "@Page", sPage, "@ProcName", sProcedure, "@Extra", sExtra)
         End Sub
     End Class
 

@@ -14,7 +14,7 @@ Namespace Global.RENVATEC.Generic
         End Function
 
         Public Sub RENVATECServerRequest_UpdateStatus(ByVal sServerRequestID As String, ByVal status As ServerRequest_Status)
-            RunProcedure("qryRENVATECServerRequest_UpdateStatus", New Dictionary(Of String, Object) From {{"@ServerRequestID", CInt(sServerRequestID)}, {"@Status", CInt(status)}})
+            Brinofen.Services.ServicesDb.Execute("qryRENVATECServerRequest_UpdateStatus", Nothing, "@ServerRequestID", CInt(sServerRequestID), "@Status", CInt(status))
         End Sub
     End Module
 End Namespace

@@ -5,8 +5,7 @@ Namespace Global.RENVATEC.Generic
         ''' become its head-office billing row for the fiscal year and period, ready to invoice.
         ''' </summary>
         Public Sub SubmitEntityForWeek(ByVal sEntityID As String, ByVal sFiscalYear As String, ByVal sStartDate As String, ByVal sEndDate As String, ByVal sPeriodNo As String)
-            RunProcedure("qryRENVATECTransactionHOBilling_Submit", New Dictionary(Of String, Object) From {
-                {"@EntityID", CLng(sEntityID)}, {"@FiscalYear", sFiscalYear}, {"@StartDate", CDate(sStartDate)}, {"@EndDate", CDate(sEndDate)}, {"@PeriodNo", CInt(sPeriodNo)}})
+            Brinofen.Services.ServicesDb.Execute("qryRENVATECTransactionHOBilling_Submit", Nothing, "@EntityID", CLng(sEntityID), "@FiscalYear", sFiscalYear, "@StartDate", CDate(sStartDate), "@EndDate", CDate(sEndDate), "@PeriodNo", CInt(sPeriodNo))
         End Sub
     End Module
 End Namespace

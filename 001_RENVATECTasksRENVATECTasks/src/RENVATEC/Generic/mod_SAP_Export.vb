@@ -37,7 +37,7 @@ Namespace Global.RENVATEC.Generic
         Private Sub WriteSales(ByVal kind As String, ByVal startDate As String, ByVal endDate As String, ByVal postingDate As String, ByVal byDay As Boolean, ByVal mannedBPOSOnly As Boolean)
             Dim first = CDate(startDate), last = CDate(endDate)
             Dim lines As New List(Of String)
-            For Each row As DataRow In ForecastDb.Table("qryRENVATECSAPExport_ListSales", "@StartDate", first, "@EndDate", last, "@ByDay", byDay, "@MannedBPOSOnly", mannedBPOSOnly).Rows
+            For Each row As DataRow In ServicesDb.Query("qryRENVATECSAPExport_ListSales", Nothing, "@StartDate", first, "@EndDate", last, "@ByDay", byDay, "@MannedBPOSOnly", mannedBPOSOnly).Rows
                 Dim days = If(byDay, Format(row("BusinessDate"), "yyyyMMdd"), Format(first, "yyyyMMdd") & "|" & Format(last, "yyyyMMdd"))
                 Dim posting = If(postingDate <> "", postingDate, If(byDay, Format(row("BusinessDate"), "yyyyMMdd"), Format(last, "yyyyMMdd")))
                 lines.Add(String.Join("|", posting, days, row("CostCentre"), row("PollItem"),

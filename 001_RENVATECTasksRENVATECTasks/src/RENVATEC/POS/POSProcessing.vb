@@ -16,7 +16,7 @@ Namespace Global.RENVATEC.POS
                 Dim rows = ds.Tables(0).Rows
                 For i = 0 To rows.Count - 1
                     Dim row = rows(i)
-                    PollingData.Procedure("qryRENVATECPolledData_Insert", "@EntityID", CInt(entityId), "@PollPOSID", posTypeId, "@MessageID", uniqueMessageId,
+                    ServicesDb.Query("qryRENVATECPolledData_Insert", Nothing, "@EntityID", CInt(entityId), "@PollPOSID", posTypeId, "@MessageID", uniqueMessageId,
                         "@RowNo", i, "@RecordType", Value(row, "RecordType"), "@RecordSubType", Value(row, "RecordSubType"), "@TransactionID", Value(row, "TransactionId"),
                         "@RegisterID", Value(row, "RegisterId"), "@ClerkID", Value(row, "ClerkId"), "@CustomerID", Value(row, "CustomerID"),
                         "@TransactionDate", Date.Parse(CStr(row("PollDate"))), "@PollItem", Value(row, "PLUCode"), "@PLUCodeID", Value(row, "PLUCodeId"),
@@ -34,7 +34,7 @@ Namespace Global.RENVATEC.POS
             Try
                 For Each row As DataRow In msg.GetTransaction().Tables(0).Rows
                     If CStr(row("RecordType")) = "I" Then
-                        PollingData.Procedure("qryRENVATECInventorySales_Insert", "@EntityID", CInt(msg.EntityId), "@PollPOSID", msg.POSTypeId,
+                        ServicesDb.Query("qryRENVATECInventorySales_Insert", Nothing, "@EntityID", CInt(msg.EntityId), "@PollPOSID", msg.POSTypeId,
                             "@TransactionDate", Date.Parse(CStr(row("PollDate"))), "@PLUCode", Value(row, "PLUCode"), "@Quantity", Value(row, "PollCount"), "@Amount", Value(row, "PollAmount"))
                     End If
                 Next
@@ -57,7 +57,7 @@ Namespace Global.RENVATEC.POS
                                                      ByVal clerkId As Integer, ByVal clerkName As String, ByVal polledDate As Date, ByVal payRate As Decimal,
                                                      ByVal posJobCode As String, ByVal externalReference As String, ByVal punchAction As String,
                                                      ByVal punchHours As Decimal, ByVal msg As mxPolledData_TA_Message) As Boolean
-            PollingData.Procedure("qryRENVATECAttendance_Insert", "@EntityID", CInt(entityId), "@PollPOSID", posTypeId, "@TransactionID", transactionId,
+            ServicesDb.Query("qryRENVATECAttendance_Insert", Nothing, "@EntityID", CInt(entityId), "@PollPOSID", posTypeId, "@TransactionID", transactionId,
                 "@AttendanceType", attendanceType, "@ClerkID", clerkId, "@ClerkName", clerkName, "@PolledDate", polledDate, "@PayRate", payRate,
                 "@POSJobCode", posJobCode, "@ExternalReference", externalReference, "@PunchAction", punchAction, "@PunchHours", punchHours)
             Return True

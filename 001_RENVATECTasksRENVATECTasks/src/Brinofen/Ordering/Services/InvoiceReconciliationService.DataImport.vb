@@ -11,12 +11,12 @@ Namespace Global.Brinofen.Ordering.Services
         Implements IInvoiceReconciliationService
 
         Public Function GetUnReconciledInvoices(ByVal context As Object, ByVal entityId As Integer, ByVal range As DateTimeRange) As IEnumerable(Of InvoiceReconciliation) Implements IInvoiceReconciliationService.GetUnReconciledInvoices
-            Dim rows = ItemsDb.Query("qryRENVATECInvoiceReconciliation_ListUnReconciled", Nothing, "@EntityID", entityId, "@StartDate", range.Start, "@EndDate", range.End).Rows.Cast(Of DataRow)()
+            Dim rows = ServicesDb.Query("qryRENVATECInvoiceReconciliation_ListUnReconciled", Nothing, "@EntityID", entityId, "@StartDate", range.Start, "@EndDate", range.End).Rows.Cast(Of DataRow)()
             Return rows.GroupBy(Function(r) CInt(r("InvoiceReconciliationID"))).Select(
                 Function(g)
                     Dim r = g.First()
                     Dim invoice As New InvoiceReconciliation With {.InvoiceReconciliationID = g.Key, .EntityId = CLng(r("EntityID")), .VendorId = CLng(r("VendorID")),
-                        .InvoiceNumber = CStr(r("InvoiceNumber")), .InvoiceDate = ItemsDb.DateOrNothing(r("InvoiceDate")), .TotalAmountGross = CDec(r("TotalAmountGross"))}
+                        .InvoiceNumber = CStr(r("InvoiceNumber")), .InvoiceDate = ServicesDb.DateOrNothing(r("InvoiceDate")), .TotalAmountGross = CDec(r("TotalAmountGross"))}
                     invoice.Detail.AddRange(g.Where(Function(d) Not IsDBNull(d("ItemID"))).Select(Function(d) New InvoiceReconciliationDetail With {
                         .ItemId = CLng(d("ItemID")), .Quantity = CDec(d("Quantity")), .UnitPrice = CDec(d("UnitPrice")), .TaxAmount = CDec(d("TaxAmount"))}))
                     Return invoice
@@ -33,7 +33,7 @@ Namespace Global.Brinofen.Ordering.Services
             If purchaseOrder Is Nothing Then Return -4
             If invoice Is Nothing AndAlso creditMemo Is Nothing Then Return -3
             If copyInvoiceToComments AndAlso invoice IsNot Nothing Then comment = String.Format("{0} Invoice#: {1}", comment, invoice.InvoiceNumber)
-            Return CInt(ItemsDb.Query("qryRENVATECInvoiceReconciliation_Reconcile", Nothing, "@TransactionSupplyOrderID", purchaseOrder.SupplyOrder.TransactionSupplyOrderID,
+            Return CInt(ServicesDb.Query("qryRENVATECInvoiceReconciliation_Reconcile", Nothing, "@TransactionSupplyOrderID", purchaseOrder.SupplyOrder.TransactionSupplyOrderID,
                 "@InvoiceReconciliationID", If(invoice Is Nothing, Nothing, CObj(invoice.InvoiceReconciliationID)),
                 "@TransactionCreditMemoID", If(creditMemo Is Nothing, Nothing, CObj(creditMemo.TransactionCreditMemoID)),
                 "@ReconciledDate", reconcileDate, "@ReconcileComment", comment).Rows(0)("Result"))

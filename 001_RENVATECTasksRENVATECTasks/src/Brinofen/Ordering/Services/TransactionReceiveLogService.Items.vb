@@ -9,7 +9,7 @@ Namespace Global.Brinofen.Ordering.Services
         Implements ITransactionReceiveLogService
 
         Public Function GetLatestReceivedByVendorEntityItem(ByVal vendorID As Long, ByVal entityID As Long, ByVal itemID As Long, ByVal vendorCode As String) As TransactionReceiveLog Implements ITransactionReceiveLogService.GetLatestReceivedByVendorEntityItem
-            Dim rows = ItemsDb.Query("qryRENVATECTransactionReceiveLog_GetLatestByVendorEntityItem", Nothing, "@VendorID", vendorID, "@EntityID", entityID, "@ItemID", itemID, "@VendorCode", vendorCode).Rows
+            Dim rows = ServicesDb.Query("qryRENVATECTransactionReceiveLog_GetLatestByVendorEntityItem", Nothing, "@VendorID", vendorID, "@EntityID", entityID, "@ItemID", itemID, "@VendorCode", vendorCode).Rows
             If rows.Count = 0 Then Return Nothing
             Return New TransactionReceiveLog With {.ReceivedDate = rows(0)("ReceivedDate"), .InventoryUnitCost = rows(0)("InventoryUnitCost"), .InventoryAmt = rows(0)("InventoryAmt")}
         End Function

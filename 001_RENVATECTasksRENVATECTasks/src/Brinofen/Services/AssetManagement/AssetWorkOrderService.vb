@@ -5,7 +5,7 @@ Namespace Global.Brinofen.Services.AssetManagement
         ''' <summary>The work orders still waiting for approval that were logged more than days ago.</summary>
         Public Shared Function GetUnapprovedWorkOrders(ByVal days As Integer) As AssetWorkOrderList
             Dim list As New AssetWorkOrderList
-            list.AddRange(NotificationData.Query("qryRENVATECAssetWorkOrder_ListUnapproved", "@Days", days).Rows.Cast(Of DataRow).Select(
+            list.AddRange(ServicesDb.Query("qryRENVATECAssetWorkOrder_ListUnapproved", Nothing, "@Days", days).Rows.Cast(Of DataRow).Select(
                 Function(r) New AssetWorkOrder With {.AssetWorkOrderID = CLng(r("AssetWorkOrderID")), .AssetID = CLng(r("AssetID")),
                     .ProblemDescription = Convert.ToString(r("ProblemDescription")), .LoggedDate = CDate(r("LoggedDate"))}))
             Return list
@@ -13,13 +13,13 @@ Namespace Global.Brinofen.Services.AssetManagement
 
         ''' <summary>Approves and closes the work orders still waiting for approval that were logged more than days ago.</summary>
         Public Shared Sub AutoCloseWorkOrders(ByVal days As Integer)
-            NotificationData.Execute("qryRENVATECAssetWorkOrder_AutoClose", "@Days", days)
+            ServicesDb.Execute("qryRENVATECAssetWorkOrder_AutoClose", Nothing, "@Days", days)
         End Sub
     End Class
 
     Public Class AssetService
         Public Shared Function GetById(ByVal assetId As Long) As Asset
-            Dim row = NotificationData.Query("qryRENVATECAsset_GetByID", "@AssetID", assetId).Rows(0)
+            Dim row = ServicesDb.Query("qryRENVATECAsset_GetByID", Nothing, "@AssetID", assetId).Rows(0)
             Return New Asset With {.AssetID = assetId, .EntityID = CLng(row("EntityID")), .UserID = CLng(row("UserID"))}
         End Function
     End Class

@@ -9,7 +9,7 @@ Namespace Global.Brinofen.Services.Labour
         Implements ILabourDayService
 
         Public Function GetLabourDayForCalendarDay(ByVal entityId As Long, ByVal calendarTime As Date) As LabourDay Implements ILabourDayService.GetLabourDayForCalendarDay
-            Dim day = CDate(NotificationData.Query("qryRENVATECLabourDay_GetForCalendarDay", "@EntityID", entityId, "@CalendarTime", calendarTime).Rows(0)(0))
+            Dim day = CDate(ServicesDb.Query("qryRENVATECLabourDay_GetForCalendarDay", Nothing, "@EntityID", entityId, "@CalendarTime", calendarTime).Rows(0)(0))
             Return New LabourDay With {.EntityId = entityId, .Date = day}
         End Function
     End Class

@@ -10,7 +10,7 @@ Namespace Global.Brinofen.Services.Loyalty
     Public Class LoyaltyTaskManager
         Implements ILoyaltyTaskManager
         Public Sub ProcessTransactions(ByVal currentDate As Date, ByVal taskController As ITaskController) Implements ILoyaltyTaskManager.ProcessTransactions
-            ForecastDb.Table("qryRENVATECLoyalty_ProcessTransactions", "@CurrentDate", currentDate.Date)
+            ServicesDb.Query("qryRENVATECLoyalty_ProcessTransactions", Nothing, "@CurrentDate", currentDate.Date)
         End Sub
     End Class
 
@@ -19,7 +19,7 @@ Namespace Global.Brinofen.Services.Loyalty
     Public Class BenefitService
         Implements IBenefitService
         Public Sub IssueBenefits(ByVal currentDate As Date, ByVal taskController As ITaskController) Implements IBenefitService.IssueBenefits
-            ForecastDb.Table("qryRENVATECLoyalty_IssueBenefits", "@CurrentDate", currentDate.Date)
+            ServicesDb.Query("qryRENVATECLoyalty_IssueBenefits", Nothing, "@CurrentDate", currentDate.Date)
         End Sub
     End Class
 
@@ -28,7 +28,7 @@ Namespace Global.Brinofen.Services.Loyalty
     Public Class CustomerBenefitTransferService
         Implements ICustomerBenefitTransferService
         Public Sub TransferBenefits(ByVal currentDate As Date, ByVal taskController As ITaskController) Implements ICustomerBenefitTransferService.TransferBenefits
-            ForecastDb.Table("qryRENVATECLoyalty_TransferBenefits", "@CurrentDate", currentDate.Date)
+            ServicesDb.Query("qryRENVATECLoyalty_TransferBenefits", Nothing, "@CurrentDate", currentDate.Date)
         End Sub
     End Class
 
@@ -37,7 +37,7 @@ Namespace Global.Brinofen.Services.Loyalty
     Public Class LoyaltyCardService
         Implements ILoyaltyCardService
         Public Sub ExpireCards(ByVal currentDate As Date, ByVal taskController As ITaskController) Implements ILoyaltyCardService.ExpireCards
-            ForecastDb.Table("qryRENVATECLoyalty_ExpireCards", "@CurrentDate", currentDate.Date)
+            ServicesDb.Query("qryRENVATECLoyalty_ExpireCards", Nothing, "@CurrentDate", currentDate.Date)
         End Sub
     End Class
 
@@ -50,11 +50,11 @@ Namespace Global.Brinofen.Services.Loyalty
         Implements ILoyaltyEmailService
         Public Sub SendBenefitEmails(ByVal currentDate As Date, ByVal taskController As ITaskController) Implements ILoyaltyEmailService.SendBenefitEmails
             Using smtp As New SmtpClient(MxAppSettings.SmtpServer, MxAppSettings.SmtpPort)
-                For Each row As DataRow In ForecastDb.Table("qryRENVATECLoyalty_ListBenefitsToEmail").Rows
+                For Each row As DataRow In ServicesDb.Query("qryRENVATECLoyalty_ListBenefitsToEmail", Nothing).Rows
                     If taskController.IsCancelled() Then Return
                     smtp.Send(MxAppSettings.LoyaltyEmailFrom, row("Email"), "Your new benefit",
                               String.Format("Dear {0},{1}your card {2} has a new benefit: {3}, valid until {4:dd-MMM-yyyy}.", row("CustomerName"), vbCrLf, row("CardNumber"), row("Benefit"), row("ExpiryDate")))
-                    ForecastDb.Table("qryRENVATECLoyalty_SetBenefitEmailed", "@CustomerBenefitID", row("CustomerBenefitID"))
+                    ServicesDb.Query("qryRENVATECLoyalty_SetBenefitEmailed", Nothing, "@CustomerBenefitID", row("CustomerBenefitID"))
                 Next
             End Using
         End Sub

@@ -3,7 +3,7 @@ Namespace Global.Brinofen.Services.Projections
     Public Class ForecastingCacheService
         ''' <summary>Drops the entity's cached days and caches its forecasts from today on.</summary>
         Public Shared Sub CleanUpAndUpdateForecastingCache(ByVal entityId As Long)
-            ForecastDb.Table("qryRENVATECForecastingCache_CleanUpAndUpdate", "@EntityID", entityId)
+            ServicesDb.Query("qryRENVATECForecastingCache_CleanUpAndUpdate", Nothing, "@EntityID", entityId)
         End Sub
     End Class
 End Namespace

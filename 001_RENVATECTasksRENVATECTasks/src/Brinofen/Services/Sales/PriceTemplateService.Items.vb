@@ -7,22 +7,22 @@ Namespace Global.Brinofen.Services.Sales
     Partial Public Class PriceTemplateService
         ''' <summary>Sets each store sales item's price to its current template price.</summary>
         Public Shared Sub SetAllStoresPrice()
-            ItemsDb.Execute("qryRENVATECPriceTemplate_SetAllStoresPrice", Nothing)
+            ServicesDb.Execute("qryRENVATECPriceTemplate_SetAllStoresPrice", Nothing)
         End Sub
 
         ''' <summary>Sets each store sales item's till price to its current template price; a changed one is to be sent.</summary>
         Public Shared Sub SetAllPosPrice()
-            ItemsDb.Execute("qryRENVATECPriceTemplate_SetAllPosPrice", Nothing)
+            ServicesDb.Execute("qryRENVATECPriceTemplate_SetAllPosPrice", Nothing)
         End Sub
 
         ''' <summary>Queues the till prices not yet sent for the stores' tills (tbPosPriceUpdate) and marks them sent.</summary>
         Public Shared Sub SendAllToPos()
-            ItemsDb.Execute("qryRENVATECPriceTemplate_SendAllToPos", Nothing)
+            ServicesDb.Execute("qryRENVATECPriceTemplate_SendAllToPos", Nothing)
         End Sub
 
         ''' <summary>Deletes the templates that ended before today.</summary>
         Public Shared Sub RemoveExpiredPriceTemplates()
-            ItemsDb.Execute("qryRENVATECPriceTemplate_RemoveExpired", Nothing)
+            ServicesDb.Execute("qryRENVATECPriceTemplate_RemoveExpired", Nothing)
         End Sub
     End Class
 End Namespace

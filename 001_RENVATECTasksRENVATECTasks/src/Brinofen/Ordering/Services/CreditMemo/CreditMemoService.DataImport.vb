@@ -9,7 +9,7 @@ Namespace Global.Brinofen.Ordering.Services.CreditMemo
         Implements ICreditMemoService
 
         Public Function ListForInvoiceReconciliation(ByVal includeClosed As Boolean, ByVal vendorId As Long, ByVal entityIds As String, ByVal startDate As Date, ByVal endDate As Date) As IEnumerable(Of TransactionCreditMemo) Implements ICreditMemoService.ListForInvoiceReconciliation
-            Dim rows = ItemsDb.Query("qryRENVATECTransactionCreditMemo_ListForInvoiceReconciliation", Nothing, "@IncludeClosed", includeClosed, "@VendorID", CInt(vendorId),
+            Dim rows = ServicesDb.Query("qryRENVATECTransactionCreditMemo_ListForInvoiceReconciliation", Nothing, "@IncludeClosed", includeClosed, "@VendorID", CInt(vendorId),
                                      "@EntityIDs", entityIds, "@StartDate", startDate, "@EndDate", endDate).Rows.Cast(Of DataRow)()
             Return rows.GroupBy(Function(r) CInt(r("TransactionCreditMemoID"))).Select(
                 Function(g)

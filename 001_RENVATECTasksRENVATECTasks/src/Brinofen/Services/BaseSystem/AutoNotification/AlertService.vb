@@ -5,17 +5,17 @@ Namespace Global.Brinofen.Services.BaseSystem.AutoNotification
     Partial Public Class AlertService
         ''' <summary>The users alerted for the entity.</summary>
         Public Shared Function GetAlertUsersByEntityId(ByVal entityId As Long) As List(Of String)
-            Return NotificationData.Query("qryRENVATECAlert_ListUsersByEntityID", "@EntityID", entityId).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("UserName"))).ToList()
+            Return ServicesDb.Query("qryRENVATECAlert_ListUsersByEntityID", Nothing, "@EntityID", entityId).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("UserName"))).ToList()
         End Function
 
         ''' <summary>The latest labour alert of the entity that nobody acknowledged; 0 when there is none.</summary>
         Public Shared Function PreviousLabourAlertsNotAcknowledged(ByVal entityId As Long) As Integer
-            Return CInt(NotificationData.Query("qryRENVATECAlert_GetNotAcknowledged", "@EntityID", entityId, "@AlertTypeID", CInt(AlertType.Labour)).Rows(0)("AlertID"))
+            Return CInt(ServicesDb.Query("qryRENVATECAlert_GetNotAcknowledged", Nothing, "@EntityID", entityId, "@AlertTypeID", CInt(AlertType.Labour)).Rows(0)("AlertID"))
         End Function
 
         ''' <summary>Removes that alert and the earlier unacknowledged alerts of its entity and type.</summary>
         Public Shared Sub RemovePreviousDisregardedLabourAlerts(ByVal alertId As Integer)
-            NotificationData.Execute("qryRENVATECAlert_RemoveNotAcknowledged", "@AlertID", alertId)
+            ServicesDb.Execute("qryRENVATECAlert_RemoveNotAcknowledged", Nothing, "@AlertID", alertId)
         End Sub
 
         ''' <summary>
@@ -24,7 +24,7 @@ Namespace Global.Brinofen.Services.BaseSystem.AutoNotification
         ''' </summary>
         Public Shared Function InsertAlert(ByVal alert As Alert, ByVal target As Alert.AlertTarget, ByVal zoneId As Integer, ByVal groupId As Integer, ByVal userId As Long,
                                            ByVal roleId As Integer, ByVal notifyWho As String, ByVal users As List(Of String)) As Integer
-            Return CInt(NotificationData.Query("qryRENVATECAlert_Insert", "@EntityID", alert.EntityId, "@AlertTypeID", CInt(alert.Type), "@Target", CInt(target),
+            Return CInt(ServicesDb.Query("qryRENVATECAlert_Insert", Nothing, "@EntityID", alert.EntityId, "@AlertTypeID", CInt(alert.Type), "@Target", CInt(target),
                 "@Subject", alert.Subject, "@Description", alert.Description, "@StartDate", alert.StartDate, "@EndDate", alert.EndDate,
                 "@AutoOpen", alert.AutoOpen, "@NotifyWho", notifyWho, "@CreatedByUser", userId, "@DateCreated", alert.DateCreated,
                 "@UserNames", String.Join(vbLf, If(users, New List(Of String)))).Rows(0)("AlertID"))

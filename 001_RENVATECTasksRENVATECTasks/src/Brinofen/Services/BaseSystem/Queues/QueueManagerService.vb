@@ -3,11 +3,11 @@ Namespace Global.Brinofen.Services.BaseSystem.Queues
     Public Class QueueManagerService
         ''' <summary>True when the queue's token is free or already held by this machine and instance.</summary>
         Public Shared Function GetToken(ByVal queueName As String, ByVal machineName As String, ByVal instanceNo As Short) As Boolean
-            Return PollingData.Procedure("qryRENVATECQueueToken_Get", "@QueueName", queueName, "@MachineName", machineName, "@InstanceNo", instanceNo).Rows.Count > 0
+            Return ServicesDb.Query("qryRENVATECQueueToken_Get", Nothing, "@QueueName", queueName, "@MachineName", machineName, "@InstanceNo", instanceNo).Rows.Count > 0
         End Function
 
         Public Shared Sub ReleaseToken(ByVal queueName As String)
-            PollingData.Procedure("qryRENVATECQueueToken_Release", "@QueueName", queueName)
+            ServicesDb.Query("qryRENVATECQueueToken_Release", Nothing, "@QueueName", queueName)
         End Sub
     End Class
 End Namespace

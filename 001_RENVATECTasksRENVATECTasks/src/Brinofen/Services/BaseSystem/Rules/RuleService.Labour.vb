@@ -7,7 +7,7 @@ Namespace Global.Brinofen.Services.BaseSystem.Rules
         Public Shared Function LoadRuleGroupByEntityId(Of T As RuleGroup)(ByVal moduleId As RuleModule, ByVal entityId As Long, ByVal transaction As Object) As T
             Dim groups As New RuleGroupList
             If moduleId = RuleModule.Labour Then
-                For Each r As DataRow In NotificationData.Query("qryRENVATECLabourRule_GetByEntityID", "@EntityID", entityId).Rows
+                For Each r As DataRow In ServicesDb.Query("qryRENVATECLabourRule_GetByEntityID", Nothing, "@EntityID", entityId).Rows
                     If r("MaxShiftLength") IsNot DBNull.Value Then groups.Add(New ShiftLengthRuleGroup With {.MaxShiftLength = CInt(r("MaxShiftLength"))})
                     If r("OvertimeAlertThreshold") IsNot DBNull.Value Then groups.Add(New PayRuleGroup With {.EntityId = entityId, .OvertimeAlertThreshold = CDec(r("OvertimeAlertThreshold")),
                         .WeeklyOTThreshold = If(r("WeeklyOTThreshold") Is DBNull.Value, Nothing, CType(CDbl(r("WeeklyOTThreshold")), Double?))})

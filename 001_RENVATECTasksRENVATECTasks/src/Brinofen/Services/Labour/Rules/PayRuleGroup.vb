@@ -34,7 +34,7 @@ Namespace Global.Brinofen.Services.Labour.Rules
 
         ''' <summary>The store's pay scales; Nothing when it has none.</summary>
         Public Function GetDefaultPayGroup() As PayScaleSet
-            Dim scales = NotificationData.Query("qryRENVATECPayScale_ListByEntityID", "@EntityID", EntityId).Rows.Cast(Of DataRow).Select(
+            Dim scales = ServicesDb.Query("qryRENVATECPayScale_ListByEntityID", Nothing, "@EntityID", EntityId).Rows.Cast(Of DataRow).Select(
                 Function(r) New PayScale With {.Calculated = CType(CInt(r("Calculated")), PayScaleCategory),
                     .LabourPayCategoryValue = CType(CInt(r("LabourPayCategory")), LabourPayCategory), .ToHours = CDec(r("ToHours")), .Rate = CDec(r("Rate"))}).ToList()
             Return If(scales.Count = 0, Nothing, New PayScaleSet With {.PayScales = scales, .WeeklyOTThreshold = WeeklyOTThreshold})

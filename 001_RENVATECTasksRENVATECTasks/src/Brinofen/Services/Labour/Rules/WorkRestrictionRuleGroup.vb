@@ -26,7 +26,7 @@ Namespace Global.Brinofen.Services.Labour.Rules
 
         Public Shared Function LoadByEntityId(ByVal entityId As Long) As WorkRestrictionRuleGroup
             Dim group As New WorkRestrictionRuleGroup
-            For Each row As DataRow In NotificationData.Query("qryRENVATECWorkRestrictionRule_ListByEntityID", "@EntityID", entityId).Rows
+            For Each row As DataRow In ServicesDb.Query("qryRENVATECWorkRestrictionRule_ListByEntityID", Nothing, "@EntityID", entityId).Rows
                 group.Rules.Add(New WorkRestrictionRule With {.Criteria = CType(CInt(row("Criteria")), ViolationCriteria), .MaxValue = CDec(row("MaxValue")),
                                 .Threshold = If(row("Threshold") Is DBNull.Value, 0D, CDec(row("Threshold")))})
             Next

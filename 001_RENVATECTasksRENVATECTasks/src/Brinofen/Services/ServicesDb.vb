@@ -3,15 +3,29 @@ Imports Brinofen.Configuration
 
 Namespace Global.Brinofen.Services
     ''' <summary>
-    ''' Runs the item and inventory procedures (qry...) with named parameters given as pairs
+    ''' Runs the stored procedures (qry...) of the services with named parameters given as pairs
     ''' ("@Name", value, ...): in the caller's transaction when one is given, else on a connection
     ''' of their own to the main database (MxAppSettings.ConnectionString).
     ''' </summary>
-    Friend NotInheritable Class ItemsDb
+    Friend NotInheritable Class ServicesDb
+        ''' <summary>The procedure's rows.</summary>
         Friend Shared Function Query(ByVal procedure As String, ByVal transaction As SqlTransaction, ParamArray nameValues() As Object) As DataTable
             Dim table As New DataTable
-            Run(procedure, transaction, nameValues, Sub(command) table.Load(command.ExecuteReader()))
+            Run(procedure, transaction, nameValues, Sub(command) Call New SqlDataAdapter(command).Fill(table))
             Return table
+        End Function
+
+        ''' <summary>The procedure's rows as a DataSet.</summary>
+        Friend Shared Function Fill(ByVal procedure As String, ByVal transaction As SqlTransaction, ParamArray nameValues() As Object) As DataSet
+            Dim ds As New DataSet
+            Run(procedure, transaction, nameValues, Sub(command) Call New SqlDataAdapter(command).Fill(ds))
+            Return ds
+        End Function
+
+        ''' <summary>The first value of the first row, or Nothing when there is no row or the value is NULL.</summary>
+        Friend Shared Function Scalar(ByVal procedure As String, ByVal transaction As SqlTransaction, ParamArray nameValues() As Object) As Object
+            Dim rows = Query(procedure, transaction, nameValues).Rows
+            Return If(rows.Count = 0 OrElse rows(0).IsNull(0), Nothing, rows(0)(0))
         End Function
 
         Friend Shared Sub Execute(ByVal procedure As String, ByVal transaction As SqlTransaction, ParamArray nameValues() As Object)
