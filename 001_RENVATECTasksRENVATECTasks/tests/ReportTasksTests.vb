@@ -86,7 +86,9 @@ Public Class ReportTasksTests
 
             Dim messages = mail.Messages()
             Assert.Single(messages, Function(m) m.Contains("store" & Entity & "@") AndAlso m.Contains(title))
-            Assert.Contains(messages, Function(m) m.Contains(admin) AndAlso m.Contains("Scheduled Report generation failed: Broken " & Entity))
+            Dim failure = messages.Single(Function(m) m.Contains(admin) AndAlso m.Contains("Scheduled Report generation failed: Broken " & Entity))
+            Assert.Contains("Content-Type: text/plain", failure)
+            Assert.Contains(vbLf & "  at Brinofen.Reporting.ReportFactory.CreateReport", failure)
         End Using
         Dim report = Directory.GetFiles(Folder, "*.pdf").Select(Function(f) File.ReadAllText(f)).Single()
         Assert.Contains("| Refunds | -30", report)

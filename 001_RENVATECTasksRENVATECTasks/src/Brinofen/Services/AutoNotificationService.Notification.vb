@@ -22,8 +22,9 @@ Namespace Global.Brinofen.Services
         ''' Mails the notice to the type's recipients for the entity (and those for every entity) and
         ''' to emailAddress (addresses separated by commas or semicolons), with the files of
         ''' attachments (paths separated by commas); an empty entity ("" or 0) gets those for every
-        ''' entity only. A body with HTML tags goes as HTML. False when there is nobody to send to or
-        ''' the mail cannot be sent.
+        ''' entity only. A body with the table or line-break tags of the HTML notices goes as HTML,
+        ''' any other text (a stack trace too) as plain text. False when there is nobody to send to
+        ''' or the mail cannot be sent.
         ''' </summary>
         Public Shared Function SendAutoNotificationByNoticeType(ByVal noticeType As AutoNotification.AutoNotificationType, ByVal subject As String, ByVal body As String, ByVal userId As Long,
                                                                 Optional ByVal entityId As Object = 0, Optional ByVal attachments As String = Nothing, Optional ByVal emailAddress As String = Nothing,
@@ -34,7 +35,7 @@ Namespace Global.Brinofen.Services
             If recipients.All(Function(r) r.Trim() = "") Then Return False
             Try
                 Using message As New MailMessage With {.From = New MailAddress(MxAppSettings.SmtpFrom), .Subject = subject, .Body = body,
-                                                   .IsBodyHtml = Text.RegularExpressions.Regex.IsMatch(body, "</?[a-z][a-z0-9]*(\s[^<>]*)?/?>", Text.RegularExpressions.RegexOptions.IgnoreCase)},
+                                                   .IsBodyHtml = Text.RegularExpressions.Regex.IsMatch(body, "</?(table|tr|th|td|br)\b[^<>]*>", Text.RegularExpressions.RegexOptions.IgnoreCase)},
                       client As New SmtpClient(MxAppSettings.SmtpServer, MxAppSettings.SmtpPort)
                     ' SMTP carries lines of at most 998 characters: a body with longer ones (HTML notices) goes
                     ' in Latin-1, which the mail client sends quoted-printable (wrapped).
