@@ -123,7 +123,6 @@ Public Class ForecastTests
 
     <Fact>
     Public Sub LoyaltyTurnsPointsIntoMailedBenefitsHandsThemOnAndExpiresCards()
-        Dim port = FreePort(), mailbox = Path.Combine(Folder, "mail")
         Dim card = Function(status As String, points As Integer, expiry As String) CInt(Scalar(
             "INSERT INTO tbLoyaltyCard (CardNumber, CustomerName, Email, Status, Points, ExpiryDate) VALUES (@p0, 'Ann', @p1, @p2, @p3, current_date + @p4::int) RETURNING LoyaltyCardID",
             Guid.NewGuid().ToString("N").Substring(0, 20), "ann" & Id & "@example.test", status, points, expiry))
@@ -133,16 +132,13 @@ Public Class ForecastTests
         Scalar("UPDATE tbLoyaltyCard SET ReplacedByCardID = @p1 WHERE LoyaltyCardID = @p0", replaced, replacement)
         Scalar("INSERT INTO tbCustomerBenefit (LoyaltyCardID, BenefitID, IssuedDate, ExpiryDate, Emailed) SELECT @p0, max(BenefitID), current_date, current_date + 5, true FROM tbBenefit", replaced)
         Dim ends = CInt(Scalar("SELECT count(*) FROM tbPolledLog WHERE Message = 'End Loyalty Processing'"))
-        Dim smtp = StartServer(port, String.Format("-m aiosmtpd -n -l 127.0.0.1:{0} -c aiosmtpd.handlers.Mailbox {1}", port, mailbox))
-        Try
-            Assert.Equal(0, Run(Plain("TaskLoyalty", "Loyalty"), "SmtpServer", "127.0.0.1", "SmtpPort", port.ToString()))
-        Finally
-            smtp.Kill()
-        End Try
+        Using mail As New MailServer
+            Assert.Equal(0, Run(Plain("TaskLoyalty", "Loyalty"), "SmtpServer", "127.0.0.1", "SmtpPort", mail.Port.ToString()))
+            Assert.Contains("Free coffee", String.Concat(mail.MailsTo("ann" & Id & "@example.test")))
+        End Using
 
         Assert.Equal(50, CInt(Scalar("SELECT Points FROM tbLoyaltyCard WHERE LoyaltyCardID = @p0", earner)))
         Assert.Equal(True, Scalar("SELECT Emailed FROM tbCustomerBenefit b JOIN tbBenefit USING (BenefitID) WHERE LoyaltyCardID = @p0 AND PointsRequired = 1000000", earner))
-        Assert.Contains("Free coffee", String.Concat(Directory.GetFiles(Path.Combine(mailbox, "new")).Select(AddressOf File.ReadAllText)))
         Assert.Equal(1, CInt(Scalar("SELECT count(*) FROM tbCustomerBenefit WHERE LoyaltyCardID = @p0", replacement)))
         Assert.Equal("Expired", Scalar("SELECT Status FROM tbLoyaltyCard WHERE LoyaltyCardID = @p0", old))
         Assert.Equal(ends + 1, CInt(Scalar("SELECT count(*) FROM tbPolledLog WHERE Message = 'End Loyalty Processing'")))

@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports RENVATEC.Tasks.RENVATECTasks
 
 ''' <summary>T32, T51-T59: the item and inventory tasks, each run by the Server Manager on rows it makes.</summary>
@@ -50,7 +48,7 @@ Public Class ItemsTests
         Dim newCode = Scalar(code, vendor, store, sold, "V-NEW")
         Scalar("INSERT INTO tbTransactionReceiveLog (VendorID, EntityID, ItemID, VendorCode, ReceivedDate, InventoryUnitCost, InventoryAmt) VALUES " &
                "(@p0, @p1, @p2, 'V-OLD', now() - interval '40 days', 1.5, 6), (@p0, @p1, @p2, 'V-NEW', now() - interval '10 days', 2.5, 4)", vendor, store, sold)
-        Using mail As New MailServer(Folder)
+        Using mail As New MailServer
             Assert.Equal(0, RunTask("TaskRemoveUnusedItems", "RemoveUnusedItems", "SmtpServer", "127.0.0.1", "SmtpPort", mail.Port.ToString()))
 
             Assert.Equal(False, Scalar("SELECT InUse FROM tbEntityItem WHERE EntityID = @p0 AND ItemID = @p1", store, idle))
@@ -60,7 +58,7 @@ Public Class ItemsTests
             Assert.Equal(1, Audits("Remove_Unused_Item_Item_Inactive", store, "[Internal: " & idle & "] | Last Sold @"))
             Assert.Equal(2, Audits("Remove_Unused_Item_VendorCode_Discontinued", store, "Vendor: Fresh Foods"))
             Assert.Equal(1, Audits("Task_Processing", 0, "Remove Unused Items Complete. EntityID: " & store & " "))
-            Dim message = mail.Messages().Single(Function(m) m.Contains("[Internal: " & store & "]"))
+            Dim message = mail.MailsTo("[Internal: " & store & "]").Single()
             Assert.Contains("List of Unused Items Removed", message)
             Assert.Contains("V-OLD", message)
         End Using
@@ -231,39 +229,4 @@ Public Class ItemsTests
         Assert.Equal(False, Scalar("SELECT NewItem FROM tbEntityItem WHERE EntityID = @p0 AND ItemID = @p1", store, old))
         Assert.Equal(True, Scalar("SELECT NewItem FROM tbEntityItem WHERE EntityID = @p0 AND ItemID = @p1", store, recent))
     End Sub
-
-    ''' <summary>Debian's aiosmtpd on a free loopback port, keeping each message in a mailbox folder.</summary>
-    Private NotInheritable Class MailServer
-        Implements IDisposable
-        Private ReadOnly Server As Process
-        Private ReadOnly Mailbox As String
-        Public ReadOnly Port As Integer
-
-        Public Sub New(ByVal folder As String)
-            Dim listener As New TcpListener(IPAddress.Loopback, 0)
-            listener.Start()
-            Port = CType(listener.LocalEndpoint, IPEndPoint).Port
-            listener.Stop()
-            Mailbox = Path.Combine(folder, "mail")
-            Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m aiosmtpd -n -l 127.0.0.1:{Port} -c aiosmtpd.handlers.Mailbox {Mailbox}") With {.UseShellExecute = False})
-            For i = 1 To 100
-                Try
-                    Using New TcpClient("127.0.0.1", Port)
-                    End Using
-                    Return
-                Catch ex As SocketException
-                    Threading.Thread.Sleep(100)
-                End Try
-            Next
-        End Sub
-
-        Public Function Messages() As String()
-            Return Directory.GetFiles(Path.Combine(Mailbox, "new")).Select(Function(f) File.ReadAllText(f)).ToArray()
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Server.Kill()
-            Server.WaitForExit()
-        End Sub
-    End Class
 End Class

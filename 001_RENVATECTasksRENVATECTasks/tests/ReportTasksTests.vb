@@ -27,10 +27,10 @@ Public Class ReportTasksTests
         Refund(Entity, -80)
         Refund(quiet, -20)
 
-        Using mail As New MailCatcher
+        Using mail As New MailServer
             Assert.Equal(0, RunTask("TaskExceptions", "Exceptions", {}, "SmtpPort", mail.Port.ToString()))
 
-            Dim messages = mail.Messages()
+            Dim messages = mail.MailsTo("@exceptions.test")
             Assert.Contains(messages, Function(m) m.Contains(ho) AndAlso m.Contains("Refunds - Exception Report.") AndAlso m.Contains(".pdf"))
             Assert.Contains(messages, Function(m) m.Contains("store" & Entity & "@"))
             Assert.DoesNotContain(messages, Function(m) m.Contains("store" & quiet & "@"))
@@ -53,10 +53,10 @@ Public Class ReportTasksTests
         Dim missing = CInt(Scalar("INSERT INTO tbReportAdvanced (Title, ReportFileName, ServerReGen) VALUES ('Gone', 'Gone.xls', true) RETURNING ReportAdvancedID"))
         Scalar("INSERT INTO tbAutoManagerRequest (Request) VALUES ('AdvReportsRegen') ON CONFLICT DO NOTHING")
 
-        Using mail As New MailCatcher
+        Using mail As New MailServer
             Assert.Equal(0, RunTask("TaskReports", "Reports", {}, "SmtpPort", mail.Port.ToString(), "ReportDBName", database, "WinZipPath", "wzzip.exe"))
 
-            Assert.Contains(mail.Messages(), Function(m) m.Contains("support@vendor.example") AndAlso m.Contains("Gone.xls"))
+            Assert.Contains(mail.MailsTo("support@vendor.example"), Function(m) m.Contains("Gone.xls"))
         End Using
         Assert.True(File.GetLastWriteTime(Path.Combine(reports, "Sales.xls")) > Date.Now.AddMinutes(-5))
         Assert.Equal(DBNull.Value, Scalar("SELECT InProgressCode FROM tbReportAdvanced WHERE ReportAdvancedID = @p0", regenerated))
@@ -81,10 +81,10 @@ Public Class ReportTasksTests
         Scalar("INSERT INTO tbActionItem (ActionTypeID, Title, EntityID, StartDate, RecurDays, ReportFileName, EMail) VALUES (5, @p0, @p1, current_date - 7, 7, 'RENVATEC_Report_ExceptionRefunds.rpt', @p2), (5, 'Broken ' || @p1, @p1, current_date, 0, 'NoSuchReport.rpt', @p2), (5, 'Tomorrow ' || @p1, @p1, current_date + 1, 0, 'RENVATEC_Report_ExceptionRefunds.rpt', @p2)", title, Entity, "store" & Entity & "@scheduled.test")
         Refund(Entity, -30)
 
-        Using mail As New MailCatcher
+        Using mail As New MailServer
             Assert.Equal(0, RunTask("TaskScheduledReports", "ScheduledReports", {}, "SmtpPort", mail.Port.ToString()))
 
-            Dim messages = mail.Messages()
+            Dim messages = mail.MailsTo("@scheduled.test")
             Assert.Single(messages, Function(m) m.Contains("store" & Entity & "@") AndAlso m.Contains(title))
             Dim failure = messages.Single(Function(m) m.Contains(admin) AndAlso m.Contains("Scheduled Report generation failed: Broken " & Entity))
             Assert.Contains("Content-Type: text/plain", failure)

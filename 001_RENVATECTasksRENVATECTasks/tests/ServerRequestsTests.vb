@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports RENVATEC.Generic.mod_RENVATEC_ServerRequest
 
 ''' <summary>T4b-T4d, T4f: TaskServer works the request rows a user leaves in tbServerRequest.</summary>
@@ -56,14 +54,14 @@ Public Class ServerRequestsTests
         Dim mailed = Request("Submit_Weekly_Invoice", Entity, "2024", "2024-03-11", "2024-03-17", 11, billing)
         Dim unmailed = Request("Submit_Weekly_Invoice", other, "2024", "2024-03-11", "2024-03-17", 11, billing + 1)
 
-        Using mail As New MailCatcher
+        Using mail As New MailServer
             Assert.Equal(0, RunServer("SmtpPort", mail.Port.ToString()))
 
             Assert.Equal(ServerRequest_Status.Complete, StatusOf(mailed))
             Assert.Equal(ServerRequest_Status.Failed, StatusOf(unmailed))
             Assert.Equal(1, CInt(Scalar("SELECT InvoiceStatus FROM tbTransactionHOBilling WHERE TransactionHOBillingID = @p0", billing)))
             Assert.Equal(0, CInt(Scalar("SELECT InvoiceStatus FROM tbTransactionHOBilling WHERE TransactionHOBillingID = @p0", billing + 1)))
-            Dim message = mail.Messages().Single(Function(m) m.Contains(address))
+            Dim message = mail.MailsTo(address).Single()
             Assert.Contains("Remittance Invoice Details for Week Ending: 17-Mar-2024", message)
             Assert.Equal(2, message.Split({"filename="}, StringSplitOptions.None).Length - 1)
         End Using
@@ -100,41 +98,5 @@ Public Class ServerRequestsTests
         Assert.Equal(ServerRequest_Status.Failed, StatusOf(missing))
         Assert.Equal(6.5D, CDec(Scalar("SELECT sum(Quantity) FROM tbHOOrderDetail WHERE EntityID = @p0", Entity)))
         Assert.Equal(0, CInt(Scalar("SELECT count(*) FROM tbHOOrder WHERE FileName = @p0", bad)))
-    End Sub
-End Class
-
-''' <summary>A loopback SMTP server (Debian's python3-aiosmtpd) keeping what it gets in a maildir.</summary>
-Public Class MailCatcher
-    Implements IDisposable
-    Public ReadOnly Port As Integer
-    Private ReadOnly Folder As String = NewFolder()
-    Private ReadOnly Server As Process
-
-    Public Sub New()
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m aiosmtpd -n -l 127.0.0.1:{Port} -c aiosmtpd.handlers.Mailbox {Folder}/mail") With {.UseShellExecute = False})
-        For i = 1 To 100
-            Try
-                Using client As New TcpClient("127.0.0.1", Port)
-                End Using
-                Exit For
-            Catch ex As SocketException
-                Threading.Thread.Sleep(100)
-            End Try
-        Next
-    End Sub
-
-    ''' <summary>Every message received so far, as its text.</summary>
-    Public Function Messages() As List(Of String)
-        Dim mail = Path.Combine(Folder, "mail")
-        Return {"new", "cur"}.Where(Function(d) Directory.Exists(Path.Combine(mail, d))).SelectMany(Function(d) Directory.GetFiles(Path.Combine(mail, d))).Select(Function(f) File.ReadAllText(f)).ToList()
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Server.Kill()
-        Server.WaitForExit()
     End Sub
 End Class
