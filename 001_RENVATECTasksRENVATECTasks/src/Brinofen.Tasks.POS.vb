@@ -76,8 +76,8 @@ Public Class TaskPanasonic
 #Region " Members "
 
     ''' <summary>
-    ''' Holds one KeyDetail per report key, shared for the life of the task and overwritten by
-    ''' each parsed line. Only keys seen in the current file reach that file's keyData.
+    ''' Holds one KeyDetail per report key, shared for the life of the task. Each parsed line
+    ''' adds a copy of its key's entry to that file's keyData.
     ''' </summary>
     Private fileKeys As New Dictionary(Of String, KeyDetail)
     Private _fileMask As String
@@ -130,16 +130,17 @@ Public Class TaskPanasonic
         ' InitFileKeys must run only once per instance, since a second call makes
         ' Dictionary.Add throw on the first key.
         InitFileKeys()
+        _posId = Mx.Services.PollPOSService.GetPollPosIdByRegisterType(_posType)
     End Sub
 
     Public Sub New(ByVal Name As String)
         MyBase.New(Name)
         InitFileKeys()
+        _posId = Mx.Services.PollPOSService.GetPollPosIdByRegisterType(_posType)
     End Sub
 
     Public Sub New(ByVal Name As String, ByVal LogPath As String, ByVal LockFilePath As String, ByVal LockTask As Boolean, ByVal FilePath As String, ByVal FileMask As String, ByVal MessageQueueNumber As Int32)
-        ' Only this constructor disables logging and looks up _posId. The other two leave
-        ' _posId at 0, and that value is sent with every message.
+        ' Only this constructor disables logging.
         MyBase.New(Name, LogPath, LockFilePath, LockTask)
         Me.LogEnabled = False
         Me._filePath = FilePath
@@ -171,8 +172,8 @@ Public Class TaskPanasonic
                         Dim keyData As New List(Of KeyDetail)
                         Dim storeNumber As String = String.Empty
                         Dim transactionDate As DateTime = DateTime.MinValue
-                        ' When ParseFileData returns False, nothing is sent and validFile
-                        ' stays True, so the file is still archived under Archive.
+                        ' When ParseFileData returns False, nothing is sent and the file
+                        ' is archived under Error.
                         Dim entityId As Int64 = 0
                         'Parse the file
                         If ParseFileData(filename_original, keyData, storeNumber, transactionDate) Then
@@ -185,6 +186,8 @@ Public Class TaskPanasonic
                             End If
                             'Send to the queue
                             AddMessage(keyData, entityId, transactionDate)
+                        Else
+                            validFile = False
                         End If
 
                     Catch ex As Exception
@@ -215,9 +218,8 @@ Public Class TaskPanasonic
             reader = New StreamReader(fileStream)
 
             Dim line As String = reader.ReadLine()
-            ' Reading stops at the first empty line or at end of file, so nothing after an
-            ' empty line is parsed.
-            While Not String.IsNullOrEmpty(line)
+            ' Reading stops at end of file. Empty lines are skipped.
+            While line IsNot Nothing
                 If Not String.IsNullOrEmpty(line) Then
                     line = line.Trim()
 
@@ -240,11 +242,11 @@ Public Class TaskPanasonic
                         ElseIf line.IndexOf("Date: ") >= 0 AndAlso line.IndexOf("Time: ") >= 0 Then
                             'Read the Information date and time: Date: 13/2/2012    Time: 10:2:32
                             Dim date_Renamed As String = line.Replace("Date: ", "").Replace("Time: ", "").Trim()
-                            ' Date.Parse uses the current culture, so whether 13/2/2012 reads
-                            ' as day/month depends on the machine settings. After the labels
-                            ' are removed, the example becomes "13/2/2012    10:2:32". A parse
-                            ' failure ends the whole read with False.
-                            transactionDate = Date.Parse(date_Renamed)
+                            ' The report's dates are day first, so they are read as en-AU
+                            ' whatever the machine settings. After the labels are removed, the
+                            ' example becomes "13/2/2012    10:2:32". A parse failure ends the
+                            ' whole read with False.
+                            transactionDate = Date.Parse(date_Renamed, Globalization.CultureInfo.GetCultureInfo("en-AU"))
                         End If
                     Else
                         Try
@@ -269,11 +271,9 @@ Public Class TaskPanasonic
                             If Not String.IsNullOrEmpty(KeyItem) AndAlso IsNumeric(viewAmount) AndAlso _
                                 fileKeys.ContainsKey(KeyItem) Then
 
-                                ' This is the shared instance held in fileKeys, not a copy, so
-                                ' setting Amount and Quantity changes the dictionary entry. A
-                                ' key repeated in one file adds the same object twice, and
-                                ' both rows carry the values of the last line.
-                                Dim objKey As KeyDetail = fileKeys(KeyItem)
+                                ' A copy of the entry in fileKeys, so a key repeated in one
+                                ' file adds one row per line, each with its own values.
+                                Dim objKey As KeyDetail = fileKeys(KeyItem).Copy()
                                 objKey.Amount = CDec(viewAmount)
                                 If Not String.IsNullOrEmpty(KeyItem_Quantity) Then
                                     ' Only the amount is checked with IsNumeric. A non-numeric
@@ -310,8 +310,8 @@ Public Class TaskPanasonic
     End Function
 
     ''' <summary>
-    ''' Maps one report key to its record type and subtype, and holds the last amount and count
-    ''' read for it.
+    ''' Maps one report key to its record type and subtype, and holds the amount and count of
+    ''' one line.
     ''' </summary>
     Private Class KeyDetail
         Private _pattern As KeyElement
@@ -333,6 +333,10 @@ Public Class TaskPanasonic
             _usePatternAsItem = usePatternAsItem
             _inUse = inUse
         End Sub
+
+        Public Function Copy() As KeyDetail
+            Return DirectCast(MemberwiseClone(), KeyDetail)
+        End Function
 
         Public ReadOnly Property InUse() As Boolean
             Get

@@ -131,18 +131,20 @@ Public Class PollingTests
     Public Sub PanasonicSendsTheReportTotalsOfAKnownStore()
         Dim header = "X REPORT" & vbLf & "Store Number: {0}" & vbLf & "Date: 2012-02-13    Time: 10:02:32" & vbLf & New String("-"c, 40) & vbLf
         Dim body = String.Join(vbLf, ReportLine("NET SALE", "20", "300.00"), ReportLine("CASH TD", "4", "120.50"), ReportLine("TXBL IN", "", "10.00"),
-                               ReportLine("M/M DISC", "1", "2.00"), ReportLine("GROSS TL", "20", "310.00"), "", ReportLine("VISA", "1", "9.00"))
+                               ReportLine("M/M DISC", "1", "2.00"), ReportLine("GROSS TL", "20", "310.00"), "", ReportLine("VISA", "1", "9.00"), ReportLine("CASH TD", "1", "5.00"))
         File.WriteAllText(Path.Combine(Folder, "known.txt"), String.Format(header, "N" & Entity) & body)
         File.WriteAllText(Path.Combine(Folder, "unknown.txt"), String.Format(header, "nobody") & body)
+        File.WriteAllText(Path.Combine(Folder, "baddate.txt"), String.Format(header.Replace("2012-02-13", "2012-13-45"), "N" & Entity) & body)
         UseSettings("AutoStartPanasonic", "True")
 
         Assert.Equal(0, Run("TaskPanasonic", "Panasonic", Folder, "*.txt", QueueNo.ToString()))
 
         Dim sent = Drain(New MxMessageQueue(Of mxPolledData_Message)(MxQueueType.SqlQueue, QueueNo))
-        Assert.Equal({"H|||20|310", "I|||20|300", "F|Payment|CASH TD|4|120.5"}, Rows(sent.Single()))
+        Assert.Equal({"H|||20|310", "I|||20|300", "F|Payment|CASH TD|4|120.5", "F|Payment|VISA|1|9", "F|Payment|CASH TD|1|5"}, Rows(sent.Single()))
         Assert.Equal("13-Feb-2012 10:02:32", sent(0).Rows(0)("PollDate"))
         Assert.Single(Directory.GetFiles(Path.Combine(Folder, "Archive"), "known.txt.*", SearchOption.AllDirectories))
         Assert.Single(Directory.GetFiles(Path.Combine(Folder, "Error"), "unknown.txt.*", SearchOption.AllDirectories))
+        Assert.Single(Directory.GetFiles(Path.Combine(Folder, "Error"), "baddate.txt.*", SearchOption.AllDirectories))
     End Sub
 
     <Fact>
