@@ -541,6 +541,8 @@ Public Class TaskPAN5500
                     End If
                 Next
             End If
+        Else
+            Throw New Exception(queryResult)
         End If
 
     End Sub
@@ -573,6 +575,8 @@ Public Class TaskPAN5500
                     End If
                 Next
             End If
+        Else
+            Throw New Exception(queryResult)
         End If
 
     End Sub
@@ -807,7 +811,8 @@ Public Class TaskPAN5500
                 Dim processSucceeded As Boolean = True
 
                 ' Process each file. This method will read the file and add each row
-                ' to a new record in the journalData Dictionary
+                ' to a new record in the journalData Dictionary, emptied for each file
+                pollTransactions.Clear()
 
                 If Not ProcessJournalFile(fi.FullName, pollTransactions) Then
                     processSucceeded = False
@@ -878,9 +883,8 @@ Public Class TaskPAN5500
                         Case _recordTypeItem
                             Dim itemTransactionID As String = csvFile.GetItem(1)
 
-                            ' An item is kept only if its header has already been read, in
-                            ' this file or an earlier one in the same folder. An item before
-                            ' its header is dropped.
+                            ' An item is kept only if its header has already been read in
+                            ' this file. An item before its header is dropped.
                             If journalData.ContainsKey(itemTransactionID) Then
                                 Dim registerId As Integer = GetRegisterId(itemTransactionID)
                                 ' Add message to the record from [ITEM SALE] message
@@ -925,7 +929,9 @@ Public Class TaskPAN5500
 
                 ' With insertHeaderRecord False, the total and count passed here are not used.
                 ' Only the H record built by ProcessJournalFile heads the message.
-                SendMessage(journalData(transactionId), registerTransactionId, header.TransactionDate, header.Amount, Convert.ToInt32(header.Quantity), header.ServiceType, header.RegisterId, False)
+                If Not SendMessage(journalData(transactionId), registerTransactionId, header.TransactionDate, header.Amount, Convert.ToInt32(header.Quantity), header.ServiceType, header.RegisterId, False) Then
+                    success = False
+                End If
 
             Catch ex As Exception
                 MxLogger.LogError(MxLogger.LogCategory.Tasks, MxLogger.EventId.Processing, 0, "Pan5500 Sending", Nothing, "Journal data sending. Exception:{0}", ex.ToString())

@@ -104,23 +104,32 @@ Public Class PollingTests
             File.WriteAllText(Path.Combine(dir, "0315ejv_POS.csv"), "T,012813-1,2024-03-15 12:30:00,DRIVE THRU,15.50,0.50,CASH,16.00" & vbLf &
                 "TR,012813-1,2,BIG MAC,9.00" & vbLf & "T,012814-4,2024-03-15 12:31:00,IN,5.00,0,CASH,5.00" & vbLf & "TR,012814-4,1,COKE,5.00")
         Next
-        Scalar("INSERT INTO tbPollConfiguration (EntityID, PollPOSID, POSStoreCode) SELECT @p0 + 2, PollPOSID, @p1 FROM tbPollPOS WHERE RegisterType = 'PAN5500'", Entity, "S" & Entity + 2)
+        Dim third = Directory.CreateDirectory(Path.Combine(Folder, "S" & Entity + 4)).FullName
+        File.WriteAllText(Path.Combine(third, "0315ejv_POS.csv"), "T,012813-1,2024-03-15 12:30:00,DRIVE THRU,15.50,0.50,CASH,16.00")
+        File.WriteAllText(Path.Combine(third, "0316ejv_POS.csv"), "T,3000000000-1,2024-03-16 12:31:00,IN,1.00,0,CASH,1.00")
+        For Each n In {2, 4}
+            Scalar("INSERT INTO tbPollConfiguration (EntityID, PollPOSID, POSStoreCode) SELECT @p0, PollPOSID, @p1 FROM tbPollPOS WHERE RegisterType = 'PAN5500'", Entity + n, "S" & Entity + n)
+        Next
         Scalar("INSERT INTO tbPollPOSRegister (EntityID, PollPOSID, RegisterID, RegisterPosition) SELECT @p0, PollPOSID, 4, 'Order Taker' FROM tbPollPOS WHERE RegisterType = 'PAN5500'", Entity)
         UseSettings("AutoStartPAN5500", "True")
 
         Assert.Equal(0, Run("TaskPAN5500", "PAN5500", "PAN", Folder, QueueNo.ToString(), "True", "False", "True", "2", "False", "True"))
 
         Dim sent = Drain(New MxMessageQueue(Of mxPolledData_Message)(MxQueueType.Transactional, QueueNo))
-        Assert.Equal(5, sent.Count)
+        Assert.Equal(6, sent.Count)
         Dim register = sent.First(Function(t) CStr(t.Rows(0)("EntityId")) = CStr(Entity))
         Assert.Equal({"H|||12|345.6", "F|Payment|CASH TD 1234|5|100", "F|DiscountTotal|CHARITY|1|0"}, Rows(register))
         Assert.Equal(Date.Today.Year & "0101", CStr(register.Rows(0)("TransactionId")))
         Dim journal = sent.Where(Function(t) CStr(t.Rows(0)("RecordType")) = "H" AndAlso CStr(t.Rows(0)("PLUCode")) <> "").ToList()
-        Assert.Equal(3, journal.Count)
+        Assert.Equal(4, journal.Count)
         Assert.Equal({"H||DRIVE THRU|0|0", "F|TransactionTotal|DRIVE THRU|1|15.5", "F|Discount|DRIVE THRU|1|0.5", "I||BIG MAC|2|9"},
                      Rows(journal.First(Function(t) CStr(t.Rows(0)("EntityId")) = CStr(Entity))))
         Assert.Equal({"12813", "3", "2"}, {"TransactionId", "RegisterId", "Flag"}.Select(Function(c) CStr(journal(0).Rows(0)(c))))
-        Assert.Equal(4, Directory.GetFiles(Folder, "*", SearchOption.AllDirectories).Count(Function(f) f.Contains(Path.DirectorySeparatorChar & "Archive" & Path.DirectorySeparatorChar)))
+        Assert.Equal(5, Directory.GetFiles(Folder, "*", SearchOption.AllDirectories).Count(Function(f) f.Contains(Path.DirectorySeparatorChar & "Archive" & Path.DirectorySeparatorChar)))
+        Assert.Single(Directory.GetFiles(Path.Combine(third, "Errors"), "0316*"))
+        File.WriteAllText(Path.Combine(third, "Z1_REG1.DBF"), "not a dBase table")
+        Assert.Equal(0, Run("TaskPAN5500", "PAN5500", "PAN", Folder, QueueNo.ToString(), "False", "False", "True", "2", "False", "True"))
+        Assert.Single(Directory.GetFiles(Path.Combine(third, "Errors"), "Z1_REG1*"))
     End Sub
 
     Private Shared Function ReportLine(ByVal key As String, ByVal count As String, ByVal amount As String) As String
