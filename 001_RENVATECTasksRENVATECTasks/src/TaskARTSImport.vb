@@ -204,8 +204,8 @@ Public Class TaskARTSImport
 #Region "ARTS DB Processing"
 
     Private Sub SendMessage(ByVal transactionRecords As SalesMainDetailList)
-        ' The POS is looked up by the current _entityId. If there is none, the records are logged
-        ' but not queued, and the file is not marked as failed.
+        ' The POS is looked up by the current _entityId. If there is none, the records are logged,
+        ' not queued, and the exception marks the file as failed.
         Dim pollPos = Mx.Services.PollPOSService.GetPollPOSByEntityID(_entityId, Nothing)
         If pollPos Is Nothing Then
             MxLogger.LogMessage(MxLogger.LogCategory.RENVATECTasks _
@@ -214,7 +214,7 @@ Public Class TaskARTSImport
                 , Nothing _
                 , "No POS entry for entityID:[{0}] Data File Path:[{1}] Message Queue Number:[{2}]" _
                 , New Object() {_entityId, DataDirectory, MessageQueueNumber})
-            Exit Sub
+            Throw New ArtsInvalidEntityException(String.Format("No POS entry for entity {0}.", _entityId), _entityId)
         End If
         _pollPosId = pollPos.PollPOSID
         transactionRecords.SetVersionNumber(0)

@@ -57,6 +57,8 @@ Public Class POSImportTests
             "<LineItem><Return><ItemID>FRIES</ItemID><ExtendedAmount>3.50</ExtendedAmount></Return></LineItem><LineItem><Tax><Amount>0.15</Amount></Tax></LineItem>" &
             "<LineItem><Tender TenderType=""Cash""><Amount>1.50</Amount></Tender></LineItem><Total TotalType=""TransactionGrandAmount"">1.50</Total></RetailTransaction></Transaction></POSLog>")
         File.WriteAllText(Folder & "bad.xml", "<POSLog><Transaction>")
+        Scalar("INSERT INTO tbEntity (EntityID, StoreNumber) VALUES (@p0, @p1)", Entity + 1, "N" & Entity + 1)
+        File.WriteAllText(Folder & "nopos.xml", File.ReadAllText(Folder & "good.xml").Replace("N" & Entity & "<", "N" & Entity + 1 & "<"))
         Dim name = NewName("ARTS")
 
         Assert.Equal(0, Run("TaskARTSImport", "ARTSImport", name, {name, Folder, Folder, "False", "ARTS", Folder, "True", "True", "2", "*.xml", "30", "30", "10", "0", "0", "0", "False", QueueNo.ToString(), "True", "True"}, 2))
@@ -64,7 +66,7 @@ Public Class POSImportTests
         Dim sent = Drain(MxQueueType.Default, QueueNo)
         Assert.Equal({"H|||1|1.5", "I||COKE|2|5", "I||FRIES|-1|-3.5", "F|Tax||1|0.15", "F|Payment|Cash|1|1.5"}, sent(0))
         Assert.Equal({"S|SpeedOfService||1|90"}, sent(1))
-        Assert.True(Moved("Archive", "good") AndAlso Moved("Error", "bad"))
+        Assert.True(Moved("Archive", "good") AndAlso Moved("Error", "bad") AndAlso Moved("Error", "nopos"))
         Assert.Equal(1, CInt(Scalar("SELECT count(*) FROM tbTaskARTS a JOIN tbTask t USING (TaskNameId) WHERE t.TaskName = @p0 AND a.DataDirectory = @p1", name, Folder)))
     End Sub
 
