@@ -388,6 +388,7 @@ Public Class TaskPollingQueue
                                         pollQueueDef.PurgeMessage(polledMsg)
                                         MonitorService.LogData(msg.EntityId, MonitorService.ServiceType.Polling, MonitorService.ServiceFunction.ProcessPollPOS, Format(msg.PolledDate, "dd-MMM-yyyy HH:mm"), MonitorService.LogMethod.Appended, True)
                                     Else
+                                        pollQueueDef.MoveMessageToErrorQueue(polledMsg, Me._queueName)
                                         Log(LogLevels.LogBasic, "Error: Failed to process POS transaction:[" & polledMsg.Id & "]")
                                     End If
                                 ElseIf TypeOf (msg) Is MxPolledData_Summary_Message Then

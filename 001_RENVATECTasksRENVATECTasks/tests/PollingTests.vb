@@ -61,6 +61,7 @@ Public Class PollingTests
         Scalar("INSERT INTO tbCustomisation VALUES ('TaskPollingMaxRunTime', 0, '1') ON CONFLICT DO NOTHING")
         Scalar("INSERT INTO tbConfiguration VALUES ('Version', @p0, '2')", labourEntity)
         Dim errors = MessageUtility.CountMessageQueue(queue.ErrorQueueName(New mxPolledData_Message))
+        Dim inventoryErrors = MessageUtility.CountMessageQueue(queue.ErrorQueueName(New MxPolledData_Inventory_Message))
         Using raw As New MessageQueue(queue.QueueName)
             raw.Send("no message of ours", "t")
         End Using
@@ -70,6 +71,7 @@ Public Class PollingTests
             queue.Send(New MxPolledData_Summary_Message(Polled({"F", "2024-03-15", "NET SALE", 1, amount, 0}), "PAN5500", 1, "x"), "t")
         Next
         queue.Send(New MxPolledData_Inventory_Message(Polled({"I", "2024-03-15 12:30", "FRIES", 3, 6, 0}, {"F", "2024-03-15 12:30", "CASH", 1, 6, 0}), "PAN5500", 1, "x"), "t")
+        queue.Send(New MxPolledData_Inventory_Message(Polled({"I", "no date", "PIE", 1, 1, 0}), "PAN5500", 1, "x"), "t")
         queue.Send(New mxPolledData_TA_Message With {.EntityId = Entity, .AttendanceType = "I", .ClerkId = 5, .PolledDate = #3/15/2024 9:00:00 AM#}, "t")
         For Each type In {"I", "P"}
             queue.Send(New mxPolledData_TA_Message With {.EntityId = labourEntity, .AttendanceType = type, .ClerkId = 6, .PayRate = 4.5D, .PolledDate = #3/15/2024 9:00:00 AM#}, "t")
@@ -80,6 +82,7 @@ Public Class PollingTests
 
         Assert.Equal(1L, MessageUtility.CountMessageQueue(queue.QueueName))
         Assert.Equal(errors + 1, MessageUtility.CountMessageQueue(queue.ErrorQueueName(New mxPolledData_Message)))
+        Assert.Equal(inventoryErrors + 1, MessageUtility.CountMessageQueue(queue.ErrorQueueName(New MxPolledData_Inventory_Message)))
         Assert.Equal("COKE 2 5.5", Scalar("SELECT string_agg(PollItem || ' ' || Quantity::float || ' ' || Amount::float, ',') FROM tbPolledData WHERE EntityID = @p0", Entity))
         Assert.Equal(20, CInt(Scalar("SELECT sum(Amount) FROM tbPolledSummary WHERE EntityID = @p0 AND SummaryDate = '2024-03-15'", Entity)))
         Assert.Equal("FRIES", Scalar("SELECT string_agg(PLUCode, ',') FROM tbInventorySales WHERE EntityID = @p0", Entity))
