@@ -152,7 +152,7 @@ Public Class TaskPOSixmlImport
             ' in the data folder.
             If Cancelled Then
                 SetStatusMsg("Canceled")
-                Return completed
+                Return False
             End If
             ' The delay is in milliseconds. Thread.Sleep rejects negative values other than -1,
             ' and -1 waits forever.
