@@ -27,9 +27,9 @@ Public Class TaskForecast
             Brinofen.Services.ForecastService.Purge()
 
         Finally
-            ' Runs even when the task could not be set running, because Exit Sub inside Try
-            ' still passes through Finally.
-            SetTaskCompleted()
+            ' A run that could not be set running (its lock not taken) is left in Err, not
+            ' recorded as completed.
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 End Class

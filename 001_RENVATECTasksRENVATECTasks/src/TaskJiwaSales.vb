@@ -34,8 +34,8 @@ Public Class TaskJiwaSales
             SynchroniseSales()
 
         Finally
-            ' A failure while closing is swallowed so that SetTaskCompleted always runs. It
-            ' also runs when SetTaskRunning or ConnectToJiwa returned early.
+            ' A failure while closing is swallowed so that SetTaskCompleted runs. It also runs
+            ' when ConnectToJiwa returned early, but not when SetTaskRunning failed (Err).
             Try
                 'Close connections
                 If Not connectionJiwa Is Nothing Then connectionJiwa.Close()
@@ -43,7 +43,7 @@ Public Class TaskJiwaSales
             End Try
 
             'Set task completed
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
         End Try
     End Sub
 

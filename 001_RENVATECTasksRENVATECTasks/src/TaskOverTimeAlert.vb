@@ -26,8 +26,7 @@ Public Class TaskOvertimeAlert
     Public Overrides Sub ProcessTask()
 
         Try
-            ' Exit Sub inside the Try still runs the Finally block, so SetTaskCompleted is
-            ' called even when the task could not be marked running.
+            ' A task that could not be marked running is left in Err by the Finally block.
             If Not SetTaskRunning() Then Exit Sub
 
             SetStatusMsg("Processing Overtime Alerts")
@@ -36,7 +35,7 @@ Public Class TaskOvertimeAlert
 
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
 
     End Sub

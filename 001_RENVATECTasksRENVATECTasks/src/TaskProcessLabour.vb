@@ -38,8 +38,7 @@ Public Class TaskProcessLabour
 
     Public Overrides Sub ProcessTask()
         Try
-            ' Exit Sub still runs the Finally block, so SetTaskCompleted is called even when the
-            ' task did not start.
+            ' A task that did not start is left in Err by the Finally block.
             If SetTaskRunning() = False Then
                 Exit Sub
             End If
@@ -117,7 +116,7 @@ Public Class TaskProcessLabour
         Catch ex As Exception
             Throw
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -59,8 +59,7 @@ Public Class TaskProcessMulti
 
     Public Overrides Sub ProcessTask()
         Try
-            ' Returning here still runs the Finally block, so SetTaskCompleted is called even
-            ' when the task was not started.
+            ' A task that was not started is left in Err by the Finally block.
             If Not SetTaskRunning() Then Return
 
             Me.SetStatusMsg("Starting...")
@@ -68,7 +67,7 @@ Public Class TaskProcessMulti
             Me.ProcessMultiTasks()
 
         Finally
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
         End Try
 
     End Sub
@@ -150,7 +149,7 @@ Public Class TaskLabourComplianceAlert
             ProcessSendNotification(Brinofen.BusinessObjects.AutoNotification.AutoNotificationType.LabourComplianceAlert)
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -83,6 +83,13 @@ Public Class ForecastTests
 
         Assert.Null(Forecast(entry, -1))
         Assert.Equal(2D, CDec(Forecast(entry, 0)))
+
+        ' A purge that cannot take its lock (an unreadable lock file) has not run: it stays due.
+        Dim locked = "Locked" & Guid.NewGuid().ToString("N")
+        File.WriteAllText(Path.Combine(Folder, locked & "_Lock.xml"), "<Mutexes")
+        Scalar("INSERT INTO tbTaskSchedule (TaskNameId, NextStart) SELECT ""TaskNameId"", now() FROM qryRENVATECTask_GetTask(@p0)", locked)
+        RunServerManager(Folder, TaskElement("TaskForecast", "ForecastPurge", locked, Folder, Folder, "True"))
+        Assert.Equal(DBNull.Value, Scalar("SELECT s.LastRunTime FROM tbTaskSchedule s, tbTask t WHERE s.TaskNameId = t.TaskNameId AND t.TaskName = @p0", locked))
     End Sub
 
     <Fact>
