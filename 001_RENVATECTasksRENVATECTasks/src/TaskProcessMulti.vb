@@ -83,9 +83,10 @@ Public Class TaskProcessMulti
                     Else
                         Me.SetStatusMsg("Task " & mt.TaskDescription)
                         Dim currentTaskNameId As Integer = mt.TaskNameId
-                        ' Steps are matched to tasks by NameId, and the first match is used.
+                        ' Steps are matched to tasks by NameId, and the first match is used; a step
+                        ' with no task in the lookup is passed over.
                         Dim task As Task = _taskLookUp.Where(Function(x) x.NameId = currentTaskNameId).FirstOrDefault
-                        task.ProcessTask()
+                        If task IsNot Nothing Then task.ProcessTask()
                     End If
                 Next
             End If
@@ -176,16 +177,13 @@ Public Class TaskLabourComplianceAlert
                     'max labour length then add an alert. 
                     'Labour compliance alert has to be emailed by the entity local time.
                     If sl.MaxShiftLength > 0 Then
-                        ' Integer division drops any remainder before the whole-hour
-                        ' comparison, e.g. 750 becomes 12.
-                        Dim maxShiftLength As Integer = sl.MaxShiftLength \ 60
+                        ' The limit in hours, with its minutes: 750 becomes 12.5.
+                        Dim maxShiftLength As Double = sl.MaxShiftLength / 60
                         For Id As Integer = 0 To ShiftList.Count - 1
                             If Not IsNothing(ShiftList(Id).EndTime) Then
-                                ' CInt rounds the hours to the nearest whole number, and an
-                                ' exact .5 goes to the even number, so with a 12-hour limit
-                                ' 12h40m (12.67) becomes 13 and alerts, while 12h20m and
-                                ' 12h30m both become 12 and do not.
-                                If CInt(Convert.ToDateTime(ShiftList(Id).EndTime).Subtract(Convert.ToDateTime(ShiftList(Id).StartTime)).TotalHours) > maxShiftLength Then
+                                ' The hours are compared unrounded, so with a 12-hour limit
+                                ' 12h20m (12.33) alerts.
+                                If Convert.ToDateTime(ShiftList(Id).EndTime).Subtract(Convert.ToDateTime(ShiftList(Id).StartTime)).TotalHours > maxShiftLength Then
                                     AddAlert(ShiftList(Id), _Entity.EntityId, AlertItems)
                                 End If
 
@@ -193,7 +191,7 @@ Public Class TaskLabourComplianceAlert
                                 ' A shift with no clock-out is measured up to the current
                                 ' local time of the shift's own entity.
                                 Dim dr As Date = EntityService.GetLocalEntityTime(ShiftList(Id).EntityId.Value)
-                                If CInt(dr.Subtract(ShiftList(Id).StartTime.Value).TotalHours) > maxShiftLength Then
+                                If dr.Subtract(ShiftList(Id).StartTime.Value).TotalHours > maxShiftLength Then
                                     ' This has to be set before AddAlert, which builds the
                                     ' alert period from EndTime.Value.
                                     ShiftList(Id).EndTime = dr

@@ -47,8 +47,8 @@ Public Class LabourTests
     End Function
 
     ''' <summary>A shift on today's labour day that started hours ago and ended endedAgo hours ago (Nothing: still open).</summary>
-    Private Sub NewShift(ByVal store As Integer, ByVal employee As Integer, ByVal hours As Integer, ByVal endedAgo As Integer?)
-        Scalar("INSERT INTO tbWorkedShift (EntityID, SystemEmployeeID, LabourDay, StartTime, EndTime) VALUES (@p0, @p1, current_date, localtimestamp - make_interval(hours => @p2), localtimestamp - make_interval(hours => @p3))",
+    Private Sub NewShift(ByVal store As Integer, ByVal employee As Integer, ByVal hours As Double, ByVal endedAgo As Integer?)
+        Scalar("INSERT INTO tbWorkedShift (EntityID, SystemEmployeeID, LabourDay, StartTime, EndTime) VALUES (@p0, @p1, current_date, localtimestamp - @p2 * interval '1 hour', localtimestamp - make_interval(hours => @p3))",
                store, employee, hours, If(endedAgo, CObj(DBNull.Value)))
     End Sub
 
@@ -90,12 +90,14 @@ Public Class LabourTests
         Rules(store, 600, Nothing)
         NewShift(store, NewEmployee("Tired"), 12, 0)
         NewShift(store, NewEmployee("Fine"), 9, 0)
+        NewShift(store, NewEmployee("Over"), 10.4, 0)
         NewShift(store, NewEmployee("Boss", True), 5, Nothing)
 
         Run({}, TaskElement("TaskLabourComplianceAlert", "LabourComplianceAlert", "LabourCompliance" & Id))
 
         Dim sent = Mail.MailsTo(Address("store")).Single()
         Assert.Contains("Team Member: Tired " & Id, sent)
+        Assert.Contains("Team Member: Over " & Id, sent)
         Assert.Contains("Manager(s): Boss " & Id, sent)
         Assert.DoesNotContain("Fine", sent)
     End Sub
@@ -136,8 +138,9 @@ Public Class LabourTests
         Dim store = NewStore(), old = NewWorkOrder(store, 13, "Old"), recent = NewWorkOrder(store, 5, "Recent")
         Dim first = "Approve" & Id, second = "ApproveAgain" & Id
         Scalar("INSERT INTO tbMultiTask (Name) VALUES (@p0)", "Multi" & Id)
-        Scalar("INSERT INTO tbMultiTaskStep (MultiTaskID, Sequence, TaskNameId) SELECT m.MultiTaskID, s.n, (SELECT ""TaskNameId"" FROM qryRENVATECTask_GetTask(s.name)) FROM tbMultiTask m, (VALUES (1, @p1), (2, @p2)) s(n, name) WHERE m.Name = @p0",
-               "Multi" & Id, first, second)
+        ' Step 2 names a task that is not in the multi-task: it is passed over.
+        Scalar("INSERT INTO tbMultiTaskStep (MultiTaskID, Sequence, TaskNameId) SELECT m.MultiTaskID, s.n, (SELECT ""TaskNameId"" FROM qryRENVATECTask_GetTask(s.name)) FROM tbMultiTask m, (VALUES (1, @p1), (2, @p3), (3, @p2)) s(n, name) WHERE m.Name = @p0",
+               "Multi" & Id, first, second, "Elsewhere" & Id)
 
         Dim multi = TaskElement("TaskProcessMulti", "Multi", "Multi" & Id, "Multi" & Id, "", "True")
         multi.Add(TaskElement("TaskWorkOrderAutoAproval", "WorkOrderAutoApproval", second, ""), TaskElement("TaskWorkOrderAutoAproval", "WorkOrderAutoApproval", first, ""))
