@@ -155,22 +155,17 @@ Public Class TaskOvertimeAlert
                     'getShifts in seventh Day
                     If processDoubleTimeSeventhDay Then
 
-                        ' The window runs from seven days back through today, so it can hold
-                        ' eight labour days.
+                        ' The window runs from six days back through today: seven labour days.
                         Dim seventhDayShiftsWorked = (From w In WorkedShiftService.GetAttendanceForLabourDayRange(store.EntityID,
-                                                                                                                  timeConstrint.Date.AddDays(-7),
+                                                                                                                  timeConstrint.Date.AddDays(-6),
                                                                                                                   timeConstrint.Date) Where w.Employee.SystemEmployeeId = localTeamMember).ToList
 
                         Dim seventhDays = (From l In seventhDayShiftsWorked Select l.LabourDay).Distinct.ToList
 
                         If seventhDays.Count > 0 Then
-                            Dim timeWorkedMax As TimeSpan = seventhDays.Max() - seventhDays.Min
-                            Dim timeWorked As New TimeSpan(timeWorkedMax.Ticks)
-
-                            ' Only a span of exactly six days between the earliest and latest
-                            ' worked days qualifies. For example, Monday through Sunday gives
-                            ' 6; a span of 7 does not.
-                            If timeWorked.TotalDays = 6 Then
+                            ' Only a member who worked every one of the seven days, today the
+                            ' seventh, qualifies.
+                            If seventhDays.Count = 7 Then
                                 If CheckDailyHours(payScaleSaturdayDouble, labourRuleGroup, currentWeekDailyWorkHours) Then
 
                                     alertItems.Add(New OverTimeAlert(empl.FullName, pcr, timeConstrint.Date, store, currentWeekDailyWorkHours, currentWeekDailySheduledHours, PayScaleCategory.Saturday, LabourPayCategory.DoubleTime))
@@ -206,7 +201,7 @@ Public Class TaskOvertimeAlert
 
                         ' A shift in progress right now has its start moved to now, so only
                         ' its remaining hours count. Example: a 09:00–17:00 shift at 13:00
-                        ' counts 4 hours.
+                        ' counts 4 hours. A shift that has already ended counts none.
                         For Each scheduledShift In From c In scheduledHoursRemainder Where c.LabourDay = timeConstrint.Date AndAlso _
                                                                        c.EndTime > timeConstrint AndAlso
                                                                        c.StartTime < timeConstrint
@@ -216,7 +211,7 @@ Public Class TaskOvertimeAlert
 
                         Next
 
-                        Dim currentWeekHoursScheduled As Double = (From x In scheduledHoursRemainder Select x.EndTime.Subtract(x.StartTime).TotalHours).Sum
+                        Dim currentWeekHoursScheduled As Double = (From x In scheduledHoursRemainder Where x.EndTime > timeConstrint Select x.EndTime.Subtract(x.StartTime).TotalHours).Sum
 
                         ' Restores the unscaled threshold, for example 40 instead of 36.
                         weeklyThreshold = paySCaleGroup.WeeklyOTThreshold

@@ -71,16 +71,24 @@ Public Class LabourTests
 
     <Fact>
     Public Sub OvertimeAlertMailsAMemberPastTheDailyAlertLevelOnly()
-        Dim store = NewStore(23)
+        Dim store = NewStore(23), longer = NewEmployee("Long"), week = NewEmployee("Week")
         Rules(store, Nothing, 90)
-        NewShift(store, NewEmployee("Long"), 8, Nothing)
+        Scalar("INSERT INTO tbPayScale (EntityID, Calculated, LabourPayCategory, ToHours, Rate) VALUES (@p0, 2, 3, 8, 2)", store)
+        NewShift(store, longer, 8, Nothing)
+        ' Long also worked six days ago only: today is no seventh day in a row.
+        Scalar("INSERT INTO tbWorkedShift (EntityID, SystemEmployeeID, LabourDay, StartTime, EndTime) VALUES (@p0, @p1, current_date - 6, current_date - 6 + time '09:00', current_date - 6 + time '17:00')", store, longer)
         NewShift(store, NewEmployee("Short"), 3, Nothing)
+        ' Week's 37 hours and a scheduled shift that ended an hour ago stay within the 40 of the week.
+        NewShift(store, week, 37, 0)
+        Scalar("INSERT INTO tbScheduledShift (EntityID, SystemEmployeeID, LabourDay, StartTime, EndTime) VALUES (@p0, @p1, current_date, localtimestamp - interval '5 hours', localtimestamp - interval '1 hour')", store, week)
 
         Run({}, TaskElement("TaskOvertimeAlert", "OvertimeAlert", "OvertimeAlert" & Id))
 
         Dim sent = Mail.MailsTo(Address("store")).Single()
         Assert.Contains("Team Member Long " & Id & " is Entering or has Entered Overtime Hours for the Day", sent)
         Assert.DoesNotContain("Short", sent)
+        Assert.DoesNotContain("Seventh Day", sent)
+        Assert.DoesNotContain("for the Week", sent)
     End Sub
 
     <Fact>
