@@ -72,15 +72,15 @@ Public Class TaskProcessLabour
 
             For Each entity In entities
                 ' Skip a store whose local time is still before the end of its trading day for the
-                ' selected end date. Only the time of day is compared: with an end time of 23:00,
-                ' a local time of 22:15 is skipped and 23:05 is processed.
+                ' selected end date: with an end time of 23:00 that day, a local time of 22:15 is
+                ' skipped and 23:05, or any time on a later day, is processed.
                 If ConfigurationService.GetConfigurationBoolean(ConfigurationEnum.Store_ProcessPayAfterEntityCloses, entity.EntityId) Then
                     Dim dateToProcess As DateTime = DateTime.Now
                     Dim endTimeOfDay As DateTime
                     MxDayService.GetForCalendarDay(entity.EntityId, _options.SelectedEndDate.Date, dateToProcess, endTimeOfDay, Nothing)
 
                     Dim localTime As DateTime = EntityService.GetLocalEntityTime(entity.EntityId)
-                    If localTime.TimeOfDay < endTimeOfDay.TimeOfDay Then
+                    If localTime < endTimeOfDay Then
                         Continue For
                     End If
                 End If
@@ -122,7 +122,7 @@ Public Class TaskProcessLabour
 
     ''' <summary>
     ''' Status 0 is idle and 1 is in progress. A store is skipped when its status is not 0 or its
-    ''' ProcessTime falls on today's date. If processing throws, the status stays at 1.
+    ''' ProcessTime falls on today's date. If processing throws, the status still goes back to 0.
     ''' </summary>
     Private Sub ProcessLabour(entityId As Long, notifier As ProgressNotifier(Of ProcessingProgress))
         Dim ls As LabourPayAllocationStatus = LabourPayAllocationStatusService.GetByEntityId(entityId)
@@ -148,10 +148,12 @@ Public Class TaskProcessLabour
                 'This clear the Nhibernate Session otherwise it gets an error while saving the record to the database that some other instance (server App) of same Nhibernate variable is already managing this same data.
                 'This also makes sure that in next loop we get the updated record from the database.
                 IoC.Resolve(Of NHibernate.ISession)().Clear()
-                Brinofen.Services.Labour.AnalysisService.ProcessAllLabourPay(New List(Of Long) From {entityId}, _options, notifier)
-
-                ls.PayAllocationStatus = 0
-                LabourPayAllocationStatusService.Save(ls)
+                Try
+                    Brinofen.Services.Labour.AnalysisService.ProcessAllLabourPay(New List(Of Long) From {entityId}, _options, notifier)
+                Finally
+                    ls.PayAllocationStatus = 0
+                    LabourPayAllocationStatusService.Save(ls)
+                End Try
             End If
         End If
     End Sub

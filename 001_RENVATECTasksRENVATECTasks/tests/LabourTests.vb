@@ -62,11 +62,22 @@ Public Class LabourTests
         Dim store = NewStore(), employee = NewEmployee("Pat")
         Rules(store, Nothing, 90)
         NewShift(store, employee, 13, 0)
+        ' A store trading round the clock, its day ending a minute short of this time tomorrow, is still open.
+        Dim open = NewStore()
+        Scalar("INSERT INTO tbConfiguration (ConfigurationKey, EntityID, Value) VALUES ('Store_ProcessPayAfterEntityCloses', @p0, '1')", open)
+        Scalar("INSERT INTO tbMXDay (EntityID, CalendarDay, StartTime, EndTime) VALUES (@p0, current_date, current_date, localtimestamp + interval '23 hours 59 minutes')", open)
+        NewShift(open, NewEmployee("Late"), 5, 0)
+        ' A store whose shift is of an employee no longer on file fails.
+        Dim failing = NewStore(), gone = NewEmployee("Gone")
+        Scalar("DELETE FROM tbEmployee WHERE EmployeeID = @p0", gone)
+        NewShift(failing, gone, 5, 0)
 
         Run({}, TaskElement("TaskProcessLabour", "LabourProcess", "ProcessLabour" & Id, ""))
 
         Assert.Equal("1:8.00:160.00 2:4.00:120.00 3:1.00:40.00", Scalar("SELECT string_agg(LabourPayCategory || ':' || Hours || ':' || Amount, ' ' ORDER BY LabourPayCategory) FROM tbLabourPayAllocation WHERE EntityID = @p0", store))
         Assert.Equal(True, Scalar("SELECT PayAllocationStatus = 0 AND ProcessTime::date = current_date FROM tbLabourPayAllocationStatus WHERE EntityID = @p0", store))
+        Assert.Equal(0L, CLng(Scalar("SELECT count(*) FROM tbLabourPayAllocation WHERE EntityID = @p0", open)))
+        Assert.Equal(0, CInt(Scalar("SELECT PayAllocationStatus FROM tbLabourPayAllocationStatus WHERE EntityID = @p0", failing)))
     End Sub
 
     <Fact>
