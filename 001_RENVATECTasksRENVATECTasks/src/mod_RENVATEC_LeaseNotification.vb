@@ -282,7 +282,8 @@ Module mod_RENVATEC_LeaseNotification
         ' The logged message is the body as built here, and it is the same for every party.
         sEMailMessage = sSystemEMailBody
 
-        If sParties = "All Parties" Or sParties = "Lessor" Then
+        ' "All Parties" passes over a party the lease has no contact for.
+        If (sParties = "All Parties" And sLessorID <> "") Or sParties = "Lessor" Then
             sEmailAddress = GetEmailAddress(sLessorID)
             If Not SendEMail(sEmailAddress, sSystemEMailSubject, sSystemEMailBody, bUseAutoNotification, AutoNotification.AutoNotificationType.Leases_Upcoming_Option_Expiration_Date, sEntityID, sEMailError, sEMailMessage) Then
                 bFault = True
@@ -294,7 +295,7 @@ Module mod_RENVATEC_LeaseNotification
             End If
         End If
 
-        If sParties = "All Parties" Or sParties = "Manager" Then
+        If (sParties = "All Parties" And sManagerID <> "") Or sParties = "Manager" Then
             sEmailAddress = GetEmailAddress(sManagerID)
             If Not SendEMail(sEmailAddress, sSystemEMailSubject, sSystemEMailBody, bUseAutoNotification, AutoNotification.AutoNotificationType.Leases_Upcoming_Option_Expiration_Date, sEntityID, sEMailError, sEMailMessage) Then
                 bFault = True
@@ -304,7 +305,7 @@ Module mod_RENVATEC_LeaseNotification
             End If
         End If
 
-        If sParties = "All Parties" Or sParties = "Lessee" Then
+        If (sParties = "All Parties" And sLesseeID <> "") Or sParties = "Lessee" Then
             sEmailAddress = GetEmailAddress(sLesseeID)
             If Not SendEMail(sEmailAddress, sSystemEMailSubject, sSystemEMailBody, bUseAutoNotification, AutoNotification.AutoNotificationType.Leases_Upcoming_Option_Expiration_Date, sEntityID, sEMailError, sEMailMessage) Then
                 bFault = True
@@ -315,7 +316,7 @@ Module mod_RENVATEC_LeaseNotification
         End If
         ' The sub-lessee is contacted only for the two sub-lease date types, even when "All
         ' Parties" is chosen.
-        If (sParties = "All Parties" Or sParties = "Sub-Lessee") AndAlso (sModuleDateType = "SubLeaseReviewDate" Or sModuleDateType = "SubLeaseOptionDate") Then
+        If ((sParties = "All Parties" And sSubLesseeID <> "") Or sParties = "Sub-Lessee") AndAlso (sModuleDateType = "SubLeaseReviewDate" Or sModuleDateType = "SubLeaseOptionDate") Then
             sEmailAddress = GetEmailAddress(sSubLesseeID)
             If Not SendEMail(sEmailAddress, sSystemEMailSubject, sSystemEMailBody, bUseAutoNotification, AutoNotification.AutoNotificationType.Leases_Upcoming_Option_Expiration_Date, sEntityID, sEMailError, sEMailMessage) Then
                 bFault = True
@@ -562,9 +563,9 @@ Module mod_RENVATEC_LeaseNotification
 
         sEMailMessage = sSystemEMailBody
 
-        ' "All Parties" reaches all four contacts. A single "Party n" value reaches only that
-        ' contact.
-        If sParties = "All Parties" Or sParties = "Party 1" Then
+        ' "All Parties" reaches each of the four contacts the contract has. A single "Party n"
+        ' value reaches only that contact.
+        If (sParties = "All Parties" And sPartyOneID <> "") Or sParties = "Party 1" Then
             sEmailAddress = GetEmailAddress(sPartyOneID)
             If Not SendEMail(sEmailAddress, sSystemEMailSubject, sSystemEMailBody, bUseAutoNotification, AutoNotification.AutoNotificationType.Contracts_Upcoming_Option_Expiration, sEntityID, sEMailError, sEMailMessage) Then
                 bFault = True
@@ -574,7 +575,7 @@ Module mod_RENVATEC_LeaseNotification
             End If
         End If
 
-        If sParties = "All Parties" Or sParties = "Party 2" Then
+        If (sParties = "All Parties" And sPartyTwoID <> "") Or sParties = "Party 2" Then
             sEmailAddress = GetEmailAddress(sPartyTwoID)
             If Not SendEMail(sEmailAddress, sSystemEMailSubject, sSystemEMailBody, bUseAutoNotification, AutoNotification.AutoNotificationType.Contracts_Upcoming_Option_Expiration, sEntityID, sEMailError, sEMailMessage) Then
                 bFault = True
@@ -584,7 +585,7 @@ Module mod_RENVATEC_LeaseNotification
             End If
         End If
 
-        If sParties = "All Parties" Or sParties = "Party 3" Then
+        If (sParties = "All Parties" And sPartyThreeID <> "") Or sParties = "Party 3" Then
             sEmailAddress = GetEmailAddress(sPartyThreeID)
             If Not SendEMail(sEmailAddress, sSystemEMailSubject, sSystemEMailBody, bUseAutoNotification, AutoNotification.AutoNotificationType.Contracts_Upcoming_Option_Expiration, sEntityID, sEMailError, sEMailMessage) Then
                 bFault = True
@@ -594,7 +595,7 @@ Module mod_RENVATEC_LeaseNotification
             End If
         End If
 
-        If sParties = "All Parties" Or sParties = "Party 4" Then
+        If (sParties = "All Parties" And sPartyFourID <> "") Or sParties = "Party 4" Then
             sEmailAddress = GetEmailAddress(sPartyFourID)
             If Not SendEMail(sEmailAddress, sSystemEMailSubject, sSystemEMailBody, bUseAutoNotification, AutoNotification.AutoNotificationType.Contracts_Upcoming_Option_Expiration, sEntityID, sEMailError, sEMailMessage) Then
                 bFault = True

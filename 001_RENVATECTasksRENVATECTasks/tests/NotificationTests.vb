@@ -142,6 +142,7 @@ Public Class NotificationTests
                 LessorContactID, ManagerContactID, LesseeContactID, SubLesseeContactID) VALUES (@p0, @p1, current_date + 5, 'All Parties', '7 Days Prior',
                 current_date + 10, 'Lessor', '7 Days Prior', @p2, @p3, @p4, @p5) RETURNING LeaseID", "Lease " & Id, entity, Contact("lessor"), Contact("manager"), Contact("lessee"), Contact("sublessee")))
         Dim pastLease = CInt(Scalar("INSERT INTO tbLease (LeaseName, ReviewDate, ReviewRemindParties, ReviewReminder) VALUES (@p0, current_date - 2, 'All Parties', '7 Days Prior') RETURNING LeaseID", "Old " & Id))
+        Dim noManager = CInt(Scalar("INSERT INTO tbLease (LeaseName, ReviewDate, ReviewRemindParties, ReviewReminder, LessorContactID) VALUES (@p0, current_date + 5, 'All Parties', '7 Days Prior', @p1) RETURNING LeaseID", "Lone " & Id, Contact("lone")))
         Scalar("INSERT INTO tbContract (ContractTitle, EntityID, ReviewDate, ReviewRemindParties, ReviewReminder, ContractOptionDate, OptionRemindParties, OptionReminder,
                 BetweenContactID, And1ContactID) VALUES (@p0, @p1, current_date + 1, 'All Parties', 'No Reminder', current_date + 14, 'Party 2', '14 Days Prior', @p2, @p3)",
                "Contract " & Id, entity, Contact("party1"), Contact("party2"))
@@ -158,11 +159,13 @@ Public Class NotificationTests
         Assert.Contains("Subject: Contract OptionDate Reminder for: Contract " & Id, Mail.MailsTo(Address("party2")).Single())
         Assert.Equal(1, CInt(Scalar("SELECT count(*) FROM tbNotificationLog WHERE ModuleName = 'Lease' AND ModuleID = @p0", lease)))
         Assert.Equal(0, CInt(Scalar("SELECT count(*) FROM tbNotificationLog WHERE ModuleName = 'Lease' AND ModuleID = @p0", pastLease)))
+        Assert.Equal(1, CInt(Scalar("SELECT count(*) FROM tbNotificationLog WHERE ModuleName = 'Lease' AND ModuleID = @p0", noManager)))
         Assert.Equal(1, CInt(Scalar("SELECT count(*) FROM tbNotificationAuditLog WHERE ModuleName = 'Lease' AND ModuleID = @p0 AND LogStatus = 0", pastLease)))
         Assert.Contains("End Processing (Error Count: ", CStr(Scalar("SELECT LogMessage FROM tbNotificationAuditLog ORDER BY NotificationAuditLogID DESC LIMIT 1")))
 
         Run(task, "LeaseManager", "True", "ContractManager", "True", "UseAutoNotification", "False")
         Assert.Single(Mail.MailsTo(Address("lessor")))
+        Assert.Single(Mail.MailsTo(Address("lone")))
     End Sub
 
     <Fact>
