@@ -302,13 +302,17 @@ Public Class TaskJiwaSales
 
         If Not salesSet Is Nothing Then
 
-            'Update weekly totals
+            'Update weekly totals; the week is marked exported only if every row is accepted
+            Dim allSalesInserted As Boolean = True
             For Each salesRow As DataRow In salesSet.Tables(0).Rows
-                InsertWeeklySales(debtorID, TranslateCategory(EvalNull(salesRow("SalesItemGroup"))), weekEnd, CDbl(salesRow("NetSales")))
+                If Not InsertWeeklySales(debtorID, TranslateCategory(EvalNull(salesRow("SalesItemGroup"))), weekEnd, CDbl(salesRow("NetSales"))) Then
+                    allSalesInserted = False
+                    Exit For
+                End If
             Next
 
             'Set accounts export date
-            MXDayService.UpdateAccountsExport(mxDayID, MXDayService.AccountsExportType.WeeklySales)
+            If allSalesInserted Then MXDayService.UpdateAccountsExport(mxDayID, MXDayService.AccountsExportType.WeeklySales)
 
         End If
 
