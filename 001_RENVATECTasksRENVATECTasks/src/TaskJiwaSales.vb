@@ -34,8 +34,8 @@ Public Class TaskJiwaSales
             SynchroniseSales()
 
         Finally
-            ' A failure while closing is swallowed so that SetTaskCompleted always runs. It
-            ' also runs when SetTaskRunning or ConnectToJiwa returned early.
+            ' A failure while closing is swallowed so that SetTaskCompleted runs. It also runs
+            ' when ConnectToJiwa returned early, but not when SetTaskRunning failed (Err).
             Try
                 'Close connections
                 If Not connectionJiwa Is Nothing Then connectionJiwa.Close()
@@ -43,7 +43,7 @@ Public Class TaskJiwaSales
             End Try
 
             'Set task completed
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
         End Try
     End Sub
 
@@ -302,13 +302,17 @@ Public Class TaskJiwaSales
 
         If Not salesSet Is Nothing Then
 
-            'Update weekly totals
+            'Update weekly totals; the week is marked exported only if every row is accepted
+            Dim allSalesInserted As Boolean = True
             For Each salesRow As DataRow In salesSet.Tables(0).Rows
-                InsertWeeklySales(debtorID, TranslateCategory(EvalNull(salesRow("SalesItemGroup"))), weekEnd, CDbl(salesRow("NetSales")))
+                If Not InsertWeeklySales(debtorID, TranslateCategory(EvalNull(salesRow("SalesItemGroup"))), weekEnd, CDbl(salesRow("NetSales"))) Then
+                    allSalesInserted = False
+                    Exit For
+                End If
             Next
 
             'Set accounts export date
-            MXDayService.UpdateAccountsExport(mxDayID, MXDayService.AccountsExportType.WeeklySales)
+            If allSalesInserted Then MXDayService.UpdateAccountsExport(mxDayID, MXDayService.AccountsExportType.WeeklySales)
 
         End If
 

@@ -47,8 +47,8 @@ Public Class LabourTests
     End Function
 
     ''' <summary>A shift on today's labour day that started hours ago and ended endedAgo hours ago (Nothing: still open).</summary>
-    Private Sub NewShift(ByVal store As Integer, ByVal employee As Integer, ByVal hours As Integer, ByVal endedAgo As Integer?)
-        Scalar("INSERT INTO tbWorkedShift (EntityID, SystemEmployeeID, LabourDay, StartTime, EndTime) VALUES (@p0, @p1, current_date, localtimestamp - make_interval(hours => @p2), localtimestamp - make_interval(hours => @p3))",
+    Private Sub NewShift(ByVal store As Integer, ByVal employee As Integer, ByVal hours As Double, ByVal endedAgo As Integer?)
+        Scalar("INSERT INTO tbWorkedShift (EntityID, SystemEmployeeID, LabourDay, StartTime, EndTime) VALUES (@p0, @p1, current_date, localtimestamp - @p2 * interval '1 hour', localtimestamp - make_interval(hours => @p3))",
                store, employee, hours, If(endedAgo, CObj(DBNull.Value)))
     End Sub
 
@@ -62,25 +62,44 @@ Public Class LabourTests
         Dim store = NewStore(), employee = NewEmployee("Pat")
         Rules(store, Nothing, 90)
         NewShift(store, employee, 13, 0)
+        ' A store trading round the clock, its day ending a minute short of this time tomorrow, is still open.
+        Dim open = NewStore()
+        Scalar("INSERT INTO tbConfiguration (ConfigurationKey, EntityID, Value) VALUES ('Store_ProcessPayAfterEntityCloses', @p0, '1')", open)
+        Scalar("INSERT INTO tbMXDay (EntityID, CalendarDay, StartTime, EndTime) VALUES (@p0, current_date, current_date, localtimestamp + interval '23 hours 59 minutes')", open)
+        NewShift(open, NewEmployee("Late"), 5, 0)
+        ' A store whose shift is of an employee no longer on file fails.
+        Dim failing = NewStore(), gone = NewEmployee("Gone")
+        Scalar("DELETE FROM tbEmployee WHERE EmployeeID = @p0", gone)
+        NewShift(failing, gone, 5, 0)
 
         Run({}, TaskElement("TaskProcessLabour", "LabourProcess", "ProcessLabour" & Id, ""))
 
         Assert.Equal("1:8.00:160.00 2:4.00:120.00 3:1.00:40.00", Scalar("SELECT string_agg(LabourPayCategory || ':' || Hours || ':' || Amount, ' ' ORDER BY LabourPayCategory) FROM tbLabourPayAllocation WHERE EntityID = @p0", store))
         Assert.Equal(True, Scalar("SELECT PayAllocationStatus = 0 AND ProcessTime::date = current_date FROM tbLabourPayAllocationStatus WHERE EntityID = @p0", store))
+        Assert.Equal(0L, CLng(Scalar("SELECT count(*) FROM tbLabourPayAllocation WHERE EntityID = @p0", open)))
+        Assert.Equal(0, CInt(Scalar("SELECT PayAllocationStatus FROM tbLabourPayAllocationStatus WHERE EntityID = @p0", failing)))
     End Sub
 
     <Fact>
     Public Sub OvertimeAlertMailsAMemberPastTheDailyAlertLevelOnly()
-        Dim store = NewStore(23)
+        Dim store = NewStore(23), longer = NewEmployee("Long"), week = NewEmployee("Week")
         Rules(store, Nothing, 90)
-        NewShift(store, NewEmployee("Long"), 8, Nothing)
+        Scalar("INSERT INTO tbPayScale (EntityID, Calculated, LabourPayCategory, ToHours, Rate) VALUES (@p0, 2, 3, 8, 2)", store)
+        NewShift(store, longer, 8, Nothing)
+        ' Long also worked six days ago only: today is no seventh day in a row.
+        Scalar("INSERT INTO tbWorkedShift (EntityID, SystemEmployeeID, LabourDay, StartTime, EndTime) VALUES (@p0, @p1, current_date - 6, current_date - 6 + time '09:00', current_date - 6 + time '17:00')", store, longer)
         NewShift(store, NewEmployee("Short"), 3, Nothing)
+        ' Week's 37 hours and a scheduled shift that ended an hour ago stay within the 40 of the week.
+        NewShift(store, week, 37, 0)
+        Scalar("INSERT INTO tbScheduledShift (EntityID, SystemEmployeeID, LabourDay, StartTime, EndTime) VALUES (@p0, @p1, current_date, localtimestamp - interval '5 hours', localtimestamp - interval '1 hour')", store, week)
 
         Run({}, TaskElement("TaskOvertimeAlert", "OvertimeAlert", "OvertimeAlert" & Id))
 
         Dim sent = Mail.MailsTo(Address("store")).Single()
         Assert.Contains("Team Member Long " & Id & " is Entering or has Entered Overtime Hours for the Day", sent)
         Assert.DoesNotContain("Short", sent)
+        Assert.DoesNotContain("Seventh Day", sent)
+        Assert.DoesNotContain("for the Week", sent)
     End Sub
 
     <Fact>
@@ -90,12 +109,14 @@ Public Class LabourTests
         Rules(store, 600, Nothing)
         NewShift(store, NewEmployee("Tired"), 12, 0)
         NewShift(store, NewEmployee("Fine"), 9, 0)
+        NewShift(store, NewEmployee("Over"), 10.4, 0)
         NewShift(store, NewEmployee("Boss", True), 5, Nothing)
 
         Run({}, TaskElement("TaskLabourComplianceAlert", "LabourComplianceAlert", "LabourCompliance" & Id))
 
         Dim sent = Mail.MailsTo(Address("store")).Single()
         Assert.Contains("Team Member: Tired " & Id, sent)
+        Assert.Contains("Team Member: Over " & Id, sent)
         Assert.Contains("Manager(s): Boss " & Id, sent)
         Assert.DoesNotContain("Fine", sent)
     End Sub
@@ -136,8 +157,9 @@ Public Class LabourTests
         Dim store = NewStore(), old = NewWorkOrder(store, 13, "Old"), recent = NewWorkOrder(store, 5, "Recent")
         Dim first = "Approve" & Id, second = "ApproveAgain" & Id
         Scalar("INSERT INTO tbMultiTask (Name) VALUES (@p0)", "Multi" & Id)
-        Scalar("INSERT INTO tbMultiTaskStep (MultiTaskID, Sequence, TaskNameId) SELECT m.MultiTaskID, s.n, (SELECT ""TaskNameId"" FROM qryRENVATECTask_GetTask(s.name)) FROM tbMultiTask m, (VALUES (1, @p1), (2, @p2)) s(n, name) WHERE m.Name = @p0",
-               "Multi" & Id, first, second)
+        ' Step 2 names a task that is not in the multi-task: it is passed over.
+        Scalar("INSERT INTO tbMultiTaskStep (MultiTaskID, Sequence, TaskNameId) SELECT m.MultiTaskID, s.n, (SELECT ""TaskNameId"" FROM qryRENVATECTask_GetTask(s.name)) FROM tbMultiTask m, (VALUES (1, @p1), (2, @p3), (3, @p2)) s(n, name) WHERE m.Name = @p0",
+               "Multi" & Id, first, second, "Elsewhere" & Id)
 
         Dim multi = TaskElement("TaskProcessMulti", "Multi", "Multi" & Id, "Multi" & Id, "", "True")
         multi.Add(TaskElement("TaskWorkOrderAutoAproval", "WorkOrderAutoApproval", second, ""), TaskElement("TaskWorkOrderAutoAproval", "WorkOrderAutoApproval", first, ""))
