@@ -42,8 +42,8 @@ Public Class TaskClosingStock
     End Sub
 
     ''' <summary>
-    ''' Zero or negative periods skip generation entirely. Each store's range ends at today's
-    ''' local date.
+    ''' The period is in weeks. Zero or negative periods skip generation entirely. Each store's
+    ''' range ends at today's local date.
     ''' </summary>
     Private Sub GenerateClosingStock()
         Dim weeks As Long = CustomisationService.GetCustomisation(MxCustomisation.CustomisationFunction.ClosingStockCalculationPeriod, 0, Nothing)
@@ -52,7 +52,7 @@ Public Class TaskClosingStock
             ' An exception for one store stops the remaining stores, and the Catch in
             ' ProcessTask audits the failure.
             For Each entityUnit In storelist
-                ClosingStockService.GenerateClosingStockForDateRange(entityUnit.EntityID, Date.Now.Date.AddDays(-weeks), Date.Now.Date)
+                ClosingStockService.GenerateClosingStockForDateRange(entityUnit.EntityID, Date.Now.Date.AddDays(-weeks * 7), Date.Now.Date)
             Next
         End If
     End Sub

@@ -176,14 +176,15 @@ Public Class ItemsTests
     <Fact>
     Public Sub ClosingStockWritesEachDaysStockForThePeriodAndAuditsIt()
         Dim store = NewStore(), item = NewItem(store, "Rice", "InventoryUnitCost = 2")
-        SetValue("tbCustomisation", "CustomisationFunction", "ClosingStockCalculationPeriod", 0, "2")
-        Scalar("INSERT INTO tbTransactionStockCount (EntityID, ItemID, CountDate, Quantity) VALUES (@p0, @p1, current_date - 3 + time '10:00', 5)", store, item)
+        SetValue("tbCustomisation", "CustomisationFunction", "ClosingStockCalculationPeriod", 0, "1")
+        Scalar("INSERT INTO tbTransactionStockCount (EntityID, ItemID, CountDate, Quantity) VALUES (@p0, @p1, current_date - 10 + time '10:00', 5)", store, item)
         Scalar("INSERT INTO tbTransactionStockAdjust (EntityID, ItemID, AdjustDate, Quantity) VALUES (@p0, @p1, current_date - 1 + time '10:00', 2)", store, item)
         Dim audited = "Category = 'POSImport' AND Source = 'Generate' AND Title = 'Success'", before = Count(audited)
 
         Assert.Equal(0, RunTask("TaskClosingStock", "ClosingStock"))
 
-        Assert.Equal("5.0000 10.0000,7.0000 14.0000,7.0000 14.0000", Scalar("SELECT string_agg(Quantity || ' ' || Value, ',' ORDER BY StockDate) FROM tbClosingStock WHERE EntityID = @p0 AND ItemID = @p1", store, item))
+        ' A period of one week: the eight days from a week ago to today.
+        Assert.Equal("8: 5.0000 10.0000,7.0000 14.0000", Scalar("SELECT count(*) || ': ' || string_agg(DISTINCT Quantity || ' ' || Value, ',') FROM tbClosingStock WHERE EntityID = @p0 AND ItemID = @p1", store, item))
         Assert.Equal(before + 1, Count(audited))
     End Sub
 
