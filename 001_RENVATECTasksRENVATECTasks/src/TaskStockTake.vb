@@ -36,8 +36,8 @@ Public Class TaskStockTake
             'this will check the stock folder exists, and create it if not.
             If RENVATECUtils.ManageFiles.CheckDirectoryExistsOrElseCreate(stockTakeFolder, "") Then
 
-                ' Any exception ends the pass over the remaining folders and is caught here,
-                ' so SetTaskCompleted still runs.
+                ' An exception listing the folders is logged here, so SetTaskCompleted still
+                ' runs.
                 Try
 
                     'first level. has a list of countrent. 
@@ -48,25 +48,31 @@ Public Class TaskStockTake
 
                         result = ""
                         For Each dir As String In directoryLevelOne
-                            ' Only files directly in the device folder are read, not nested
-                            ' ones.
-                            Dim directories() As String = System.IO.Directory.GetFiles(dir)
+                            ' An exception in one device folder is logged and leaves that
+                            ' folder unarchived; the next folder is still tried.
+                            Try
+                                ' Only files directly in the device folder are read, not nested
+                                ' ones.
+                                Dim directories() As String = System.IO.Directory.GetFiles(dir)
 
 
-                            For Each File As String In directories
-                                result += ProcessStockFile(dir, File)
-                            Next
+                                For Each File As String In directories
+                                    result += ProcessStockFile(dir, File)
+                                Next
 
-                            ' Archiving runs after every file in the folder, whatever each
-                            ' file's result.
-                            RENVATECUtils.ManageFiles.ArchiveExistingFiles(dir, True)
+                                ' Archiving runs after every file in the folder, whatever each
+                                ' file's result.
+                                RENVATECUtils.ManageFiles.ArchiveExistingFiles(dir, True)
+                            Catch ex As Exception
+                                Log("Error: [" & dir & "] " & ex.ToString())
+                            End Try
 
                         Next
                     End If
 
 
                 Catch ex As Exception
-
+                    Log("Error: " & ex.ToString())
                 End Try
 
             End If

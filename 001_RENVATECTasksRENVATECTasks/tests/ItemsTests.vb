@@ -92,8 +92,13 @@ Public Class ItemsTests
         Dim device = Path.Combine(Folder, "stocktake", storeNumber)
         Directory.CreateDirectory(device)
         File.WriteAllLines(Path.Combine(device, "batch1.txt"), {barcode & ",12.5", "UNKNOWN,3"})
-
-        Assert.Equal(0, RunTask("TaskStockTake", "StockTake", "StockTakeFileDir", Path.Combine(Folder, "stocktake")))
+        ' Another device's file, still being written: its folder is left as it is and the error logged.
+        Dim busy = Directory.CreateDirectory(Path.Combine(Folder, "stocktake", "busy")).FullName
+        Using upload As New FileStream(Path.Combine(busy, "batch2.txt"), FileMode.Create, FileAccess.Write, FileShare.None)
+            Assert.Equal(0, RunTask("TaskStockTake", "StockTake", "StockTakeFileDir", Path.Combine(Folder, "stocktake"), "LogStockTake", "True"))
+        End Using
+        Assert.True(File.Exists(Path.Combine(busy, "batch2.txt")))
+        Assert.Contains("Error: [", File.ReadAllText(Directory.GetFiles(Folder, "StockTake*.log", SearchOption.AllDirectories).Single()))
 
         Assert.Equal(12.5D, CDec(Scalar("SELECT Quantity FROM tbTransactionStockCount WHERE EntityID = @p0 AND ItemID = @p1 AND DeviceID = 'PDT3100' AND FileName = 'batch1.txt'", store, item)))
         Assert.NotEqual(DBNull.Value, Scalar("SELECT LastStockCountDate FROM tbEntityItem WHERE EntityID = @p0 AND ItemID = @p1", store, item))
