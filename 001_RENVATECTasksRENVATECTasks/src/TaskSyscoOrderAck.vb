@@ -163,9 +163,9 @@ Public Class TaskSyscoOrderAck
                 Dim interchangeDate As DateTime = DateTime.MinValue
                 If interchangeDateStr.Length = 6 AndAlso interchangeTimeStr.Length = 4 Then
                     ' The date is read as YYMMDD with the century fixed to 20, and the time as
-                    ' HHMM, with seconds set to 0. If either part has the wrong length,
-                    ' MinValue is kept.
-                    interchangeDate = New DateTime("20" & interchangeDateStr.Substring(0, 2), interchangeDateStr.Substring(2, 2), interchangeDateStr.Substring(4, 2), interchangeTimeStr.Substring(0, 2), interchangeTimeStr.Substring(2, 2), 0)
+                    ' HHMM, with seconds set to 0. If either part has the wrong length or is no
+                    ' date or time, MinValue is kept.
+                    DateTime.TryParseExact("20" & interchangeDateStr & interchangeTimeStr, "yyyyMMddHHmm", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, interchangeDate)
                 End If
 
                 ' set interchange date
@@ -328,7 +328,7 @@ Public Class TaskSyscoOrderAck
             ' format interchange date
             Dim interchangeDate As DateTime = DateTime.MinValue
             If interchangeDateStr.Length = 6 AndAlso interchangeTimeStr.Length = 4 Then
-                interchangeDate = New DateTime("20" & interchangeDateStr.Substring(0, 2), interchangeDateStr.Substring(2, 2), interchangeDateStr.Substring(4, 2), interchangeTimeStr.Substring(0, 2), interchangeTimeStr.Substring(2, 2), 0)
+                DateTime.TryParseExact("20" & interchangeDateStr & interchangeTimeStr, "yyyyMMddHHmm", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, interchangeDate)
             End If
 
             ' set interchange date
@@ -424,10 +424,12 @@ Public Class TaskSyscoOrderAck
     Private Function GetField(ByVal fieldNum As Integer, ByVal ack As String, ByVal start As Integer) As String
         Dim startPosn As Integer = start
         Dim delimPosn As Integer
+        Dim segmentEnd As Integer = ack.IndexOf(DELIMITER_RECORD, start)
         ' This skips fieldNum field delimiters, counting from start. With fieldNum 0 it
-        ' returns the segment tag itself.
+        ' returns the segment tag itself. A field past the end of the segment is "".
         While fieldNum >= 1
             startPosn = ack.IndexOf(DELIMITER_FIELD, startPosn)
+            If startPosn = -1 OrElse (segmentEnd > -1 AndAlso startPosn > segmentEnd) Then Return ""
             startPosn = startPosn + 1
             fieldNum -= 1
         End While

@@ -211,7 +211,8 @@ Public Class OrderingTests
         Dim ack = Path.Combine(Folder, "sysco-unknown")
         Directory.CreateDirectory(ack)
         Scalar("INSERT INTO tbAutoNotification (NoticeTypeID, EntityID, EmailAddress) VALUES (16, NULL, @p0)", Address("everyone"))
-        File.WriteAllText(Path.Combine(ack, "unknown.855"), "ISA*00*          *00*          *ZZ*SYSCO          *ZZ*RENVATEC       *240315*1405*U*00401*000000001*0*P*>~" &
+        ' Its interchange date (month 13) is no date: the acknowledgement goes without one.
+        File.WriteAllText(Path.Combine(ack, "unknown.855"), "ISA*00*          *00*          *ZZ*SYSCO          *ZZ*RENVATEC       *241315*1405*U*00401*000000001*0*P*>~" &
             "GS*PR*SYSCO*RENVATEC*20240315*1405*1*X*004010~ST*855*0001~BAK*00*AC*0*20240315~PO1*1*10*CS*12.50**VN*7001~PID*F****FLOUR~ACK*IA*10*CS*068*20240316**UP*0001*VN*7001~SE*6*0001~GE*1*1~IEA*1*000000001~")
         Try
             Run("TaskSyscoOrderAck", "SyscoOrderAck", "SyscoAckDir", ack)
