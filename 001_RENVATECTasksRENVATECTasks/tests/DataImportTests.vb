@@ -8,9 +8,9 @@ Public Class DataImportTests
     Private ReadOnly Entity As Integer = New Random().Next(100000, 900000)
 
     ''' <summary>Saves an import task (as TaskDataImport does when added to the database) and schedules it.</summary>
-    Private Function SavedTask(ByVal type As ImportType, ByVal source As ImportSourceType, ByVal hasHeader As Boolean, ByVal mask As String, Optional ByVal xslt As String = Nothing) As XElement
+    Private Function SavedTask(ByVal type As ImportType, ByVal source As ImportSourceType, ByVal hasHeader As Boolean, ByVal mask As String, Optional ByVal xslt As String = Nothing, Optional ByVal sourceFolder As String = Nothing) As XElement
         Dim name = "DataImport" & Guid.NewGuid().ToString("N")
-        Dim settings As New DataImportTask With {.TaskName = name, .TaskDescription = name, .ImportType = type, .ImportSourceType = source, .SourceFolder = Folder,
+        Dim settings As New DataImportTask With {.TaskName = name, .TaskDescription = name, .ImportType = type, .ImportSourceType = source, .SourceFolder = If(sourceFolder, Folder),
             .SourceFileName = mask, .AuditLogFolder = Folder, .AuditLogFileName = "audit.log", .AuditLogLevel = ImportLoggingLevel.Summary,
             .DelimitedIncludesHeader = hasHeader, .DelimitedDelimiter = ",", .PreprocessWithXSLT = xslt IsNot Nothing}
         If xslt IsNot Nothing Then settings.DataImportXSLTList.Add(New DataImportXSLT With {.XSLT = xslt})
@@ -54,6 +54,13 @@ Public Class DataImportTests
         Assert.Equal(0L, Scalar("SELECT count(*) FROM tbImportLabourHours WHERE EntityID = @p0", Entity))
         Assert.Single(Directory.GetFiles(Path.Combine(Folder, "Error"), "hours_*.txt", SearchOption.AllDirectories))
         Assert.Contains("hours.txt: not imported: row 2:", File.ReadAllText(Path.Combine(Folder, "audit.log")))
+    End Sub
+
+    <Fact>
+    Public Sub AMissingSourceFolderIsReportedInTheAuditFile()
+        Assert.Equal(0, RunServerManager(Folder, SavedTask(ImportType.Employees, ImportSourceType.Delimited, True, "*.csv", sourceFolder:=Path.Combine(Folder, "missing"))))
+
+        Assert.Contains("Task threw exception", File.ReadAllText(Path.Combine(Folder, "audit.log")))
     End Sub
 
     ''' <summary>An order of 10 x 9.50 (+5.00 tax) at the test's store from vendor 77 with the invoice number it was received with.</summary>
