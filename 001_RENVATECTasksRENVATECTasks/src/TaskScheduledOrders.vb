@@ -276,13 +276,13 @@ Public Class TaskScheduledOrders
 
                         Dim statusInPendingList As Boolean = False
 
-                        ' IndexOf is a substring test on the configured string. With
-                        ' "Open,Held" configured, a status of "Held" counts as pending. A
+                        ' The configured string is a comma-separated list. With "Open,Held"
+                        ' configured, a status of "Held" counts as pending and "Hel" does not. A
                         ' Nothing status never counts.
                         If Not orderItem.TransactionSupplyOrderStatus Is Nothing Then
 
                             'retrieve whether the status is in the pending list
-                            statusInPendingList = (pendingStatuses.IndexOf(orderItem.TransactionSupplyOrderStatus) >= 0)
+                            statusInPendingList = pendingStatuses.Split(","c).Any(Function(st) st.Trim() = orderItem.TransactionSupplyOrderStatus)
                         End If
                         ' A placed order whose status is still pending is neither listed nor
                         ' flagged, so later runs consider it again until its status leaves the

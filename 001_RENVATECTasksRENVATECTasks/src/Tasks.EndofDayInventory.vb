@@ -81,8 +81,9 @@ Public Class TaskEndOfDayInventory
             ' The message is sent only after the commit.
             invItem.SendInventoryMessage()
 
-        Catch
-            ' Errors are swallowed here, and the caller ignores the returned result.
+        Catch ex As Exception
+            ' Errors are logged here, and the caller ignores the returned result.
+            Log(String.Format("Error: EOD adjustment of entity {0} item {1} failed: {2}", entityID, itemID, ex))
             DataHelper.RollbackTransaction(transaction)
         End Try
 
