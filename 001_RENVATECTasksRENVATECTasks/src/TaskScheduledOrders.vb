@@ -282,7 +282,7 @@ Public Class TaskScheduledOrders
                         If Not orderItem.TransactionSupplyOrderStatus Is Nothing Then
 
                             'retrieve whether the status is in the pending list
-                            statusInPendingList = pendingStatuses.Split(","c).Any(Function(st) st.Trim() = orderItem.TransactionSupplyOrderStatus)
+                            statusInPendingList = pendingStatuses.Split({","c}, StringSplitOptions.RemoveEmptyEntries).Any(Function(st) st.Trim() = orderItem.TransactionSupplyOrderStatus)
                         End If
                         ' A placed order whose status is still pending is neither listed nor
                         ' flagged, so later runs consider it again until its status leaves the
