@@ -21,7 +21,11 @@ namespace Brinofen.Common.Tests
             public DateTime End { get; set; } = new DateTime(2000, 1, 2);
             public bool Late;
             [ValidationMethod] private void CheckLate() { if (Late) ValidationResults.Add(new VR(VR.ResultType.Warning, "late")); }
+            public bool Broken;
+            [ValidationMethod] private void CheckBroken() { if (Broken) throw new InvalidOperationException("broken"); }
         }
+
+        public class Uncallable : ValidatableEntityBase { [ValidationMethod] private void Check(int x) { } }
 
         public class ShiftSet : ValidatableKeyedCollection<string, Shift>
         {
@@ -49,6 +53,15 @@ namespace Brinofen.Common.Tests
             Assert.False(s.HasError());
             Assert.True(s.HasWarning());
             Assert.Single(s.ValidationResults);
+        }
+
+        [Fact]
+        public void A_validation_method_that_throws_or_cannot_run_is_an_error()
+        {
+            var s = new Shift { Name = "x", Broken = true };
+            Assert.False(s.IsValid());
+            Assert.Equal("broken", Assert.Single(s.ValidationResults).Message);
+            Assert.True(new Uncallable().HasError());
         }
 
         [Fact]

@@ -96,11 +96,14 @@ namespace Brinofen.Common.Domain
                 }
                 catch (Exception exception)
                 {
-                    // Invoke wraps the method's exception in TargetInvocationException. Its inner
-                    // exception goes to "Service Policy", the same name as
+                    // Invoke wraps the method's exception in TargetInvocationException; a method
+                    // that cannot be called throws without one. The failed check counts as an
+                    // Error, and the exception goes to "Service Policy", the same name as
                     // MxExceptionPolicy.Service. If the policy does not throw, the remaining
                     // methods still run.
-                    ExceptionPolicy.HandleException(exception.InnerException, "Service Policy");
+                    var error = exception.InnerException ?? exception;
+                    subject.ValidationResults.Add(new ValidationResult(ValidationResult.ResultType.Error, error.Message));
+                    ExceptionPolicy.HandleException(error, "Service Policy");
                 }
             }
         }
