@@ -25,6 +25,19 @@ namespace Brinofen.Common.Tests
         }
 
         public class Item : EntityBase { public string Name; public int Qty; }
+        public class Keyed : EntityBase
+        {
+            readonly Dictionary<string, object> _items;
+            public Keyed(string name) { _items = new Dictionary<string, object> { { "Name", name } }; }
+            public override Dictionary<string, object> Items { get { return _items; } }
+        }
+
+        [Fact]
+        public void Entities_equal_through_their_Items_are_one_key_in_a_hash_set()
+        {
+            Assert.Equal(new[] { "a", "b" }, new HashSet<Keyed> { new Keyed("a"), new Keyed("a"), new Keyed("b") }.Select(k => k.Items["Name"]));
+        }
+
         class Items : KeyedCollection<string, Item> { protected override string GetKeyForItem(Item i) { return i.Name; } }
 
         [Fact]

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.Linq;
 using System.Reflection;
 using System.Xml.Serialization;
 
@@ -148,7 +149,8 @@ namespace Brinofen.Common.Domain
 
         public override int GetHashCode()
         {
-            return base.GetHashCode();
+            // Entities equal through their Items hash alike; without Items only the instance is equal.
+            return Items == null ? base.GetHashCode() : Items.Values.Aggregate(0, (hash, value) => unchecked(hash + (value == null ? 0 : value.GetHashCode())));
         }
 
         public override bool Equals(object obj)
