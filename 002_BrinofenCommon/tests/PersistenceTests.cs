@@ -3,6 +3,7 @@ using System.Data;
 using System.Linq;
 using Brinofen.Common.Aggregation;
 using Brinofen.Common.Data;
+using Brinofen.Common.Data.UserConventions;
 using Brinofen.Common.Enums;
 using Brinofen.Common.Interfaces.Model;
 using Brinofen.Common.Map;
@@ -37,6 +38,19 @@ namespace Brinofen.Common.Tests
             public string Status;
             public bool IsCancelled() { return Cancel; }
             public void SetStatusMsg(string message) { Status = message; }
+        }
+
+        public enum Colour { Unknown, Red }
+
+        [Fact]
+        public void StringEnumType_reads_the_NULL_it_writes_for_Unknown_back_as_Unknown()
+        {
+            var table = new DataTable();
+            table.Columns.Add("C");
+            table.Rows.Add(DBNull.Value);
+            var reader = table.CreateDataReader();
+            reader.Read();
+            Assert.Equal(Colour.Unknown, new StringEnumType<Colour>().NullSafeGet(reader, new[] { "C" }, null, null));
         }
 
         [Fact]

@@ -43,13 +43,13 @@ namespace Brinofen.Common.Data.UserConventions {
             }
 
             object val = ((IDataRecord)rs)[names[0]];
-            // A database NULL or a non-string column value gives null rather than Unknown.
+            // A database NULL or a non-string column value gives Unknown, which is written as NULL.
             if( val is string )
             {
                 return GetEnumFromDescription( (string) val );
             }
 
-            return null;
+            return GetEnumFromDescription(Unknown);
             
         }
 
