@@ -209,6 +209,11 @@ namespace Brinofen.Common.PerformanceMonitoring
                     // Duration".
                     foreach (var counter in category.Value.Counters)
                     {
+                        // A counter added to Categories after the category was created is not on
+                        // the machine yet; it stays out until CreateMissingCounters rebuilds.
+                        if (!PerformanceCounterCategory.CounterExists(counter.Value.CounterName, category.Value.Name))
+                            continue;
+
                         //normal counter
                         var pc = new PerformanceCounter(category.Value.Name, counter.Value.CounterName, false)
                         {
