@@ -204,6 +204,10 @@ namespace Brinofen.Common.Security
                 }
             }
 
+            // A failed logon puts the thread back on the identity it had before RevertToSelf.
+            if (_impersonationContext == null)
+                _originalId.Impersonate();
+
             if (tokenHandle != IntPtr.Zero)
                 CloseHandle(tokenHandle);
 
