@@ -444,10 +444,10 @@ namespace Brinofen.Common.Data
             {
                 //we mark a user exception
                 var ex = nhpe;
-                // Numbers above UserError are raised by the application's own SQL; a number
-                // matching an ErrorType member maps to that member, any other gives Unknown.
-                // Exactly 50000 does not match this test.
-                if (ex.Number > DataHelper.UserError)
+                // Numbers from UserError up are raised by the application's own SQL (an ad hoc
+                // error is exactly 50000); a number matching an ErrorType member maps to that
+                // member, any other gives Unknown.
+                if (ex.Number >= DataHelper.UserError)
                 {
 					var type = MxDataException.ErrorType.Unknown;
                     if (Enum.IsDefined(typeof (MxDataException.ErrorType), ex.Number))
@@ -1098,7 +1098,8 @@ namespace Brinofen.Common.Data
 					catch(Exception e)
 					{
 						DataHelper.HandleException(e);
-						_isDatabaseDoubleByte = false;
+						// A failed probe is not cached, so the next read tries again.
+						return false;
 					}
 				}
 				return _isDatabaseDoubleByte.Value;
