@@ -19,8 +19,7 @@ namespace Brinofen.Common.Data {
             var assemblyName = assemblyWithDbResource.GetName().Name;
             var resourceName = assemblyName + ".Db.zip";
 
-            using(var db = new MemoryStream()) {
-                var resource = assemblyWithDbResource.GetManifestResourceStream(resourceName);
+            using(var resource = assemblyWithDbResource.GetManifestResourceStream(resourceName)) {
                 if(resource == null) {
                     throw new MxException(string.Format("Supplied assembly:[{0}] does not contain a resource named:[{1}]", assemblyName, resourceName));
                 }
@@ -71,9 +70,9 @@ namespace Brinofen.Common.Data {
 
             installMessages.Add(string.Format("Attempting to install database {0} on server {1}...", conn.InitialCatalog, conn.DataSource));
 
-            // The zip path is fixed, so concurrent installs on one machine overwrite each other's
-            // zip. The extract folder is made unique by appending the current tick count.
-            var zipFile = Path.Combine(Path.GetTempPath(), "Db.zip");
+            // The zip gets its own temp file, and the extract folder is made unique by appending
+            // the current tick count, so concurrent installs on one machine stay apart.
+            var zipFile = Path.GetTempFileName();
             var basePath = Path.Combine(Path.GetTempPath(), "MxClientDbCreate" + DateTime.Now.Ticks);
             Directory.CreateDirectory(basePath);
 
@@ -104,7 +103,8 @@ namespace Brinofen.Common.Data {
             }
 
             // Try to cleanup temp files
-            var directories = Directory.GetDirectories(basePath);
+            File.Delete(zipFile);
+            var directories = new[] { basePath };
             foreach(var directory in directories) {
                 try {
                     Directory.Delete(directory, true);
