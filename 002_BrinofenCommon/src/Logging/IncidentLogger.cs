@@ -211,6 +211,8 @@ namespace Brinofen.Common.Logging
                 {
                     IoC.Resolve<ILogger>().LogError(LogCategory.General, args.Error.ToString());
                 }
+                msg.Dispose();
+                smtpClient.Dispose();
             };
 
             // The category is passed as the user token, which SendAsync needs. SmtpClient allows
