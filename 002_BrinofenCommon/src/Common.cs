@@ -120,6 +120,7 @@ namespace Brinofen.Common
         {
             // Level 2 is below every threshold in SFTPLogWriter, so only errors are logged.
             sftp.LogWriter = new SFTPLogWriter(this._name, LOGLEVELDEBUG);
+            sftp.FingerprintCheck += CheckFingerprint;
             sftp.Connect(_address, _port);
 
             // With no key file the password logs in directly; with a key file it is used as the
@@ -135,6 +136,18 @@ namespace Brinofen.Common
             }
 
             sftp.TransferType = (_dataTransferMethod == ftpDataTransferMethod.BinaryMode ? Rebex.Net.SftpTransferType.Binary : Rebex.Net.SftpTransferType.Ascii);
+        }
+
+        // The host key a server presents first is kept in sftp_known_hosts beside the program; a
+        // server that later presents another key is refused before the login is sent.
+        void CheckFingerprint(object sender, Rebex.Net.SshFingerprintEventArgs e)
+        {
+            var knownHosts = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sftp_known_hosts");
+            var host = _address + ":" + _port + " ";
+            var known = File.Exists(knownHosts) ? File.ReadAllLines(knownHosts).FirstOrDefault(l => l.StartsWith(host)) : null;
+            if (known == null)
+                File.AppendAllText(knownHosts, host + e.Fingerprint + Environment.NewLine);
+            e.Accept = known == null || known == host + e.Fingerprint;
         }
 
         void DisconnectSFTP(Rebex.Net.Sftp sftp)

@@ -76,6 +76,16 @@ namespace Brinofen.Common.Tests
         }
 
         [Fact]
+        public void Sftp_refuses_a_server_whose_host_key_is_not_the_one_it_first_presented()
+        {
+            var knownHosts = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sftp_known_hosts");
+            File.WriteAllText(knownHosts, "127.0.0.1:2222 ssh-ed25519 other\n");
+            try { Assert.ThrowsAny<Exception>(() => Transfer(ftpTransferType.SendFile, Path.Combine(_local, _id + "a.txt"), SftpHome + _id + "a.txt", true)); }
+            finally { File.Delete(knownHosts); }
+            Assert.False(File.Exists(SftpHome + _id + "a.txt"));
+        }
+
+        [Fact]
         public void An_unreachable_host_or_a_wrong_password_reports_its_error_status()
         {
             var local = Path.Combine(_local, _id + "a.txt");

@@ -30,6 +30,15 @@ namespace Rebex.Net
         public bool IsFile { get; private set; }
     }
 
+    // The server's host key ("<algorithm> <SHA-256 in base64>"); the session goes on only when
+    // Accept stays true.
+    public class SshFingerprintEventArgs : EventArgs
+    {
+        internal SshFingerprintEventArgs(string fingerprint) { Fingerprint = fingerprint; Accept = true; }
+        public string Fingerprint { get; private set; }
+        public bool Accept { get; set; }
+    }
+
     public class Sftp : IDisposable
     {
         string _host;
@@ -38,6 +47,7 @@ namespace Rebex.Net
 
         public ILogWriter LogWriter { get; set; }
         public SftpTransferType TransferType { get; set; }
+        public event EventHandler<SshFingerprintEventArgs> FingerprintCheck;
         public SftpState State { get { return _client != null && _client.IsConnected ? SftpState.Connected : SftpState.Disconnected; } }
 
         public void Connect(string serverName, int serverPort)
@@ -57,6 +67,12 @@ namespace Rebex.Net
                 if (_host == null) throw new InvalidOperationException("Connect was not called.");
                 Dispose();
                 _client = new SftpClient(new ConnectionInfo(_host, _port, method.Username, method));
+                _client.HostKeyReceived += (sender, e) =>
+                {
+                    var check = new SshFingerprintEventArgs(e.HostKeyName + " " + e.FingerPrintSHA256);
+                    if (FingerprintCheck != null) FingerprintCheck(this, check);
+                    e.CanTrust = check.Accept;
+                };
                 _client.Connect();
             });
             Log(LogLevel.Info, string.Format("Logged in to {0}:{1} as {2}.", _host, _port, method.Username));
