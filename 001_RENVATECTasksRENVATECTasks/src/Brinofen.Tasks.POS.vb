@@ -158,8 +158,7 @@ Public Class TaskPanasonic
 #Region " Methods "
     Public Overrides Sub ProcessTask()
         Try
-            ' When SetTaskRunning returns False, the Finally below still calls
-            ' SetTaskCompleted.
+            ' When SetTaskRunning returns False, the Finally below leaves the task in Err.
             If Not SetTaskRunning() Then Return
 
             ' Directory.GetFiles throws if FilePath does not exist. The exception leaves
@@ -204,7 +203,7 @@ Public Class TaskPanasonic
                 End If
             Next
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

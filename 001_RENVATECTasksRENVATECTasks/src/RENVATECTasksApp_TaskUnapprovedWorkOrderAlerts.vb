@@ -25,8 +25,7 @@ Public Class TaskUnapprovedWorkOrderLevel1Alerts
 
     Public Overrides Sub ProcessTask()
         Try
-            ' Exit Sub inside the Try still runs the Finally, so SetTaskCompleted is called
-            ' even when the task could not be marked running.
+            ' A task that could not be marked running is left in Err by the Finally.
             If Not SetTaskRunning() Then Exit Sub
             SetStatusMsg("Processing Unapproved Work Order Level 1 Alerts")
             ' There is no Catch here, so a failure in the lookup or in any send propagates
@@ -36,7 +35,7 @@ Public Class TaskUnapprovedWorkOrderLevel1Alerts
 
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 
@@ -156,7 +155,7 @@ Public Class TaskUnapprovedWorkOrderLevel2Alerts
 
     Public Overrides Sub ProcessTask()
         Try
-            ' As in level 1, the Finally still calls SetTaskCompleted when this exits early.
+            ' As in level 1, the Finally leaves the task in Err when this exits early.
             If Not SetTaskRunning() Then Exit Sub
             SetStatusMsg("Processing Unapproved Work Order Level 2 Alerts")
             Dim workOrders As AssetWorkOrderList = Mx.Services.AssetManagement.AssetWorkOrderService.GetUnapprovedWorkOrders(_options.HeadOfficePeriod)
@@ -164,7 +163,7 @@ Public Class TaskUnapprovedWorkOrderLevel2Alerts
 
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

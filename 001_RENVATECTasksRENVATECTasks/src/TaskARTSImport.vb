@@ -80,7 +80,7 @@ Public Class TaskARTSImport
         Finally
             ' There is no Catch here. An exception leaving Process ends the loop and propagates
             ' after the task is marked completed.
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
         End Try
 
     End Sub

@@ -21,13 +21,12 @@ Public Class TaskAutoOrders
 
     Public Overrides Sub ProcessTask()
         Try
-            ' Exit Sub still runs the Finally block, so SetTaskCompleted is called even when
-            ' SetTaskRunning returns False.
+            ' When SetTaskRunning returns False, the Finally block leaves the task in Err.
             If Not SetTaskRunning() Then Exit Sub
             'check for overdue scheduled orders
             ProcessScheduledOrders()
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -27,7 +27,7 @@ Public Class TaskAutoUpdateUPT
 
             ProcessAutoUpdateUPT()
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

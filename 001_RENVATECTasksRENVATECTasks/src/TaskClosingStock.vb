@@ -37,7 +37,7 @@ Public Class TaskClosingStock
             ' Create Audit for the action
             AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.POSImport, AuditItem.AuditEvent.GenerateFail, "Fail", Err.Description, Nothing), Nothing), False, Nothing)
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -312,8 +312,8 @@ Public Class TaskDataImport
 #End Region
     Public Overrides Sub ProcessTask()
         Try
-            ' Exit Sub inside this Try still runs the Finally below, so SetTaskCompleted is
-            ' called on this early-exit path too.
+            ' Exit Sub inside this Try still runs the Finally below, which leaves the task in
+            ' Err on this early-exit path.
             If Not Me.SetTaskRunning() Then
                 Exit Sub
             End If
@@ -372,7 +372,7 @@ Public Class TaskDataImport
             _importLog.Add(String.Format("Task threw exception {0}", ex))
         Finally
             Me.AppendAuditLog()
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
         End Try
 
     End Sub

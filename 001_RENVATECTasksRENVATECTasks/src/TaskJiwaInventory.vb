@@ -33,8 +33,7 @@ Public Class TaskJiwaInventory
 
     Public Overrides Sub ProcessTask()
         Try
-            ' Exit Sub inside the Try still runs the Finally, so SetTaskCompleted is called
-            ' even when the task was not started.
+            ' A task that was not started is left in Err by the Finally.
             If SetTaskRunning = False Then Exit Sub
 
             'Connect to Jiwa
@@ -53,7 +52,7 @@ Public Class TaskJiwaInventory
             Catch ex As Exception
             End Try
 
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -39,7 +39,7 @@ Public Class TaskLabourSchedulerConfirmedCheck
             ' finished to the scheduler.
             Log($"TaskLabourSchedulerConfirmedCheck : error happened, msg: {ex.Message}")
         Finally
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
         End Try
     End Sub
 

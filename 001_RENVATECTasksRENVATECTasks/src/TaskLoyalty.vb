@@ -58,7 +58,7 @@ Partial Public Class TaskLoyalty
                                         0, 0, "End Processing: " & Format(Now, "dd-MMM-yyyy hh:mm:ss"),
                                         "RENVATEC_EM_Main", "ProcessData", "")
         Finally
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
         End Try
     End Sub
 

@@ -30,15 +30,15 @@ Public Class TaskMaintenance
     End Sub
 
     ''' <summary>
-    ''' SetTaskCompleted is in the Finally block. It runs even when SetTaskRunning returns False
-    ''' and the sub exits early.
+    ''' SetTaskCompleted is in the Finally block. It is skipped when SetTaskRunning returns False
+    ''' and the sub exits early, leaving the task in Err.
     ''' </summary>
     Public Overrides Sub ProcessTask()
         Try
             If SetTaskRunning() = False Then Exit Sub
             PerformMaintenanceTasks()
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

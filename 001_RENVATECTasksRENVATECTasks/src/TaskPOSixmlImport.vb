@@ -85,7 +85,7 @@ Public Class TaskPOSixmlImport
             ' completed and stays stopped.
             MxLogger.LogError(MxLogger.LogCategory.RENVATECTasks, "Exception occurred ProcessTranExportXmlFiles. Exception: {0}", ex.ToString)
         Finally
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
         End Try
     End Sub
 

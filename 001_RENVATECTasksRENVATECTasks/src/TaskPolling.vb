@@ -49,7 +49,7 @@ Public Class TaskPolling
             End If
             PurgeSyncTokens()
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -487,7 +487,7 @@ Public Class TaskPollingQueue
             Me.Log(LogLevels.LogBasic, "Exception: [ProcessTask] " & ex.Message)
         Finally
             If Not Me.QueueMutex Is Nothing Then Me.QueueMutex.Close()
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
 #End Region
         End Try
     End Sub

@@ -75,7 +75,7 @@ Public Class TaskPreGenerateReports
     ''' -----------------------------------------------------------------------------
     Public Overrides Sub ProcessTask()
         Try
-            ' Exit Sub still runs the Finally block, so the task is always marked completed.
+            ' A task that could not be marked running is left in Err by the Finally block.
             If Not SetTaskRunning() Then Exit Sub
 
             For Each entityZone As EntityZone In EntityZoneService.ListEntityByZoneID(_zoneID)
@@ -97,7 +97,7 @@ Public Class TaskPreGenerateReports
             Next
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 End Class

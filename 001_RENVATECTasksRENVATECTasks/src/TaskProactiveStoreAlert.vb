@@ -42,7 +42,7 @@ Public Class TaskProactiveStoreAlert
             ProcessProActiveStoreAlerts()
 
         Finally
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
         End Try
     End Sub
 

@@ -29,7 +29,7 @@ Public Class TaskProcessPriceTemplates
             ProcessPriceTemplates()
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
 
     End Sub

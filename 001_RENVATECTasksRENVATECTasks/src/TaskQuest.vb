@@ -173,7 +173,7 @@ Public Class TaskQuest : Inherits Task
             ' in the directory and is picked up again on the next run.
             Log(0, "Exception: [ProcessTask] " + ex.Message)
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

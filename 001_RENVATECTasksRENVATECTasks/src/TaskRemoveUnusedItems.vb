@@ -43,8 +43,8 @@ Public Class TaskRemoveUnusedItems
 
     Public Overrides Sub ProcessTask()
         Try
-            ' When another run holds the task, this exits, but the Finally block still calls
-            ' SetTaskCompleted.
+            ' When another run holds the task, this exits, and the Finally block leaves the
+            ' task in Err.
             If SetTaskRunning() = False Then Exit Sub
 
             RemoveUnusedItems()
@@ -53,7 +53,7 @@ Public Class TaskRemoveUnusedItems
         Catch ex As Exception
             AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.System, AuditItem.AuditEvent.Task_Error, "Fail", ex.ToString)))
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -36,7 +36,7 @@ Public Class TaskResyncGenericSalesItems
             ' not see it.
             AuditService.Audit(New AuditableItem(AuditService.GetStandardAuditItem(AuditItem.AuditCategory.Cost, AuditItem.AuditEvent.Update, "Fail", Err.Description, Nothing), Nothing), False, Nothing)
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -30,7 +30,7 @@ Public Class TaskResyncSalesItems
 
             Call FindUpdatedAndResync()
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -44,8 +44,7 @@ Public Class TaskRewards
 
     Public Overrides Sub ProcessTask()
         Try
-            ' Exit Sub inside Try still runs the Finally block, so SetTaskCompleted is called
-            ' even when SetTaskRunning refuses to start the task.
+            ' When SetTaskRunning refuses to start the task, the Finally block leaves it in Err.
             If Not SetTaskRunning() Then Exit Sub
 
             SetStatusMsg("Initialising new customer cards")
@@ -53,7 +52,7 @@ Public Class TaskRewards
             RewardsCustomerCardsService.InitialiseNewCards()
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 End Class

@@ -62,7 +62,7 @@ Public Class TaskSAP : Inherits Task
             End If
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

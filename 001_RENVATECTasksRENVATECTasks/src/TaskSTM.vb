@@ -69,8 +69,7 @@ Public Class TaskSTM
     Public Overrides Sub ProcessTask()
 
         Try
-            ' Exit Sub still passes through Finally, so SetTaskCompleted runs even when the
-            ' task did not start.
+            ' A task that did not start is left in Err by the Finally.
             If Not SetTaskRunning() Then Exit Sub
 
             ' Initialise STM 
@@ -91,8 +90,9 @@ Public Class TaskSTM
             End While
 
         Finally
-            ' Runs on every exit, including an exception from Process, which then propagates.
-            SetTaskCompleted()
+            ' Runs on every exit of a started task, including an exception from Process, which
+            ' then propagates.
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 #End Region

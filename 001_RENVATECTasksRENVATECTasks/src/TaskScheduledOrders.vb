@@ -62,7 +62,7 @@ Public Class TaskScheduledOrders
             ProcessScheduledOrders()
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

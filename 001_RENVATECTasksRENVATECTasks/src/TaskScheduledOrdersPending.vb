@@ -57,13 +57,13 @@ Public Class TaskScheduledOrdersPending
     ''' -----------------------------------------------------------------------------
     Public Overrides Sub ProcessTask()
         Try
-            ' Exit Sub still runs the Finally block, so the task is always marked completed.
+            ' A task that could not be marked running is left in Err by the Finally block.
             If Not SetTaskRunning() Then Exit Sub
 
             CreateAndSendNotifications()
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

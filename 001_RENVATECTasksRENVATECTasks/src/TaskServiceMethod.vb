@@ -167,8 +167,7 @@ Public Class TaskServiceMethod
     ' ***********************************************************************************************
     Public Overrides Sub ProcessTask()
         Try
-            ' Returning here still runs the Finally block, so SetTaskCompleted is called even
-            ' when the task did not start.
+            ' A task that did not start is left in Err by the Finally block.
             If Not SetTaskRunning() Then
                 Return
             End If
@@ -187,7 +186,7 @@ Public Class TaskServiceMethod
         Finally
             ' Exceptions are logged and not rethrown, so callers never see a failure from this
             ' task.
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -74,7 +74,7 @@ Public Class TaskServicePointTLD
             ' SetTaskCompleted still runs.
             MxLogger.LogMessage(MxLogger.LogCategory.Tasks, MxLogger.EventId.TaskProcessing, MxLogger.LogPriority.Low, TraceEventType.Information, "Service Point XML Processing", Nothing, "{0}", ex)
         Finally
-            Me.SetTaskCompleted()
+            If Status <> TaskStatus.Err Then Me.SetTaskCompleted()
         End Try
     End Sub
 #End Region

@@ -23,7 +23,7 @@ Public Class TaskSortInventoryItemImportItems
 
     Public Overrides Sub ProcessTask()
         Try
-            ' The Finally block still runs on this early return.
+            ' On this early return the Finally block leaves the task in Err.
             If Not SetTaskRunning() Then Return
 
             SetStatusMsg("Starting...")
@@ -54,7 +54,7 @@ Public Class TaskSortInventoryItemImportItems
             ' Rethrows unchanged so the caller sees the failure after SetTaskCompleted runs.
             Throw
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

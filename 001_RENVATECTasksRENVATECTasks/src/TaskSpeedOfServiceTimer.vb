@@ -192,7 +192,7 @@ End Sub
             Log(String.Format("TaskSpeedOfServiceTimer: error happened, msg: {0}", ex.Message))
         Finally
             'Finish
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

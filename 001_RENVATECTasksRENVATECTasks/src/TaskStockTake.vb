@@ -77,7 +77,7 @@ Public Class TaskStockTake
 
             End If
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -26,12 +26,12 @@ Public Class TaskSyncOnOrderNumbers
 #Region "Public Methods"
     Public Overrides Sub ProcessTask()
         Try
-            ' The Finally block still runs on this early return, and exceptions propagate
-            ' after it.
+            ' On this early return the Finally block leaves the task in Err. Exceptions
+            ' propagate after it.
             If Not SetTaskRunning() Then Return
             SyncOnOrderQty()
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 #End Region

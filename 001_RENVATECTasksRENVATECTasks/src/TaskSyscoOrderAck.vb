@@ -78,7 +78,7 @@ Public Class TaskSyscoOrderAck
                 End If
             Next
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -20,11 +20,11 @@ Partial Public Class TaskTradingDay
 
     Public Overrides Sub ProcessTask()
         Try
-            ' Finally still calls SetTaskCompleted on this early return.
+            ' On this early return the Finally leaves the task in Err.
             If Not SetTaskRunning() Then Return
             GenerateDays()
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -60,7 +60,7 @@ Public Class TaskTransfers
                DeleteOpenTransfers()
 
            Finally
-               SetTaskCompleted()
+               If Status <> TaskStatus.Err Then SetTaskCompleted()
            End Try
        End Sub
 

@@ -29,7 +29,7 @@ Public Class TaskUpdateForecastingCache
             SetStatusMsg("Starting...")
             CleanUpAndUpdateForecastingCache()
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -26,7 +26,7 @@ Public Class TaskUpdateNewItemFlagForEntityItem
             If Not SetTaskRunning() Then Return
             UpdateNewItemFlag()
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 #End Region

@@ -85,7 +85,7 @@ Public Class TaskWebService
             ' failed fetch. The Finally still marks the task completed.
             LogMessage(LogCategory.Information, EventId.TaskError, LogPriority.Normal, TraceEventType.Information, "Web Service Task Processing Error", Nothing, "{0}", ex)
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

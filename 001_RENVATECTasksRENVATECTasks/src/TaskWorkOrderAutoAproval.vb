@@ -23,14 +23,14 @@ Public Class TaskWorkOrderAutoAproval
     Public Overrides Sub ProcessTask()
 
         Try
-            ' The Finally runs even on this early exit. Any exception from the close call
-            ' propagates after it.
+            ' On this early exit the Finally leaves the task in Err. Any exception from the
+            ' close call propagates after it.
             If Not SetTaskRunning() Then Exit Sub
 
             SetStatusMsg("Processing Automatic Approvals")
             Mx.Services.AssetManagement.AssetWorkOrderService.AutoCloseWorkOrders(_options.AutomaticApprovalPeriod)
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -27,7 +27,7 @@ Public Class TaskXSLT : Inherits Task
             myExport.GeneratePendingExports()
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

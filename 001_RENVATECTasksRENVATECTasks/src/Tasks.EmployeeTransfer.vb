@@ -19,7 +19,7 @@ Imports Mx.BusinessObjects.AssetManagement
 #Region "Store Interactions data transfer"
 
 ''' <summary>
-''' Only changes the task state. SetTaskCompleted runs through Finally, even when SetTaskRunning
+''' Only changes the task state. SetTaskCompleted runs through Finally, unless SetTaskRunning
 ''' returns False.
 ''' </summary>
 Public Class TaskEmployeeTransfer
@@ -47,7 +47,7 @@ Public Class TaskEmployeeTransfer
 
         Finally
             'Set the thread as completed.
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

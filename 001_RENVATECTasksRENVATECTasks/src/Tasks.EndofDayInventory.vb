@@ -45,7 +45,7 @@ Public Class TaskEndOfDayInventory
         Finally
 
             ' Set the task as completed.
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

@@ -51,7 +51,7 @@ Public Class TaskActionDates
 		Finally
 
 			' Set the thread as completed.
-			SetTaskCompleted()
+			If Status <> TaskStatus.Err Then SetTaskCompleted()
 		End Try
 	End Sub
 

@@ -45,8 +45,8 @@ Public Class TaskAutoNotification
 #Region "Methods"
 
 	''' <summary>
-	''' Exit Sub inside the Try still runs Finally, so SetTaskCompleted is called even when
-	''' SetTaskRunning returns False.
+	''' When SetTaskRunning returns False, Finally skips SetTaskCompleted and the task stays in
+	''' Err.
 	''' </summary>
 	Public Overrides Sub ProcessTask()
 		Try
@@ -134,7 +134,7 @@ Public Class TaskAutoNotification
 			 "<insert page here>", "ProcessData", "")
 
 		Finally
-			SetTaskCompleted()
+			If Status <> TaskStatus.Err Then SetTaskCompleted()
 		End Try
 	End Sub
 
@@ -388,7 +388,7 @@ Public Class TaskCubeSecurity
 
 			End If
 		Finally
-			SetTaskCompleted()
+			If Status <> TaskStatus.Err Then SetTaskCompleted()
 		End Try
 	End Sub
 
