@@ -57,7 +57,7 @@ Public Class TaskServer
 #Region "Vars"
     Private Const Timeout As Long = 100000 ' 100 Second Timeout
     Private MyProcessEvent As New AutoResetEvent(False)
-    Private MyReadCompletedEvent As New AutoResetEvent(False)
+    Private MyReadCompletedEvent As New ManualResetEvent(False)
     Private MyFtpEvent As New AutoResetEvent(False)
     Private MyReadWriteLock As New ReaderWriterLock
     Private ftpRequests As New ArrayList
@@ -149,7 +149,7 @@ Public Class TaskServer
     ''' <summary>
     ''' Runs one queued transfer at a time, in queue order. When a started transfer finishes,
     ''' its callback calls back in here for the next one. A request that fails to start gets no
-    ''' callback, so the loop moves straight on to the next entry.
+    ''' callback, so it is marked Failed and the loop moves straight on to the next entry.
     ''' </summary>
     Private Function ProcessNextFtpRequest() As Boolean
         Dim readCompleted As Boolean = False
@@ -176,12 +176,15 @@ Public Class TaskServer
             If requestFound Then
                 If ProcessFtp(ftpRequest) Then
                     ftpProcessed = True
+                Else
+                    mod_RENVATEC_ServerRequest.RENVATECServerRequest_UpdateStatus(ftpRequest.ServerRequestID, _
+                            mod_RENVATEC_ServerRequest.ServerRequest_Status.Failed)
                 End If
             Else
                 ' The first empty read may come before the reading thread has queued
                 ' everything, so it waits for MyReadCompletedEvent and then tries again. Only
-                ' a second empty read means the queue is drained. The event is auto-reset, so
-                ' this wait consumes the one signal given per pass.
+                ' a second empty read means the queue is drained. The event stays set until the
+                ' pass ends, so the calls from later callbacks do not wait again.
                 If Not readCompleted Then
                     MyReadCompletedEvent.WaitOne()
                     readCompleted = True
@@ -229,44 +232,49 @@ Public Class TaskServer
         Dim bytesSent As Integer
 
 
-        With ftpRequest
+        Try
+            With ftpRequest
 
-            Select Case .RequestID
+                Select Case .RequestID
 
-                Case "ftpSendFile"
-                    Me.SetStatusMsg("FTP Send: " & .Parameter5)
-                    ' Parameter4 must convert to Short, and Parameter8 (Parameter9 for the
-                    ' multiple-file cases) to Integer. Otherwise CShort or CInt throws.
-                    retVal = MyFTP.AsyncSendFile(.Parameter1, .Parameter2, .Parameter3, CShort(.Parameter4), _
-                                        .Parameter5, .Parameter6, .Parameter7, CInt(.Parameter8), _
-                                        New ftpCallBack(AddressOf FtpPostProcessCallBack), Nothing)
-                Case "ftpSendMultipleFiles"
-                    Me.SetStatusMsg("FTP Send: " & .Parameter5)
-                    retVal = MyFTP.AsyncSendMultipleFiles(.Parameter1, .Parameter2, .Parameter3, CShort(.Parameter4), _
-                                        .Parameter5, .Parameter6, .Parameter7, .Parameter8, _
-                                        CInt(.Parameter9), New ftpCallBack(AddressOf FtpPostProcessCallBack), _
-                                        Nothing)
-                Case "ftpGetFile"
-                    Me.SetStatusMsg("FTP Get: " & .Parameter6)
-                    retVal = MyFTP.AsyncGetFile(.Parameter1, .Parameter2, .Parameter3, _
-                                        CShort(.Parameter4), .Parameter5, .Parameter6, .Parameter7, _
-                                        CInt(.Parameter8), New ftpCallBack(AddressOf FtpPostProcessCallBack), _
-                                        Nothing, False)
-                Case "ftpGetMultipleFiles"
-                    Me.SetStatusMsg("FTP Get: " & .Parameter5)
-                    retVal = MyFTP.AsyncGetMultipleFiles(.Parameter1, .Parameter2, .Parameter3, _
-                                        CShort(.Parameter4), .Parameter5, .Parameter6, .Parameter7, .Parameter8, _
-                                        CInt(.Parameter9), New ftpCallBack(AddressOf FtpPostProcessCallBack), _
-                                        Nothing, False)
-                ' An unknown RequestID starts nothing and returns False.
-                Case Else
-                    Return False
+                    Case "ftpSendFile"
+                        Me.SetStatusMsg("FTP Send: " & .Parameter5)
+                        retVal = MyFTP.AsyncSendFile(.Parameter1, .Parameter2, .Parameter3, CShort(.Parameter4), _
+                                            .Parameter5, .Parameter6, .Parameter7, CInt(.Parameter8), _
+                                            New ftpCallBack(AddressOf FtpPostProcessCallBack), Nothing)
+                    Case "ftpSendMultipleFiles"
+                        Me.SetStatusMsg("FTP Send: " & .Parameter5)
+                        retVal = MyFTP.AsyncSendMultipleFiles(.Parameter1, .Parameter2, .Parameter3, CShort(.Parameter4), _
+                                            .Parameter5, .Parameter6, .Parameter7, .Parameter8, _
+                                            CInt(.Parameter9), New ftpCallBack(AddressOf FtpPostProcessCallBack), _
+                                            Nothing)
+                    Case "ftpGetFile"
+                        Me.SetStatusMsg("FTP Get: " & .Parameter6)
+                        retVal = MyFTP.AsyncGetFile(.Parameter1, .Parameter2, .Parameter3, _
+                                            CShort(.Parameter4), .Parameter5, .Parameter6, .Parameter7, _
+                                            CInt(.Parameter8), New ftpCallBack(AddressOf FtpPostProcessCallBack), _
+                                            Nothing, False)
+                    Case "ftpGetMultipleFiles"
+                        Me.SetStatusMsg("FTP Get: " & .Parameter5)
+                        retVal = MyFTP.AsyncGetMultipleFiles(.Parameter1, .Parameter2, .Parameter3, _
+                                            CShort(.Parameter4), .Parameter5, .Parameter6, .Parameter7, .Parameter8, _
+                                            CInt(.Parameter9), New ftpCallBack(AddressOf FtpPostProcessCallBack), _
+                                            Nothing, False)
+                    ' An unknown RequestID starts nothing and returns False.
+                    Case Else
+                        Return False
 
-            End Select
+                End Select
 
-            Return retVal
+                Return retVal
 
-        End With
+            End With
+        Catch ex As Exception
+            ' Parameter4 must convert to Short, and Parameter8 (Parameter9 for the
+            ' multiple-file cases) to Integer. A request where CShort or CInt throws starts
+            ' nothing.
+            Return False
+        End Try
     End Function
 
     Private Sub ProcessServerRequests()
@@ -420,9 +428,12 @@ Public Class TaskServer
             Me.Status = TaskStatus.Err
             Me.SetStatusMsg("ProcessServerRequests: " & ex.Message)
 
-            ' If a transfer is already running, MyFtpEvent is left for the FTP chain to set.
+            ' If a transfer is already running, MyFtpEvent is left for the FTP chain to set,
+            ' and its wait for the rest of the queue is released.
             If Not isFtpProcessStarted And Not errFound Then
                 MyFtpEvent.Set()
+            ElseIf isFtpProcessStarted Then
+                MyReadCompletedEvent.Set()
             End If
 
         End Try
