@@ -172,6 +172,8 @@ Public MustInherit Class Task
             Else
                 ProcessTask()
             End If
+        Catch ex As ThreadAbortException
+            ' CheckForCancel aborts the thread of a cancelled run, which keeps its Cancelled status.
         Catch ex As Exception
             Log($"Task threw exception {ex}")
             Status = TaskStatus.Err
@@ -425,13 +427,17 @@ Public MustInherit Class Task
     Public Function GetTaskLock()
         ' Get a Mutex lock. Only one process should be running at a time.
         If LockTask Then
+            ' Declared outside the Try so that a failure can close the file and release the mutex held.
+            Dim Stream As FileStream
+            Dim Mutex() As Mutex
+            Dim MutexPointer As Integer = 0
+            Dim LockFileOpen As Boolean = True
             Try
                 LockStatus = TaskLockStatus.Waiting
                 ' Built as LockFilePath\ plus LockName (or Name when LockName is empty) plus
                 ' "_Lock.xml". For example, "d:\locks" and Purge give "d:\locks\Purge_Lock.xml".
                 ' With an empty LockFilePath the file is relative to the current directory.
                 Dim LockFileName As String = IIf(LockFilePath = String.Empty, "", LockFilePath & "\") & IIf(LockName = String.Empty, Name, LockName) & "_Lock.xml"
-                Dim Stream As FileStream
 
                 Dim Count As Integer = 0
                 ' Make sure the Lock file exists
@@ -501,12 +507,10 @@ Public MustInherit Class Task
                 End If
 
                 ' Go through the list of mutexes from the end to make sure that the basic one is requested
-                Dim Mutex(Mutexes.Count + 1) As Mutex
-                Dim MutexPointer As Integer = 0
+                ReDim Mutex(Mutexes.Count + 1)
                 Dim Version As Integer
                 Dim IsOwner As Boolean
                 Dim GotInitialOwnership As Boolean = False
-                Dim LockFileOpen As Boolean = True
 
                 ' Walk the list from the newest entry back to entry 0, which is the primary lock.
                 ' A caller that finds the newest mutex free takes it at once. Otherwise it appends
@@ -592,6 +596,8 @@ Public MustInherit Class Task
                 Log(3, "Info: Got ownership of primary mutex. The task is now locked")
             Catch ex As Exception
                 Log("Exception: [GetTaskLock] - " & ex.Message & "] - Failed to lock the task")
+                If LockFileOpen AndAlso Stream IsNot Nothing Then Stream.Close()
+                If MutexPointer > 0 AndAlso LockStatus = TaskLockStatus.Waiting Then Mutex(MutexPointer - 1).ReleaseMutex()
                 LockStatus = TaskLockStatus.Err
                 Return False
             End Try

@@ -73,5 +73,25 @@ Public Class ServerManagerTests
         SpinWait.SpinUntil(Function() second.GetCurrentStatus() = TaskStatus.Completed, 10000)
         Assert.Equal(TaskStatus.Completed, second.GetCurrentStatus())
         Assert.NotEqual(DBNull.Value, Scalar("SELECT LastRunTime FROM tbTaskSchedule WHERE TaskNameId = @p0", id))
+
+        ' A lock file that does not parse fails the lock, and the file is closed again.
+        File.WriteAllText(Path.Combine(Folder, name & "_Lock.xml"), "x")
+        Assert.False(CBool(second.GetTaskLock()))
+        File.WriteAllText(Path.Combine(Folder, name & "_Lock.xml"), "")
+    End Sub
+
+    <Fact>
+    Public Sub ARunCancelledWhileItWaitsForTheLockEndsCancelled()
+        Dim name = "Cancel" & Guid.NewGuid().ToString("N")
+        UseSettings()
+        Dim holder As New TaskMaintenance(name, Folder, Folder, True), task As New TaskMaintenance(name, Folder, Folder, True)
+        holder.GetTaskLock()
+        task.ProcessTaskThread()
+        SpinWait.SpinUntil(Function() task.LockStatus = TaskLockStatus.Waiting, 10000)
+        task.Cancel()
+        holder.ReleaseTaskLock()
+
+        Assert.True(CType(GetType(Task).GetField("ProcessThread", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(task), Thread).Join(10000))
+        Assert.Equal(TaskStatus.Cancelled, task.GetCurrentStatus())
     End Sub
 End Class
