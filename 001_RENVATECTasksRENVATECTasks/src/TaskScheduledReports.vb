@@ -114,8 +114,8 @@ Public Class TaskScheduledReports
 
                 Catch ex As Exception
                     ' Failures are keyed by report title, which gives one email per failed
-                    ' report.
-                    exExceptions.Add(actionItem.Title, ex)
+                    ' report title; a later failure under the same title replaces the earlier one.
+                    exExceptions(If(actionItem.Title, String.Empty)) = ex
                 End Try
             Next
         Next

@@ -78,7 +78,7 @@ Public Class ReportTasksTests
         Scalar("UPDATE tbActionItem SET Active = false WHERE ActionTypeID = 5")
         Scalar("DELETE FROM tbAutoNotification WHERE EmailAddress LIKE '%@scheduled.test'")
         Scalar("INSERT INTO tbAutoNotification (NoticeTypeID, EntityID, EmailAddress) VALUES (@p0, 0, @p1)", CInt(AutoNotification.AutoNotificationType.GeneralNotification), admin)
-        Scalar("INSERT INTO tbActionItem (ActionTypeID, Title, EntityID, StartDate, RecurDays, ReportFileName, EMail) VALUES (5, @p0, @p1, current_date - 7, 7, 'RENVATEC_Report_ExceptionRefunds.rpt', @p2), (5, 'Broken ' || @p1, @p1, current_date, 0, 'NoSuchReport.rpt', @p2), (5, 'Tomorrow ' || @p1, @p1, current_date + 1, 0, 'RENVATEC_Report_ExceptionRefunds.rpt', @p2)", title, Entity, "store" & Entity & "@scheduled.test")
+        Scalar("INSERT INTO tbActionItem (ActionTypeID, Title, EntityID, StartDate, RecurDays, ReportFileName, EMail) VALUES (5, @p0, @p1, current_date - 7, 7, 'RENVATEC_Report_ExceptionRefunds.rpt', @p2), (5, 'Broken ' || @p1, @p1, current_date, 0, 'NoSuchReport.rpt', @p2), (5, 'Broken ' || @p1, @p1, current_date, 0, 'NoSuchReport.rpt', @p2), (5, 'Tomorrow ' || @p1, @p1, current_date + 1, 0, 'RENVATEC_Report_ExceptionRefunds.rpt', @p2)", title, Entity, "store" & Entity & "@scheduled.test")
         Refund(Entity, -30)
 
         Using mail As New MailServer
