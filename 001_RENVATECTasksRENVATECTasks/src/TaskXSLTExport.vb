@@ -138,6 +138,7 @@ Public Class TaskXSLTExport
         ExportRuleName = _exportTask.ExportRuleName
         OverwriteQueueMessage = _exportTask.OverwriteQueueMessage
         ExportNonTradingDay = _exportTask.ExportNonTradingDay
+        DontRunBeforeStoreClose = _exportTask.DontRunBeforeStoreClose
         RunOnQueueNumber = _exportTask.RunOnQueueNumber
         AvailableInMxConnect = _exportTask.AvailableInMxConnect
         QueueMessagePriority = _exportTask.QueueMessagePriority

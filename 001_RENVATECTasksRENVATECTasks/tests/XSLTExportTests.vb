@@ -125,8 +125,12 @@ Public Class XSLTExportTests
         AddStore(Store, Zone, Yesterday)
         AddStore(Store + 1, Zone + 1)
         Scalar("INSERT INTO tbEntityZone (ZoneID, EntityID) VALUES (@p0, @p1)", Zone + 1, Store)
+        ' Not before store close: the first two stores' trading days ended at midnight, the third's ends tonight.
+        AddStore(Store + 2, Zone)
+        Scalar("INSERT INTO tbMXDay (EntityID, CalendarDay, StartTime, EndTime) VALUES (@p0, @p3, @p4, @p4), (@p1, @p3, @p4, @p4), (@p2, @p3, @p4, @p5)", Store, Store + 1, Store + 2, Date.Today, Date.Today, Date.Today.AddDays(1).AddSeconds(-1))
         Dim name = Definition(AddProfile("qryRENVATECXSLTExport_DailySales", DBNull.Value), New List(Of Integer) From {Zone, Zone + 1}, Sub(t)
                                                                                                                                       t.RunFromExportQueue = True
+                                                                                                                                      t.DontRunBeforeStoreClose = True
                                                                                                                                       t.QueueMessageDelay = 600
                                                                                                                                       t.RunOnQueueNumber = 3
                                                                                                                                   End Sub)
