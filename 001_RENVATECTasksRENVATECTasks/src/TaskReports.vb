@@ -103,8 +103,9 @@ Partial Public Class TaskReports : Inherits Task
     End Sub
 
     ''' <summary>
-    ''' Stays True when the first listing fails or returns a row. In that case sReportTitle
-    ''' names the report already running.
+    ''' Stays True when the first listing fails or returns a row, and is True again when the
+    ''' second listing finds the given report in progress. Then sReportTitle names the report
+    ''' already running.
     ''' </summary>
     Private Function CheckReportIsRunning(ByVal sID As String, ByRef sReportTitle As String) As Boolean
 
@@ -130,6 +131,7 @@ Partial Public Class TaskReports : Inherits Task
                 If ds.Tables("tbReportAdvanced").Rows.Count > 0 Then
                     drw = ds.Tables("tbReportAdvanced").Rows(0)
                     sReportTitle = EvalNull(drw("Title"))
+                    CheckReportIsRunning = True
                 Else
                     CheckReportIsRunning = False
                 End If
@@ -148,6 +150,7 @@ Partial Public Class TaskReports : Inherits Task
         Dim sGUID As String
 
         strError = String.Empty
+        sGUID = Guid.NewGuid().ToString()
         SetReportToRunning = False
         If RENVATECGeneric_ListAll(" Execute qryRENVATECReportAdvanced_SetInProgress " & sID & ", '" & sGUID & "'", "tbReportAdvanced", ds, strError, False) Then
             If ds.Tables("tbReportAdvanced").Rows.Count > 0 Then
