@@ -59,6 +59,8 @@ Public Class XSLTExport
         If RENVATECMiscFunctions.EvalNull(results.Tables(0).Rows(3)("Name")) <> "@currentDate" Then Exit Sub
 
         Try
+            ' This profile's day, so that a failure below is recorded against it.
+            m_currDate = CDate(profile("CalendarDay"))
             Dim period As DataRow = ServicesUtility.GetFirstRow(MXDayService.GetPeriodByTradingDayFrequency(CLng(profile("POSDayID")), RENVATECMiscFunctions.EvalNull(profile("Frequency"))))
             If period Is Nothing Then
                 m_currDate = CDate(profile("CalendarDay"))
@@ -212,10 +214,12 @@ Public Class XSLTExport
         Dim cmd As String = """" & ZIPPER_PATH & """ -o """ & outputPath & """ """ & System.IO.Path.Combine(fileInfo.DirectoryName, storeNumber & "*.*") & """"
 
         Try
-            ' Waits up to 60000 ms, one minute, for the zipper. An exception skips archiving for
+            ' Waits up to 60000 ms, one minute, for the zipper. Shell returns 0 once it has ended;
+            ' while it still runs the files are not archived. An exception skips archiving for
             ' this store, and nothing is logged.
-            Shell(cmd, AppWinStyle.MinimizedNoFocus, True, 60000)
-            ArchiveFiles(fileInfo.DirectoryName, storeNumber)
+            If Shell(cmd, AppWinStyle.MinimizedNoFocus, True, 60000) = 0 Then
+                ArchiveFiles(fileInfo.DirectoryName, storeNumber)
+            End If
         Catch ex As Exception
         End Try
     End Sub
