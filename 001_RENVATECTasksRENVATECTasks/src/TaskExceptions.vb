@@ -124,8 +124,8 @@ Public Class TaskExceptions
             End If
 
             If EvalNull(DataRow.Item("NotifyStores")) = "1" OrElse EvalNull(DataRow.Item("NotifyStores")) = "True" Then
-                ' Any failure while notifying stores is swallowed. The remaining stores for
-                ' this definition are skipped, but the next definition still runs.
+                ' A failure to list the stores is swallowed, and the next definition still runs.
+                ' A failure for one store is logged, and the next store still gets its report.
                 Try
                     dsderror = Brinofen.Services.EntityService.ListAll()
                     If ds Is Nothing Then Exit Try
@@ -135,10 +135,14 @@ Public Class TaskExceptions
                     For Each dsRowError As DataRow In dsderror.Tables(0).Rows
 
                         Dim storeId As Long = CType(dsRowError("EntityID"), Long)
-                        If CheckExceptionExists(sCode, sBeginDate, sStartDate, sAmount, storeId) Then
-                            sEMail = EvalNull(dsRowError("Contact_Email"))
-                            GenerateExceptionReport(sCode, sBeginDate, sStartDate, sAmount, sEMail, sReportFormatDesc, sReportName, True, storeId)
-                        End If
+                        Try
+                            If CheckExceptionExists(sCode, sBeginDate, sStartDate, sAmount, storeId) Then
+                                sEMail = EvalNull(dsRowError("Contact_Email"))
+                                GenerateExceptionReport(sCode, sBeginDate, sStartDate, sAmount, sEMail, sReportFormatDesc, sReportName, True, storeId)
+                            End If
+                        Catch ex As Exception
+                            Log("Error: [" & sCode & "] exception report for store " & storeId & " - " & ex.Message)
+                        End Try
                     Next
                 Catch ex As Exception
                 End Try
