@@ -47,9 +47,8 @@ Public Class TaskExceptions
                 ProcessExceptionData()
             End If
         Finally
-            ' Runs even when SetTaskRunning returned False, because Exit Sub inside Try still
-            ' passes through Finally.
-            SetTaskCompleted()
+            ' Skipped when SetTaskRunning returned False, which leaves the task in Err.
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

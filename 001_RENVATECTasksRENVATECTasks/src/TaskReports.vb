@@ -34,7 +34,7 @@ Partial Public Class TaskReports : Inherits Task
             GetReportsAndProcess()
 
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

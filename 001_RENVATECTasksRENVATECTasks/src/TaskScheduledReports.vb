@@ -57,7 +57,7 @@ Public Class TaskScheduledReports
     ''' -----------------------------------------------------------------------------
     Public Overrides Sub ProcessTask()
         Try
-            ' Exit Sub still runs the Finally block, so the task is always marked completed.
+            ' A task that could not be set running is left in Err by the Finally block.
             If Not SetTaskRunning() Then Exit Sub
 
             Dim actionItemFilter As New ActionItemFilterArguments
@@ -89,7 +89,7 @@ Public Class TaskScheduledReports
 
             Next
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

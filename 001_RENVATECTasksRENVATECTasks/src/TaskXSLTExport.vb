@@ -152,9 +152,9 @@ Public Class TaskXSLTExport
 
     Public Overrides Sub ProcessTask()
         Try
-            ' The Finally block calls SetTaskCompleted on every path. This includes queue
-            ' mode, which never calls SetTaskRunning, and the early exit when SetTaskRunning
-            ' returns False.
+            ' The Finally block calls SetTaskCompleted on every path but the early exit when
+            ' SetTaskRunning returns False, which leaves the task in Err. This includes queue
+            ' mode, which never calls SetTaskRunning.
             If _exportTask.RunFromExportQueue Then
                 ' If no IExportsQueue is registered, queue mode does nothing.
                 Dim exportQueue As IExportsQueue = IoC.Resolve(Of IExportsQueue)()
@@ -197,7 +197,7 @@ Public Class TaskXSLTExport
                 Mx.Services.XSLTService.ExecuteXSLTExport(_exportTask, _xsltManagerIDList, _entityList, Nothing, Me, True, Nothing, Nothing)
             End If
         Finally
-            SetTaskCompleted()
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
 
     End Sub
