@@ -21,7 +21,7 @@ Public Class TaskComprisTLog
 
     Public Overrides Sub ProcessTask()
         Try
-            SetTaskRunning()
+            If Not SetTaskRunning() Then Exit Sub
 
             ' These early exits still reach the Finally block, so SetTaskCompleted always runs.
             If String.IsNullOrEmpty(_tlogTask.PollingDirectory) Then
@@ -63,7 +63,8 @@ Public Class TaskComprisTLog
             MxLogger.LogError(MxLogger.LogCategory.DeviceAdapter, MxLogger.EventId.Log_Interface, 0, "Compris TLog Task", Nothing, "Processing Exception:{0}", ex.ToString)
             Log(0, String.Format("Exception: [ProcessTask] {0}", ex.ToString))
         Finally
-            SetTaskCompleted()
+            ' A run that could not take its lock is left in Err, not recorded as completed.
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
     End Sub
 

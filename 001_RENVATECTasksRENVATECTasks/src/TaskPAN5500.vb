@@ -355,7 +355,7 @@ Public Class TaskPAN5500
         Try
 
             ' Set the status of the task and save to db
-            SetTaskRunning()
+            If Not SetTaskRunning() Then Exit Sub
 
             ' An exception here, for example from a missing path, is caught by the outer
             ' handler. SetTaskCompleted still runs.
@@ -438,7 +438,8 @@ Public Class TaskPAN5500
             MxLogger.LogError(MxLogger.LogCategory.Tasks, MxLogger.EventId.Processing, 0, "Pan5500 processing", Nothing, "Exception:{0}", ex.ToString())
             Log(0, String.Format("Exception: [ProcessTask] {0}", ex.ToString))
         Finally
-            SetTaskCompleted()
+            ' A run that could not take its lock is left in Err, not recorded as completed.
+            If Status <> TaskStatus.Err Then SetTaskCompleted()
         End Try
 
     End Sub
