@@ -1,6 +1,8 @@
 ''' <summary>
 ''' T26: FTP and SFTP transfers through the Server Manager, against the loopback servers that
 ''' .ci/run starts: FTP on 127.0.0.1:2121 serving /tmp/renvatec-ftp, SFTP on 127.0.0.1:2222.
+''' Each task has a pass of its own: under Mono, two of them compiling the transfer code at once
+''' can crash the runtime.
 ''' </summary>
 Public Class TaskFTPTests
     Private Const User As String = "renvatecftp", FtpRoot As String = "/tmp/renvatec-ftp", SftpHome As String = "/home/renvatecftp/"
@@ -29,8 +31,8 @@ Public Class TaskFTPTests
         Dim local = Write(Path.Combine(Folder, Id & "out.txt"))
         Write(SftpHome & Id & "1.txt") : Write(SftpHome & Id & "2.txt")
 
-        Assert.Equal(0, RunServerManager(Folder, FtpTask("Send", "2121", local, "/" & Id & "sent.txt", "SendFile", False),
-                                         FtpTask("GetMany", "2222", Path.Combine(Folder, "in") & "\", SftpHome & Id & "*.txt", "GetMultipleFiles", True)))
+        Assert.Equal(0, RunServerManager(Folder, FtpTask("Send", "2121", local, "/" & Id & "sent.txt", "SendFile", False)))
+        Assert.Equal(0, RunServerManager(Folder, FtpTask("GetMany", "2222", Path.Combine(Folder, "in") & "\", SftpHome & Id & "*.txt", "GetMultipleFiles", True)))
 
         Assert.Equal(Id & "out.txt", File.ReadAllText(Path.Combine(FtpRoot, Id & "sent.txt")))
         Dim sendLog = Log("Send")
@@ -47,8 +49,8 @@ Public Class TaskFTPTests
         Directory.CreateDirectory(Path.Combine(Folder, "out"))
         Write(Path.Combine(Folder, "out", Id & "a.txt")) : Write(Path.Combine(Folder, "out", Id & "b.txt"))
 
-        Assert.Equal(0, RunServerManager(Folder, FtpTask("Get", "2121", Path.Combine(Folder, "got.txt"), "/" & Id & "get.txt", "GetFile", False),
-                                         FtpTask("SendMany", "2222", Path.Combine(Folder, "out", "*.txt"), SftpHome, "SendMultipleFile", True)))
+        Assert.Equal(0, RunServerManager(Folder, FtpTask("Get", "2121", Path.Combine(Folder, "got.txt"), "/" & Id & "get.txt", "GetFile", False)))
+        Assert.Equal(0, RunServerManager(Folder, FtpTask("SendMany", "2222", Path.Combine(Folder, "out", "*.txt"), SftpHome, "SendMultipleFile", True)))
 
         Assert.Equal(Id & "get.txt", File.ReadAllText(Path.Combine(Folder, "got.txt")))
         Assert.False(File.Exists(Path.Combine(FtpRoot, Id & "get.txt")))
@@ -60,8 +62,8 @@ Public Class TaskFTPTests
     Public Sub AnUnreachableHostIsLoggedAsAnErrorAndTheRunEnds()
         Dim local = Write(Path.Combine(Folder, Id & "out.txt"))
 
-        Assert.Equal(0, RunServerManager(Folder, FtpTask("Ftp", "1", local, "/x.txt", "SendFile", False),
-                                         FtpTask("Sftp", "1", local, "x.txt", "SendFile", True)))
+        Assert.Equal(0, RunServerManager(Folder, FtpTask("Ftp", "1", local, "/x.txt", "SendFile", False)))
+        Assert.Equal(0, RunServerManager(Folder, FtpTask("Sftp", "1", local, "x.txt", "SendFile", True)))
 
         Assert.Contains("FTP Status=[Error Connecting]", Log("Ftp"))
         Assert.Contains("Exception: [ProcessTask]", Log("Sftp"))
