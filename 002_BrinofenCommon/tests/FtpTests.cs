@@ -8,7 +8,7 @@ using Xunit;
 namespace Brinofen.Common.Tests
 {
     /// <summary>
-    /// L10 through the FTP wrapper, against the loopback servers that .ci/run starts: FTP on
+    /// Transfers through the FTP wrapper, against the loopback servers that .ci/run starts: FTP on
     /// 127.0.0.1:2121 serving /tmp/renvatec-ftp, SFTP on 127.0.0.1:2222 into the user's home.
     /// </summary>
     public class FtpTests : IDisposable

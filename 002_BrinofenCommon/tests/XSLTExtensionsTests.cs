@@ -6,7 +6,7 @@ using Xunit;
 
 namespace Brinofen.Common.Tests
 {
-    /// <summary>L23: XSLTExtensions as a stylesheet's extension object.</summary>
+    /// <summary>XSLTExtensions as a stylesheet's extension object.</summary>
     public class XSLTExtensionsTests
     {
         public static string Shout(string text) { return text.ToUpperInvariant() + "!"; }
