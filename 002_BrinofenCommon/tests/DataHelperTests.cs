@@ -10,7 +10,7 @@ using Xunit;
 
 namespace Brinofen.Common.Tests
 {
-    /// <summary>L1 DataHelper and L2 bulk insert, through SqlClient and the SQL Server stand-in.</summary>
+    /// <summary>DataHelper and bulk insert, through SqlClient and the SQL Server stand-in.</summary>
     public class DataHelperTests
     {
         public class Row { public int Id { get; set; } public string Name { get; set; } public decimal? Amount { get; set; } }

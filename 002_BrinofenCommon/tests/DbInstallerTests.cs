@@ -9,7 +9,7 @@ using Xunit;
 
 namespace Brinofen.Common.Tests
 {
-    /// <summary>L5 DbInstaller: a zipped MSBuild package installs once per database version.</summary>
+    /// <summary>DbInstaller: a zipped MSBuild package installs once per database version.</summary>
     public class DbInstallerTests
     {
         private readonly string _folder = Path.Combine(Path.GetTempPath(), "dbinstall-" + Guid.NewGuid().ToString("N"));

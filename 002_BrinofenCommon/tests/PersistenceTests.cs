@@ -16,7 +16,7 @@ using Xunit;
 
 namespace Brinofen.Common.Tests
 {
-    /// <summary>L3 NHibernate units of work and repositories, L4 aggregate purges, through the stand-in.</summary>
+    /// <summary>NHibernate units of work and repositories, and aggregate purges, through the stand-in.</summary>
     public class PersistenceTests
     {
         private static ISessionFactory _factory;
