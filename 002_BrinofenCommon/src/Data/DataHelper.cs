@@ -1146,10 +1146,10 @@ namespace Brinofen.Common.Data
             // must match.
             tbl.Columns.Add(new DataColumn("Value", typeof(T)));
             
-            foreach (T transactionID in values)
+            foreach (T value in values)
             {
                 DataRow row = tbl.NewRow();
-                row[0] = transactionID;
+                row[0] = value;
                 tbl.Rows.Add(row);
             }
             return tbl;

@@ -33,14 +33,14 @@ namespace Brinofen.Common.Domain
             // one changes.
             if (dependsOn == null) return;
 
-            var s = new Collection<string>();
+            var names = new Collection<string>();
 
-            foreach (var s1 in dependsOn)
+            foreach (var name in dependsOn)
             {
-                s.Add(s1);
+                names.Add(name);
             }
 
-            DependsOn = s;
+            DependsOn = names;
         }
     }
 

@@ -96,21 +96,21 @@ namespace Brinofen.Common.Domain
                 // Only keys in a.Items are compared. Two nulls for a key count as equal, and
                 // values use their own Equals. If either Items is null, only the same instance is
                 // equal.
-                foreach (var keyPair in a.Items.Keys)
+                foreach (var key in a.Items.Keys)
                 {
-                    if (a.Items[keyPair] != null || b.Items[keyPair] != null)
+                    if (a.Items[key] != null || b.Items[key] != null)
                     {
-                        if (a.Items[keyPair] == null)
+                        if (a.Items[key] == null)
                         {
                             return false;
                         }
 
-                        if (b.Items[keyPair] == null)
+                        if (b.Items[key] == null)
                         {
                             return false;
                         }
 
-                        if (!(a.Items[keyPair].Equals(b.Items[keyPair])))
+                        if (!(a.Items[key].Equals(b.Items[key])))
                         {
                             return false;
                         }
