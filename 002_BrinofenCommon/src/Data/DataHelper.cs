@@ -179,10 +179,10 @@ namespace Brinofen.Common.Data
 	        return cmd;
 	    }
 
-	    public static IDbCommand CreateCommand(string p, IDbConnection connection, CommandType commandType,
+	    public static IDbCommand CreateCommand(string sprocName, IDbConnection connection, CommandType commandType,
 	        IDbTransaction transaction)
 	    {
-	        return CreateCommand(p, connection, commandType, transaction, 0);
+	        return CreateCommand(sprocName, connection, commandType, transaction, 0);
 	    }
 
         /// <summary>

@@ -71,9 +71,9 @@ namespace Brinofen.Common.ExtensionMethods
         /// Day is 1 to 31, so 11, 12 and 13 take "th" before the last digit is checked: 11th, 21st,
         /// 22nd, 23rd.
         /// </summary>
-        public static string GetDateSuffix(this DateTime q)
+        public static string GetDateSuffix(this DateTime dateTime)
         {
-            int day = q.Day;
+            int day = dateTime.Day;
 
             if (day % 100 >= 11 && day % 100 <= 13)
                 return day + "th";
