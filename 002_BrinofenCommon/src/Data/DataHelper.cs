@@ -434,16 +434,15 @@ namespace Brinofen.Common.Data
 		/// <returns>True if the exception should be rethrown by the caller</returns>
         public static bool HandleException(Exception exception)
         {
-            var nhpe = exception as SqlException;
+            var ex = exception as SqlException;
 
             // The policy runs first, so every exception is logged even when a typed exception is
             // thrown below instead of returning.
             var returnValue = ExceptionPolicy.HandleException(exception, "Data Policy");
 
-            if (nhpe != null)
+            if (ex != null)
             {
                 //we mark a user exception
-                var ex = nhpe;
                 // Numbers from UserError up are raised by the application's own SQL (an ad hoc
                 // error is exactly 50000); a number matching an ErrorType member maps to that
                 // member, any other gives Unknown.
@@ -990,8 +989,7 @@ namespace Brinofen.Common.Data
             // used; an empty element yields the default.
             if (child != null && child.HasChildNodes)
             {
-                var next = child.FirstChild.Value;
-                value = next;
+                value = child.FirstChild.Value;
             }
             else
             {

@@ -39,8 +39,7 @@ namespace Brinofen.Common.Utils
         {
             var intersection = base.GetIntersect(other);
             if (intersection == null) return null;
-            Range<TimeSpan> range = intersection;
-            return new TimeRange(range.Start, range.End);
+            return new TimeRange(intersection.Start, intersection.End);
         }
 
         public new TimeRange GetIntersect(TimeRange other, Range<TimeSpan>.RangeOption option)
