@@ -42,7 +42,7 @@ namespace Brinofen.Common.Data.UserConventions {
                 throw new InvalidOperationException("names array has more than one element. can't handle this!");
             }
 
-            object val = ((IDataRecord)rs)[names[0]];
+            object val = rs[names[0]];
             // A database NULL or a non-string column value gives Unknown, which is written as NULL.
             if( val is string )
             {
@@ -56,7 +56,7 @@ namespace Brinofen.Common.Data.UserConventions {
 
         public void NullSafeSet(DbCommand cmd, object value, int index, NHibernate.Engine.ISessionImplementor session)
         {
-            DbParameter parameter = (DbParameter)((IList)cmd.Parameters)[index];
+            DbParameter parameter = cmd.Parameters[index];
             string stringValue = value == null ? null : GetEnumDescription((T) value);
             // Unknown is written as NULL, so Unknown and null both store as NULL.
             if (value == null || stringValue == Unknown )
