@@ -84,7 +84,7 @@ namespace Brinofen.Common.Data
 			// Materialised once so that Count and the repeated Skip calls do not re-enumerate a
 			// lazy source or re-run its query.
 			collection = collection.ToList();
-			var transactions = new List<TProjectionType>();
+			var results = new List<TProjectionType>();
 			// Decimal division keeps the remainder so Ceiling rounds up: 2001 items at 1000 give 3
 			// batches. An empty collection gives 0 batches and an empty result.
 			var numberOfBatches =
@@ -93,9 +93,9 @@ namespace Brinofen.Common.Data
 			for (var i = 0; i < numberOfBatches; i++)
 			{
 				var batch = collection.Skip((i * batchSize)).Take(batchSize);
-				transactions.AddRange(query(batch));
+				results.AddRange(query(batch));
 			}
-			return transactions;
+			return results;
 		}
 	}
 }
