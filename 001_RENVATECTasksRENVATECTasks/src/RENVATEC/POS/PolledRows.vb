@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Xml.Linq
 Imports Brinofen.MessageQueuing.Queues
 Imports Brinofen.Services
 Imports Brinofen.Services.BaseSystem.Queues
