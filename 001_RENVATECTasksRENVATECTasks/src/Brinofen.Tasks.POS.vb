@@ -240,12 +240,12 @@ Public Class TaskPanasonic
                             storeNumber = line.Replace("Store Number: ", "").Trim()
                         ElseIf line.IndexOf("Date: ") >= 0 AndAlso line.IndexOf("Time: ") >= 0 Then
                             'Read the Information date and time: Date: 13/2/2012    Time: 10:2:32
-                            Dim date_Renamed As String = line.Replace("Date: ", "").Replace("Time: ", "").Trim()
+                            Dim dateText As String = line.Replace("Date: ", "").Replace("Time: ", "").Trim()
                             ' The report's dates are day first, so they are read as en-AU
                             ' whatever the machine settings. After the labels are removed, the
                             ' example becomes "13/2/2012    10:2:32". A parse failure ends the
                             ' whole read with False.
-                            transactionDate = Date.Parse(date_Renamed, Globalization.CultureInfo.GetCultureInfo("en-AU"))
+                            transactionDate = Date.Parse(dateText, Globalization.CultureInfo.GetCultureInfo("en-AU"))
                         End If
                     Else
                         Try

@@ -555,13 +555,13 @@ Public Class TaskDataImport
             For i As Integer = 0 To purchaseOrders.Count - 1
                 'compare the imported amount gross including the credit memo to the expectedgross amount with the tolerance
                 Dim expectedgross As Decimal = purchaseOrders.Item(i).ExpectedAmountGross
-                Dim expectedteraPercentage As Decimal = 100
+                Dim grossDifferencePercentage As Decimal = 100
                 If expectedgross <> 0 Then
                     ' For example, a gross of 103, a credit of 2 and an expected 100 give
                     ' (|103 + 2 - 100| / 100) * 100 = 5; with an expected gross of zero it stays at 100.
-                    expectedteraPercentage = (Math.Abs(invoice.TotalAmountGross + totalCreditsApplied - expectedgross) / expectedgross) * 100
+                    grossDifferencePercentage = (Math.Abs(invoice.TotalAmountGross + totalCreditsApplied - expectedgross) / expectedgross) * 100
                 End If
-                If expectedteraPercentage > tolerance Then
+                If grossDifferencePercentage > tolerance Then
                     Continue For
                 End If
 

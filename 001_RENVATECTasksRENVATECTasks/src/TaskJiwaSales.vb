@@ -653,14 +653,14 @@ Public Class TaskJiwaSales
         Try
             ExternalDbFunctions.LogExternalCall(com)
             Dim dataAdapter As New SqlDataAdapter(com)
-            Dim set1 As New DataSet
-            dataAdapter.Fill(set1)
+            Dim dailySalesSet As New DataSet
+            dataAdapter.Fill(dailySalesSet)
 
             ExternalDbFunctions.LogExternalCallResult(com)
 
             ' The first result row, or Nothing on failure. The caller treats Nothing as "not
             ' yet sent" and inserts the day.
-            Return ServicesUtility.GetFirstRow(set1)
+            Return ServicesUtility.GetFirstRow(dailySalesSet)
         Catch ex As Exception
             ExternalDbFunctions.LogException(com, ex)
             Return Nothing
