@@ -60,7 +60,7 @@ Public Class TaskExceptions
     ''' </summary>
     Private Sub ProcessExceptionData()
         Dim DataRow As DataRow
-        Dim dsderror As DataSet
+        Dim dsStores As DataSet
         Dim sCode As String
         Dim sEndDate As String
         Dim sBeginDate As String
@@ -71,7 +71,7 @@ Public Class TaskExceptions
         Dim sReportName As String
         Dim ds As DataSet = Nothing
         Dim iPreviousDay As Integer
-        Dim sStartDate As String
+        Dim sReportEndDate As String
 
         Try
             ds = Brinofen.Services.ExceptionService.ListForReportGeneration()
@@ -89,7 +89,7 @@ Public Class TaskExceptions
             sAmount = ""
             sBeginDate = ""
             sEMail = ""
-            sStartDate = ""
+            sReportEndDate = ""
 
             sReportFormatDesc = "PDF"
             sCode = EvalNull(DataRow.Item("ExceptionCode"))
@@ -109,7 +109,7 @@ Public Class TaskExceptions
             sBeginDate = Format(DateAdd("d", -1 * (Val(EvalNull(DataRow.Item("Criteria"))) - 1), CDate(sEndDate)), "dd-MMM-yyyy")
             ' Only the end date, without time of day, goes to the report and query as the
             ' window end.
-            sStartDate = Format(CDate(sEndDate), "dd-MMM-yyyy")
+            sReportEndDate = Format(CDate(sEndDate), "dd-MMM-yyyy")
             ' Val turns the amount into numeric text, with blank becoming "0". The query
             ' inserts it unquoted, so it must stay numeric.
             sAmount = Val(EvalNull(DataRow.Item("ExceptionAmount"))).ToString
@@ -119,25 +119,25 @@ Public Class TaskExceptions
                 sEMail = EvalNull(DataRow.Item("EMail"))
                 ' Head office gets entity 0, which matches the default entity
                 ' CheckExceptionExists uses.
-                GenerateExceptionReport(sCode, sBeginDate, sStartDate, sAmount, sEMail, sReportFormatDesc, sReportName, True, 0)
+                GenerateExceptionReport(sCode, sBeginDate, sReportEndDate, sAmount, sEMail, sReportFormatDesc, sReportName, True, 0)
             End If
 
             If EvalNull(DataRow.Item("NotifyStores")) = "1" OrElse EvalNull(DataRow.Item("NotifyStores")) = "True" Then
                 ' A failure to list the stores is swallowed, and the next definition still runs.
                 ' A failure for one store is logged, and the next store still gets its report.
                 Try
-                    dsderror = Brinofen.Services.EntityService.ListAll()
+                    dsStores = Brinofen.Services.EntityService.ListAll()
                     If ds Is Nothing Then Exit Try
 
                     ' Each store is queried separately, and only stores with rows in this
                     ' window get the report at their Contact_Email.
-                    For Each dsRowError As DataRow In dsderror.Tables(0).Rows
+                    For Each storeRow As DataRow In dsStores.Tables(0).Rows
 
-                        Dim storeId As Long = CType(dsRowError("EntityID"), Long)
+                        Dim storeId As Long = CType(storeRow("EntityID"), Long)
                         Try
-                            If CheckExceptionExists(sCode, sBeginDate, sStartDate, sAmount, storeId) Then
-                                sEMail = EvalNull(dsRowError("Contact_Email"))
-                                GenerateExceptionReport(sCode, sBeginDate, sStartDate, sAmount, sEMail, sReportFormatDesc, sReportName, True, storeId)
+                            If CheckExceptionExists(sCode, sBeginDate, sReportEndDate, sAmount, storeId) Then
+                                sEMail = EvalNull(storeRow("Contact_Email"))
+                                GenerateExceptionReport(sCode, sBeginDate, sReportEndDate, sAmount, sEMail, sReportFormatDesc, sReportName, True, storeId)
                             End If
                         Catch ex As Exception
                             Log("Error: [" & sCode & "] exception report for store " & storeId & " - " & ex.Message)
@@ -235,7 +235,7 @@ Public Class TaskExceptions
         CheckExceptionExists = False
 
         Dim sSQL As String
-        Dim sTable As String = String.Empty
+        Dim sError As String = String.Empty
         Dim DataSet As DataSet = Nothing
 
         Try
@@ -287,7 +287,7 @@ Public Class TaskExceptions
             End Select
 
             If sSQL <> "" AndAlso
-                RENVATEC.Generic.RENVATECGeneric.RENVATECGeneric_ListAll(sSQL, "tbE", DataSet, sTable, False) Then
+                RENVATEC.Generic.RENVATECGeneric.RENVATECGeneric_ListAll(sSQL, "tbE", DataSet, sError, False) Then
 
                 If DataSet.Tables("tbE").Rows.Count > 0 Then
                     ' we have a positive result for the query

@@ -228,12 +228,12 @@ Public Class TaskJiwaSales
         End Try
 
         'Add weekly sales to Jiwa
-        For Each monthRow As DataRow In rangeSet.Tables(0).Rows
+        For Each weekRow As DataRow In rangeSet.Tables(0).Rows
 
             ' The debtor lookup is repeated only when EntityID changes, so rows grouped by
             ' entity need one lookup each.
-            If prevEntityID <> CLng(monthRow("EntityID")) Then
-                prevEntityID = CLng(monthRow("EntityID"))
+            If prevEntityID <> CLng(weekRow("EntityID")) Then
+                prevEntityID = CLng(weekRow("EntityID"))
                 debtorID = GetDebtorIDByEntityID(prevEntityID)
             End If
 
@@ -248,7 +248,7 @@ Public Class TaskJiwaSales
                     ' startDate and endDate are read after this call and nothing else in this
                     ' method assigns them. The sums use this range, while the accounting row
                     ' is keyed on the row's EndDate.
-                    MXDayService.GetForCalendarDayRange(prevEntityID, CDate(monthRow("StartDate")), CDate(monthRow("EndDate")), startDate, endDate)
+                    MXDayService.GetForCalendarDayRange(prevEntityID, CDate(weekRow("StartDate")), CDate(weekRow("EndDate")), startDate, endDate)
                     salesSet = CalculateWeeklySales(prevEntityID, startDate, endDate)
                     If salesSet Is Nothing Then Throw New Exception
                 Catch ex As Exception
@@ -260,7 +260,7 @@ Public Class TaskJiwaSales
                 ' run.
                 allSalesInserted = True
                 For Each salesRow As DataRow In salesSet.Tables(0).Rows
-                    If Not InsertWeeklySales(debtorID, TranslateCategory(EvalNull(salesRow("SalesItemGroup"))), CDate(monthRow("EndDate")), CDbl(salesRow("NetSales"))) Then
+                    If Not InsertWeeklySales(debtorID, TranslateCategory(EvalNull(salesRow("SalesItemGroup"))), CDate(weekRow("EndDate")), CDbl(salesRow("NetSales"))) Then
                         allSalesInserted = False
                         Exit For
                     End If
@@ -268,7 +268,7 @@ Public Class TaskJiwaSales
 
                 'If succesful, mark week as exported
                 If allSalesInserted Then
-                    MXDayService.UpdateAccountsExport(CLng(monthRow("MXDayID")), MXDayService.AccountsExportType.WeeklySales)
+                    MXDayService.UpdateAccountsExport(CLng(weekRow("MXDayID")), MXDayService.AccountsExportType.WeeklySales)
                 End If
 
             End If
@@ -351,7 +351,7 @@ Public Class TaskJiwaSales
 
         Dim sales As DataSet
         Dim totalSales As Double
-        Dim openItemSales As Double
+        Dim netSales As Double
 
         'Track total sales
         Try
@@ -367,19 +367,19 @@ Public Class TaskJiwaSales
 
         'Get net sales for the period
         Try
-            openItemSales = TransactionCashDetailService.GetNetSalesByEntityDateRange(entityID, startDate, endDate)
+            netSales = TransactionCashDetailService.GetNetSalesByEntityDateRange(entityID, startDate, endDate)
         Catch ex As Exception
             Return Nothing
         End Try
 
         ' A zero on either side returns Nothing, so callers skip the week and leave it
         ' pending.
-        If totalSales = 0 OrElse openItemSales = 0 Then
+        If totalSales = 0 OrElse netSales = 0 Then
             Return Nothing
         End If
 
         'Update open item sales
-        sales.Tables(0).Rows.Add(New Object() {"Open Item", totalSales - openItemSales, 0})
+        sales.Tables(0).Rows.Add(New Object() {"Open Item", totalSales - netSales, 0})
 
         Return sales
 

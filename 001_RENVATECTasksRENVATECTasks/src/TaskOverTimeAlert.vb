@@ -96,9 +96,9 @@ Public Class TaskOvertimeAlert
             ' Each flag is true only when a scale of that kind exists: a Base overtime scale,
             ' a Base double-time scale, and a Saturday double-time scale used for the seventh
             ' day.
-            Dim processDoubleTime As Boolean = (payScale IsNot Nothing)
+            Dim processDailyOverTime As Boolean = (payScale IsNot Nothing)
 
-            Dim processDoubleTimeSaturday As Boolean = (payScaleDouble IsNot Nothing)
+            Dim processDailyDoubleTime As Boolean = (payScaleDouble IsNot Nothing)
 
             Dim processDoubleTimeSeventhDay As Boolean = (payScaleSaturdayDouble IsNot Nothing)
 
@@ -131,7 +131,7 @@ Public Class TaskOvertimeAlert
                     Dim currentWeekDailyWorkHours As Double = 0
                     Dim currentWeekDailySheduledHours As Double = 0
 
-                    If processDoubleTime Or processDoubleTimeSaturday Or processDoubleTimeSeventhDay Then
+                    If processDailyOverTime Or processDailyDoubleTime Or processDoubleTimeSeventhDay Then
 
                         ' Sum over nullable values skips null NetPayHours and returns 0 when
                         ' nothing matches, so .Value does not throw here.
@@ -145,10 +145,10 @@ Public Class TaskOvertimeAlert
                     ' The double-time check runs first. Because of the ElseIf, a member gets
                     ' at most one daily alert, and double time takes precedence over daily
                     ' overtime.
-                    If processDoubleTimeSaturday AndAlso CheckDailyHours(payScaleDouble, labourRuleGroup, currentWeekDailyWorkHours) Then
+                    If processDailyDoubleTime AndAlso CheckDailyHours(payScaleDouble, labourRuleGroup, currentWeekDailyWorkHours) Then
                         alertItems.Add(New OverTimeAlert(empl.FullName, pcr, timeConstrint.Date, store, currentWeekDailyWorkHours, currentWeekDailySheduledHours, PayScaleCategory.Base, LabourPayCategory.DoubleTime))
 
-                    ElseIf processDoubleTime AndAlso CheckDailyHours(payScale, labourRuleGroup, currentWeekDailyWorkHours) Then
+                    ElseIf processDailyOverTime AndAlso CheckDailyHours(payScale, labourRuleGroup, currentWeekDailyWorkHours) Then
                         alertItems.Add(New OverTimeAlert(empl.FullName, pcr, timeConstrint.Date, store, currentWeekDailyWorkHours, currentWeekDailySheduledHours, PayScaleCategory.Base, LabourPayCategory.OverTime))
                     End If
 
