@@ -164,8 +164,7 @@ Public Class TaskPanasonic
             ' Directory.GetFiles throws if FilePath does not exist. The exception leaves
             ' ProcessTask after the Finally has run.
             For Each fileName As String In Directory.GetFiles(FilePath, FileMask)
-                Dim filename_original As String = fileName
-                If Not String.IsNullOrEmpty(filename_original) Then
+                If Not String.IsNullOrEmpty(fileName) Then
                     Dim validFile As Boolean = True
                     Try
                         Dim keyData As New List(Of KeyDetail)
@@ -175,7 +174,7 @@ Public Class TaskPanasonic
                         ' is archived under Error.
                         Dim entityId As Int64 = 0
                         'Parse the file
-                        If ParseFileData(filename_original, keyData, storeNumber, transactionDate) Then
+                        If ParseFileData(fileName, keyData, storeNumber, transactionDate) Then
                             entityId = Mx.Services.EntityService.GetEntityIDByStoreNumber(storeNumber)
                             If entityId <= 0 Then
                                 validFile = False
@@ -198,7 +197,7 @@ Public Class TaskPanasonic
                         ' argument is rooted. The names from Directory.GetFiles are rooted
                         ' when FilePath is absolute. IIf returns Object, hence the ToString
                         ' under Option Strict.
-                        ManageFiles.ArchiveFile(Path.Combine(FilePath, filename_original), ManageFiles.ArchiveFolderStyle.Year, ManageFiles.ArchiveFileNameStyle.FullFileName, Path.Combine(FilePath, IIf(validFile, "Archive", "Error").ToString))
+                        ManageFiles.ArchiveFile(Path.Combine(FilePath, fileName), ManageFiles.ArchiveFolderStyle.Year, ManageFiles.ArchiveFileNameStyle.FullFileName, Path.Combine(FilePath, IIf(validFile, "Archive", "Error").ToString))
                     End Try
                 End If
             Next
