@@ -48,7 +48,7 @@ Public Class TaskClosingStock
     Private Sub GenerateClosingStock()
         Dim weeks As Long = CustomisationService.GetCustomisation(MxCustomisation.CustomisationFunction.ClosingStockCalculationPeriod, 0, Nothing)
         If weeks > 0 Then
-            Dim storelist As SimpleEntityList = EntityService.SimpleListByEntityTypeID(4)
+            Dim storelist As SimpleEntityList = EntityService.SimpleListByEntityTypeID(EntityType.Store)
             ' An exception for one store stops the remaining stores, and the Catch in
             ' ProcessTask audits the failure.
             For Each entityUnit In storelist
