@@ -1077,7 +1077,7 @@ Public Class TaskPAN5500
                     dr.Item("Flag") = CInt(serviceType)
                     ' The sequence counts from 0, including any inserted header, so the
                     ' receiver can restore list order.
-                    dr.Item("SequenceNo") = CInt(i) 'ensures the sort order is based on insertion order (the message headers support full re-ordering for processing).
+                    dr.Item("SequenceNo") = i 'ensures the sort order is based on insertion order (the message headers support full re-ordering for processing).
                     record = Nothing
 
                     dt.Rows.Add(dr)
