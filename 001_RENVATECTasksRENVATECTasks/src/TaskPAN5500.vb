@@ -146,7 +146,7 @@ Public Class TaskPAN5500
             Me._quantity = quantity
             Me._amount = amount
             Me._registerId = 0
-            Me._serviceType = 0
+            Me._serviceType = MxEnums.PosServiceType.Default
         End Sub
 
         Public Sub New(ByVal recordType As String, ByVal recordSubType As String, ByVal transactionDate As Date, ByVal pollItem As String, pollItemID As Integer, ByVal quantity As Decimal, ByVal amount As Decimal, ByVal registerId As Integer, serviceType As MxEnums.PosServiceType)
