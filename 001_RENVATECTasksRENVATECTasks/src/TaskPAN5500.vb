@@ -146,7 +146,7 @@ Public Class TaskPAN5500
             Me._quantity = quantity
             Me._amount = amount
             Me._registerId = 0
-            Me._serviceType = 0
+            Me._serviceType = MxEnums.PosServiceType.Default
         End Sub
 
         Public Sub New(ByVal recordType As String, ByVal recordSubType As String, ByVal transactionDate As Date, ByVal pollItem As String, pollItemID As Integer, ByVal quantity As Decimal, ByVal amount As Decimal, ByVal registerId As Integer, serviceType As MxEnums.PosServiceType)
@@ -1077,7 +1077,7 @@ Public Class TaskPAN5500
                     dr.Item("Flag") = CInt(serviceType)
                     ' The sequence counts from 0, including any inserted header, so the
                     ' receiver can restore list order.
-                    dr.Item("SequenceNo") = CInt(i) 'ensures the sort order is based on insertion order (the message headers support full re-ordering for processing).
+                    dr.Item("SequenceNo") = i 'ensures the sort order is based on insertion order (the message headers support full re-ordering for processing).
                     record = Nothing
 
                     dt.Rows.Add(dr)
