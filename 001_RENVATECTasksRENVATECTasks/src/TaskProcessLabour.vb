@@ -63,7 +63,7 @@ Public Class TaskProcessLabour
                 End Using
             Else
                 ' By default, use online entities of type 4 that have a "Labour" zone.
-                entities = (From x As SimpleEntity In EntityService.ListByOnlineEntityTypeID(4)
+                entities = (From x As SimpleEntity In EntityService.ListByOnlineEntityTypeID(EntityType.Store)
                             Where EntityZoneService.GetEntityZone(x.EntityId, "Labour") IsNot Nothing).ToList
             End If
 

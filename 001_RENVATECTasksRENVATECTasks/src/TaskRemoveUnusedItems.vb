@@ -58,7 +58,7 @@ Public Class TaskRemoveUnusedItems
     End Sub
 
     Private Sub RemoveUnusedItems()
-        Dim entities As SimpleEntityList = EntityService.SimpleListByEntityTypeID(4)
+        Dim entities As SimpleEntityList = EntityService.SimpleListByEntityTypeID(EntityType.Store)
         If entities Is Nothing Then Exit Sub
 
         For Each se As SimpleEntity In entities

@@ -32,7 +32,7 @@ Public Class TaskSortInventoryItemImportItems
             AddHandler myProgressNotifier.Progressed, AddressOf Me.ShowProgress
 
             ' Get the Entity list from data
-            Dim sel As SimpleEntityList = EntityService.ListByOnlineEntityTypeID(4)
+            Dim sel As SimpleEntityList = EntityService.ListByOnlineEntityTypeID(EntityType.Store)
             ' Each entity is read from its own configuration, so entities can use different
             ' day counts.
             For Each entityUnit In sel
