@@ -51,9 +51,8 @@ Partial Public Class TaskTradingDay
                     Dim localEntityTime As DateTime = EntityService.GetLocalEntityTime(dayRule.EntityID)
                     ' Looking back HoursDelayToPopulate hours picks the business day whose
                     ' markers are due. For example, with a delay of 6 at 04:00 local time,
-                    ' this resolves 22:00 of the previous day. The Int16 conversion throws for
-                    ' delays beyond its range, which the Catch below logs.
-                    Dim exportDate As DateTime = dayRule.GetBusinessDay(localEntityTime.AddHours(CType(-dayRule.HoursDelayToPopulate, Int16)))
+                    ' this resolves 22:00 of the previous day.
+                    Dim exportDate As DateTime = dayRule.GetBusinessDay(localEntityTime.AddHours(-dayRule.HoursDelayToPopulate))
                     DayShiftMarkerService.PopulateMissingMarkers(dayRule.EntityID, exportDate, localEntityTime, MxDayRule.DayType.MarketHoursDay)
                 Catch ex As Exception
                     MxLogger.LogError(MxLogger.LogCategory.Exception, "[TradingDayTask] - Populate missing days failed for EntityID = {0}. Exception: {1}", dayRule.EntityID.ToString(), ex.ToString())

@@ -87,12 +87,12 @@ Public Class TaskTransfers
 
        Private Sub ProcessTransfers()
            ' Zero disables this pass. The value is added to TransferDate as hours.
-           Dim daysUntilAutoCancel As Integer = ConfigurationService.GetConfigurationInteger(CInt(ConfigurationEnum.TransfersAutoFinalActionHours), 0)
+           Dim daysUntilAutoCancel As Integer = ConfigurationService.GetConfigurationInteger(ConfigurationEnum.TransfersAutoFinalActionHours, 0)
 
            If daysUntilAutoCancel <> 0 Then
                ' Any value outside the enum reaches Case Else and throws, which ends the whole
                ' run.
-               Dim instruction As InstructionEnum = ConfigurationService.GetConfigurationInteger(CInt(ConfigurationEnum.TransfersAutoFinalAction), 0)
+               Dim instruction As InstructionEnum = ConfigurationService.GetConfigurationInteger(ConfigurationEnum.TransfersAutoFinalAction, 0)
                Dim openTransfers As TransactionTransferList = TransactionTransferService.GetAllOpenTransfers()
                For Each transfer As TransactionTransfer In openTransfers
                    ' Age is measured against the sending store's local time, not the server
@@ -160,7 +160,7 @@ Public Class TaskTransfers
        Private Sub DeleteOpenTransfers()
 
            ' Zero disables this pass. The value is added to CreateDate as hours.
-           Dim auotDeleteHours As Integer = ConfigurationService.GetConfigurationInteger(CInt(ConfigurationEnum.TransfersAutoCancelHours), 0)
+           Dim auotDeleteHours As Integer = ConfigurationService.GetConfigurationInteger(ConfigurationEnum.TransfersAutoCancelHours, 0)
 
 
            If auotDeleteHours <> 0 Then

@@ -166,7 +166,7 @@ Public Class TaskXSLTExport
                     If tasks IsNot Nothing Then
 
                         For Each row As DataRow In tasks.Tables(0).Rows
-                            For Each e As EntityZone In CType(EntityZoneService.ListEntityByZoneID(CType(row("ZoneID"), Integer)), List(Of EntityZone))
+                            For Each e As EntityZone In EntityZoneService.ListEntityByZoneID(CType(row("ZoneID"), Integer))
                                 If ProcessEntity(e.EntityID, _exportTask) AndAlso Not _entityList.Contains(e.EntityID) Then
                                     _entityList.Add(e.EntityID)
                                     ' CShort throws OverflowException for task ids above
@@ -250,7 +250,7 @@ Public Class TaskXSLTExport
         If xsltZones IsNot Nothing Then
             For Each row As DataRow In xsltZones.Tables(0).Rows
                 ' A store in several zones is added only once.
-                For Each e As EntityZone In CType(EntityZoneService.ListEntityByZoneID(CInt(row("ZoneID"))), List(Of EntityZone))
+                For Each e As EntityZone In EntityZoneService.ListEntityByZoneID(CInt(row("ZoneID")))
                     If ProcessEntity(e.EntityID, _exportTask) AndAlso Not _entityList.Contains(e.EntityID) Then _entityList.Add(e.EntityID)
                 Next e
 
