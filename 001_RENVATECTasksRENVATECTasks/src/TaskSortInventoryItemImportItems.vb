@@ -37,13 +37,13 @@ Public Class TaskSortInventoryItemImportItems
             ' day counts.
             For Each entityUnit In sel
                 ' get the number of days input in configuration for each entity and sort the TravelPath number by the days specified.
-                Dim counter As Byte = ConfigurationService.GetConfigurationInteger(ConfigurationEnum.SortByInDays, entityUnit.EntityID)
+                Dim sortByDays As Byte = ConfigurationService.GetConfigurationInteger(ConfigurationEnum.SortByInDays, entityUnit.EntityID)
                 ' Narrowing to Byte throws for values outside 0 to 255, which ends the run.
                 ' Zero skips the entity.
-                If counter > 0 Then
+                If sortByDays > 0 Then
                     Dim entLocLst As EntityLocationList = EntityLocationService.ListByEntity(entityUnit.EntityID)
                     For Each entLocUnit In entLocLst
-                        EntityLocationItemService.UpdateTravelPathSort(entityUnit.EntityID, entLocUnit.EntityLocationID, counter)
+                        EntityLocationItemService.UpdateTravelPathSort(entityUnit.EntityID, entLocUnit.EntityLocationID, sortByDays)
                     Next
                 End If
             Next

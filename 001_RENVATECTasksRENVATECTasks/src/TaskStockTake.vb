@@ -53,10 +53,10 @@ Public Class TaskStockTake
                             Try
                                 ' Only files directly in the device folder are read, not nested
                                 ' ones.
-                                Dim directories() As String = System.IO.Directory.GetFiles(dir)
+                                Dim files() As String = System.IO.Directory.GetFiles(dir)
 
 
-                                For Each File As String In directories
+                                For Each File As String In files
                                     result += ProcessStockFile(dir, File)
                                 Next
 

@@ -87,9 +87,9 @@ Public Class TaskTransfers
 
        Private Sub ProcessTransfers()
            ' Zero disables this pass. The value is added to TransferDate as hours.
-           Dim daysUntilAutoCancel As Integer = ConfigurationService.GetConfigurationInteger(ConfigurationEnum.TransfersAutoFinalActionHours, 0)
+           Dim autoFinalActionHours As Integer = ConfigurationService.GetConfigurationInteger(ConfigurationEnum.TransfersAutoFinalActionHours, 0)
 
-           If daysUntilAutoCancel <> 0 Then
+           If autoFinalActionHours <> 0 Then
                ' Any value outside the enum reaches Case Else and throws, which ends the whole
                ' run.
                Dim instruction As InstructionEnum = ConfigurationService.GetConfigurationInteger(ConfigurationEnum.TransfersAutoFinalAction, 0)
@@ -97,7 +97,7 @@ Public Class TaskTransfers
                For Each transfer As TransactionTransfer In openTransfers
                    ' Age is measured against the sending store's local time, not the server
                    ' clock.
-                   If transfer.TransferDate.AddHours(daysUntilAutoCancel) < EntityService.GetLocalEntityTime(transfer.TransferFromEntityID) Then
+                   If transfer.TransferDate.AddHours(autoFinalActionHours) < EntityService.GetLocalEntityTime(transfer.TransferFromEntityID) Then
                        Dim fromStore As Entity = EntityService.GetEntityByEntityID(transfer.TransferFromEntityID)
                        Dim toStore As Entity = EntityService.GetEntityByEntityID(transfer.TransferToEntityID)
 
