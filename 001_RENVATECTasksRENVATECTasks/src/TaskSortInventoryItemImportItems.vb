@@ -32,18 +32,18 @@ Public Class TaskSortInventoryItemImportItems
             AddHandler myProgressNotifier.Progressed, AddressOf Me.ShowProgress
 
             ' Get the Entity list from data
-            Dim sel As SimpleEntityList = EntityService.ListByOnlineEntityTypeID(4)
+            Dim sel As SimpleEntityList = EntityService.ListByOnlineEntityTypeID(EntityType.Store)
             ' Each entity is read from its own configuration, so entities can use different
             ' day counts.
             For Each entityUnit In sel
                 ' get the number of days input in configuration for each entity and sort the TravelPath number by the days specified.
-                Dim counter As Byte = ConfigurationService.GetConfigurationInteger(ConfigurationEnum.SortByInDays, entityUnit.EntityID)
+                Dim sortByDays As Byte = ConfigurationService.GetConfigurationInteger(ConfigurationEnum.SortByInDays, entityUnit.EntityID)
                 ' Narrowing to Byte throws for values outside 0 to 255, which ends the run.
                 ' Zero skips the entity.
-                If counter > 0 Then
+                If sortByDays > 0 Then
                     Dim entLocLst As EntityLocationList = EntityLocationService.ListByEntity(entityUnit.EntityID)
                     For Each entLocUnit In entLocLst
-                        EntityLocationItemService.UpdateTravelPathSort(entityUnit.EntityID, entLocUnit.EntityLocationID, counter)
+                        EntityLocationItemService.UpdateTravelPathSort(entityUnit.EntityID, entLocUnit.EntityLocationID, sortByDays)
                     Next
                 End If
             Next
