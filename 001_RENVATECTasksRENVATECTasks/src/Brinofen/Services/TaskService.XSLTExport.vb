@@ -16,12 +16,12 @@ Namespace Global.Brinofen.Services
 
         ''' <summary>Saves the definition of the task with that id (and renames it); returns its TaskNameId, 0 when there is no such task.</summary>
         Public Shared Function UpdateXSLTExport(ByVal nameId As Integer, ByVal ParamArray settings() As Object) As Integer
-            Return ExecuteFTP("qryRENVATECTaskXSLTExport_Save", {"TaskNameId"}.Concat(XSLTExportParameters).ToArray(), {CObj(nameId)}.Concat(settings).ToArray())
+            Return ExecuteTaskProcedure("qryRENVATECTaskXSLTExport_Save", {"TaskNameId"}.Concat(XSLTExportParameters).ToArray(), {CObj(nameId)}.Concat(settings).ToArray())
         End Function
 
         ''' <summary>Deletes the task, its definition, profiles, zones and schedule; returns the rows deleted.</summary>
         Public Shared Function DeleteXSLTExport(ByVal nameId As Integer, ByVal name As String) As Integer
-            Return ExecuteFTP("qryRENVATECTaskXSLTExport_Delete", {"TaskNameId", "TaskName"}, nameId, name)
+            Return ExecuteTaskProcedure("qryRENVATECTaskXSLTExport_Delete", {"TaskNameId", "TaskName"}, nameId, name)
         End Function
 
         ''' <summary>The task's profiles: XSLTManagerID.</summary>
