@@ -1,5 +1,0 @@
-Namespace Global.Brinofen.BusinessObjects
-    Partial Public Class SimpleEntityList
-        Inherits List(Of SimpleEntity)
-    End Class
-End Namespace
