@@ -2,7 +2,7 @@ Imports Brinofen.BusinessObjects
 Imports Brinofen.Services.ImportService
 Imports RENVATEC.Tasks.RENVATECTasks
 
-''' <summary>T20: data imports saved in the database, run by the Server Manager, and the invoice auto-match.</summary>
+''' <summary>Data imports saved in the database, run by the Server Manager, and the invoice auto-match.</summary>
 Public Class DataImportTests
     Private ReadOnly Folder As String = NewFolder()
     Private ReadOnly Entity As Integer = New Random().Next(100000, 900000)

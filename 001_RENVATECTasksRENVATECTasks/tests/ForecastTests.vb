@@ -2,8 +2,8 @@ Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>
-''' T43-T45 forecasts and their cache, T50 day markers, T46/T47 loyalty and rewards cards, T27 the
-''' SAP export, T24 the web-service task, T25 the service-method task.
+''' Forecasts and their cache, day markers, loyalty and rewards cards, the SAP export, the
+''' web-service task, the service-method task.
 ''' </summary>
 Public Class ForecastTests
     Private ReadOnly Folder As String = NewFolder()

@@ -1,6 +1,6 @@
 Imports RENVATEC.Tasks.RENVATECTasks
 
-''' <summary>T32, T51-T59: the item and inventory tasks, each run by the Server Manager on rows it makes.</summary>
+''' <summary>The item and inventory tasks, each run by the Server Manager on rows it makes.</summary>
 Public Class ItemsTests
     Private ReadOnly Folder As String = NewFolder()
 

@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 
-''' <summary>T22 TaskJiwaSales, T23 TaskJiwaInventory: sales to, products from the Jiwa database (stubs/Jiwa).</summary>
+''' <summary>TaskJiwaSales, TaskJiwaInventory: sales to, products from the Jiwa database (stubs/Jiwa).</summary>
 Public Class JiwaTests
     Private ReadOnly Folder As String = NewFolder()
     Private Shared ReadOnly Jiwa As String = If(Environment.GetEnvironmentVariable("JIWA_CONNECTION"),

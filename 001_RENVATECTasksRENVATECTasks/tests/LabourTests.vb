@@ -1,4 +1,4 @@
-''' <summary>T7, T8, T33, T35-T39: labour pay, labour and overtime alerts, rosters, work orders, multi-tasks.</summary>
+''' <summary>Labour pay, labour and overtime alerts, rosters, work orders, multi-tasks.</summary>
 Public Class LabourTests
     Implements IClassFixture(Of MailServer)
     Private ReadOnly Folder As String = NewFolder()

@@ -37,7 +37,7 @@ Public Class MailServer
     End Sub
 End Class
 
-''' <summary>T1, T2, T3, T48: monitor alarms, report portal accounts, lease and contract reminders, labour alerts.</summary>
+''' <summary>Monitor alarms, report portal accounts, lease and contract reminders, labour alerts.</summary>
 Public Class NotificationTests
     Implements IClassFixture(Of MailServer)
     Private ReadOnly Folder As String = NewFolder()

@@ -1,4 +1,4 @@
-''' <summary>T28-T31, T60, T21: scheduled orders, pending orders, automatic orders and receipts, transfers, on-order quantities, EDI acknowledgements and prices.</summary>
+''' <summary>Scheduled orders, pending orders, automatic orders and receipts, transfers, on-order quantities, EDI acknowledgements and prices.</summary>
 Public Class OrderingTests
     Implements IClassFixture(Of MailServer)
     Private ReadOnly Folder As String = NewFolder()

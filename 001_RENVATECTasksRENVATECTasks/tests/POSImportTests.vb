@@ -3,8 +3,8 @@ Imports Brinofen.MessageQueuing.Queues
 Imports Brinofen.Services.BaseSystem.Queues
 
 ''' <summary>
-''' T13 TaskARTSImport, T14 TaskPOSixmlImport, T15 TaskComprisTLog, T16 TaskQuest, T17
-''' TaskServicePointTLD, T18 TaskSTM: a sample file becomes polled-data messages or rows and is
+''' TaskARTSImport, TaskPOSixmlImport, TaskComprisTLog, TaskQuest, TaskServicePointTLD,
+''' TaskSTM: a sample file becomes polled-data messages or rows and is
 ''' archived; a bad one is moved aside (or, for Quest, left). Needs rabbitmq-server on this machine.
 ''' </summary>
 Public Class POSImportTests

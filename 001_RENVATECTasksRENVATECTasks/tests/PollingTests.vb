@@ -5,8 +5,8 @@ Imports Brinofen.MessageQueuing.Queues
 Imports Brinofen.Services.BaseSystem.Queues
 
 ''' <summary>
-''' T9 TaskPolling, T10 TaskPollingQueue, T11 TaskPAN5500, T12 TaskPanasonic, T19
-''' TaskSpeedOfServiceTimer: POS files to queue messages, messages to polled data, polled data to
+''' TaskPolling, TaskPollingQueue, TaskPAN5500, TaskPanasonic, TaskSpeedOfServiceTimer:
+''' POS files to queue messages, messages to polled data, polled data to
 ''' sales. Needs rabbitmq-server on this machine.
 ''' </summary>
 Public Class PollingTests

@@ -1,7 +1,7 @@
 Imports System.IO.Compression
 Imports Brinofen.BusinessObjects
 
-''' <summary>T34 TaskExceptions, T40 TaskReports, T41 TaskScheduledReports, T42 TaskPreGenerateReports.</summary>
+''' <summary>TaskExceptions, TaskReports, TaskScheduledReports, TaskPreGenerateReports.</summary>
 Public Class ReportTasksTests
     Private ReadOnly Folder As String = NewFolder()
     Private ReadOnly Entity As Integer = New Random().Next(100000, 900000)

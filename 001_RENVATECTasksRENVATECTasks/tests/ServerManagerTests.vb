@@ -1,7 +1,7 @@
 Imports System.Threading
 Imports RENVATEC.Tasks.RENVATECTasks
 
-''' <summary>S1: the Server Manager schedules, locks, logs and runs the tasks of Core.xml.</summary>
+''' <summary>The Server Manager schedules, locks, logs and runs the tasks of Core.xml.</summary>
 Public Class ServerManagerTests
     Private ReadOnly Folder As String = NewFolder()
 

@@ -1,6 +1,6 @@
 Imports RENVATEC.Generic.mod_RENVATEC_ServerRequest
 
-''' <summary>T4b-T4d, T4f: TaskServer works the request rows a user leaves in tbServerRequest.</summary>
+''' <summary>TaskServer works the request rows a user leaves in tbServerRequest.</summary>
 Public Class ServerRequestsTests
     Private ReadOnly Folder As String = NewFolder()
     Private ReadOnly Entity As Integer = New Random().Next(100000, 900000)

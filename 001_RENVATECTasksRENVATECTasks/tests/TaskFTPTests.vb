@@ -1,5 +1,5 @@
 ''' <summary>
-''' T26: FTP and SFTP transfers through the Server Manager, against the loopback servers that
+''' FTP and SFTP transfers through the Server Manager, against the loopback servers that
 ''' .ci/run starts: FTP on 127.0.0.1:2121 serving /tmp/renvatec-ftp, SFTP on 127.0.0.1:2222.
 ''' Each task has a pass of its own: under Mono, two of them compiling the transfer code at once
 ''' can crash the runtime.

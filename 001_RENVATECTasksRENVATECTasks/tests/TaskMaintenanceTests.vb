@@ -1,4 +1,4 @@
-''' <summary>T49: closing old weeks and purging the polled data of closed weeks.</summary>
+''' <summary>Closing old weeks and purging the polled data of closed weeks.</summary>
 Public Class TaskMaintenanceTests
     Private ReadOnly Folder As String = NewFolder()
 

@@ -1,7 +1,7 @@
 Imports RENVATEC.Generic.mod_RENVATEC_ServerRequest
 
 ''' <summary>
-''' T4e: TaskServer's ftp* requests, one transfer at a time, against the loopback FTP server
+''' TaskServer's ftp* requests, one transfer at a time, against the loopback FTP server
 ''' (127.0.0.1:2121 serving /tmp/renvatec-ftp, started by .ci/run).
 ''' </summary>
 Public Class TaskServerFtpTests

@@ -3,7 +3,7 @@ Imports Brinofen.BusinessObjects
 Imports RENVATEC.Generic.mod_RENVATEC_ServerRequest
 
 ''' <summary>
-''' T4a, T5, T6: XSLT export profiles (the example's procedure and script, made anew for a zone)
+''' XSLT export profiles (the example's procedure and script, made anew for a zone)
 ''' turned into files by TaskXSLT, TaskServer's Generate_XSLT_Exports and TaskXSLTExport.
 ''' </summary>
 Public Class XSLTExportTests
