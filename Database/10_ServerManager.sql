@@ -1,5 +1,5 @@
 -- ============================================================================================
--- Server Manager: tasks, their schedule, monitors, the audit and polled logs (issue: the start)
+-- Server Manager: tasks, their schedule, monitors, the audit and polled logs
 -- ============================================================================================
 CREATE TABLE IF NOT EXISTS dbo.tbTask (
     TaskNameId serial PRIMARY KEY,

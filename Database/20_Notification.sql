@@ -1,6 +1,6 @@
 -- ============================================================================================
 -- Monitoring and notification: entities, site identity, monitors, auto-notification recipients,
--- alerts, work restrictions, leases and contracts (issue: T1, T2, T3, T48)
+-- alerts, work restrictions, leases and contracts
 -- ============================================================================================
 CREATE TABLE IF NOT EXISTS dbo.tbEntity (EntityID serial PRIMARY KEY);
 ALTER TABLE dbo.tbEntity ADD COLUMN IF NOT EXISTS Entity varchar(100);

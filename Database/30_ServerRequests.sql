@@ -1,6 +1,5 @@
 -- ============================================================================================
 -- Server requests (TaskServer), report definitions, exceptions and the report tasks
--- (issue: server requests and reports)
 -- ============================================================================================
 
 -- The requests the web site leaves for the Server Manager; Status 0 pending, 1 complete, 2 failed.

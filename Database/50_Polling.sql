@@ -1,5 +1,5 @@
 -- ============================================================================================
--- Polling (issue 9): POS types and store polling set-up, message-queue sessions and tokens, the
+-- Polling: POS types and store polling set-up, message-queue sessions and tokens, the
 -- polling and Panasonic task definitions, and the polled data the queue task writes and
 -- TaskPolling turns into sales.
 -- ============================================================================================

@@ -1,5 +1,5 @@
 -- ============================================================================================
--- POS file importers (issue 10): the task definitions of the ARTS, POSixml, Service Point, STM,
+-- POS file importers: the task definitions of the ARTS, POSixml, Service Point, STM,
 -- Quest and Compris TLog tasks, and the look-ups of a store's POS and a register's store.
 -- Each _Add makes (or replaces) the task's definition and returns its TaskNameId; _Update and
 -- _Delete return the number of definitions changed.

@@ -1,5 +1,5 @@
 -- ============================================================================================
--- Ordering (issue 11: TaskScheduledOrders, TaskScheduledOrdersPending, TaskAutoOrders,
+-- Ordering (TaskScheduledOrders, TaskScheduledOrdersPending, TaskAutoOrders,
 -- TaskTransfers, TaskSyncOnOrderNumbers, TaskSyscoOrderAck): scheduled orders and deliveries as
 -- action items, sales orders (what a store asks for) and the supply orders (purchase orders, one a
 -- vendor) made from them, transfers between stores, vendors and their electronic interface.

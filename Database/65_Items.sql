@@ -1,7 +1,7 @@
 -- ============================================================================================
 -- Items and inventory: stores, items, vendor codes, stock counts and adjustments, closing stock,
 -- sales items and their costs, price templates, travel paths, UPT, customisations and settings
--- (issue 12: TaskRemoveUnusedItems, TaskStockTake, TaskResync(Generic)SalesItems,
+-- (TaskRemoveUnusedItems, TaskStockTake, TaskResync(Generic)SalesItems,
 -- TaskSortInventoryItemImportItems, TaskEndOfDayInventory, TaskClosingStock,
 -- TaskProcessPriceTemplates, TaskAutoUpdateUPT, TaskUpdateNewItemFlagForEntityItem)
 -- ============================================================================================

@@ -1,5 +1,5 @@
 -- ============================================================================================
--- Data imports (TaskDataImport, issue 13): each import task's settings and XSLTs, the tables the
+-- Data imports (TaskDataImport): each import task's settings and XSLTs, the tables the
 -- import types write, vendor invoices and their reconciliation with purchase orders and credit memos
 -- ============================================================================================
 CREATE TABLE IF NOT EXISTS dbo.tbTaskDataImport (

@@ -1,5 +1,5 @@
 -- ============================================================================================
--- Labour and work orders (issue 14): employees and jobs, worked and rostered shifts, labour
+-- Labour and work orders: employees and jobs, worked and rostered shifts, labour
 -- rules and pay scales, pay allocation, rosters, assets and work orders, multi-tasks.
 -- ============================================================================================
 CREATE TABLE IF NOT EXISTS dbo.tbEntity (EntityID serial PRIMARY KEY);

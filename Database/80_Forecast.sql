@@ -1,6 +1,6 @@
 -- ============================================================================================
 -- Forecasts, the forecasting cache, day and shift markers, loyalty and rewards cards, service
--- methods, web-service tasks and the SAP export (T24, T25, T27, T43-T47, T50)
+-- methods, web-service tasks and the SAP export
 -- ============================================================================================
 
 -- Entities (stores), their customisations and configuration: tables other parts share.

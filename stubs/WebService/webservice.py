@@ -1,5 +1,5 @@
 #!/usr/bin/env python3
-"""Stands in for the outside web service that TaskWebService (T24) reads: a loopback HTTP server.
+"""Stands in for the outside web service that TaskWebService reads: a loopback HTTP server.
 
 POST (any path): OAuth 2.0 token request, password grant; with the client id/secret and the
 user/password it was started with it answers {"access_token": ..., "token_type": "bearer"}, else 401.
