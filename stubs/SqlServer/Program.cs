@@ -149,7 +149,7 @@ sealed class Session(TcpClient client, string pgConn)
         int size = BitConverter.ToInt32(d, 8);
         if (size >= 512) packetSize = Math.Min(size, 32767);
         w.EnvChange(1, db, "master");
-        w.EnvChange(7, T.Collation, []);
+        w.EnvChange(7, Tds.Collation, []);
         w.EnvChange(2, "us_english", "");
         w.Token(0xAD, () => { w.U8(1); w.Bytes([0x74, 0, 0, 4]); w.BVarChar("SQL Server stand-in"); w.Bytes([11, 0, 0, 0]); });
         w.EnvChange(4, packetSize.ToString(), packetSize.ToString());
@@ -220,7 +220,7 @@ sealed class Session(TcpClient client, string pgConn)
         Send(Pg(Rewrite(st, vars, args), args), tok, kw);
     }
 
-    static int Next(List<Tok> t, int i) => t.FindIndex(i + 1, x => x.K != K.Ws);
+    static int Next(List<Tok> t, int i) => t.FindIndex(i + 1, x => x.K != TokKind.Ws);
 
     // The index of word outside parentheses, from index from on; -1 if none.
     static int TopFind(List<Tok> t, int from, string word)
@@ -240,11 +240,11 @@ sealed class Session(TcpClient client, string pgConn)
         int end = TopFind(t, start, "FROM");
         if (end < 0) end = t.Count;
         var names = new List<string>();
-        var sel = new List<Tok> { new(K.Word, "SELECT"), new(K.Ws, " ") };
+        var sel = new List<Tok> { new(TokKind.Word, "SELECT"), new(TokKind.Ws, " ") };
         foreach (var item in TSql.Commas(t.GetRange(start, end - start)))
         {
             names.Add(TSql.Sig(item)[0].S[1..]);
-            if (names.Count > 1) sel.Add(new(K.Pun, ","));
+            if (names.Count > 1) sel.Add(new(TokKind.Pun, ","));
             sel.AddRange(item.Skip(item.FindIndex(x => x.S == "=") + 1));
         }
         sel.AddRange(t.Skip(end));
@@ -273,11 +273,11 @@ sealed class Session(TcpClient client, string pgConn)
         string? statusVar = null;
         if (t[i].S.StartsWith('@') && Next(t, i) is var e and >= 0 && t[e].S == "=") { statusVar = t[i].S[1..]; i = Next(t, e); }
         int j = i;
-        while (j < t.Count && t[j].K != K.Ws && t[j].S != ",") j++;
+        while (j < t.Count && t[j].K != TokKind.Ws && t[j].S != ",") j++;
         var parts = TSql.NameParts(t.GetRange(i, j - i));
         if (parts[^1].StartsWith("sp_tablecollations", StringComparison.OrdinalIgnoreCase))
         {
-            var lit = t.First(x => x.K == K.Str).S;
+            var lit = t.First(x => x.K == TokKind.Str).S;
             TableCollations(lit[(lit.IndexOf('\'') + 1)..^1].Replace("''", "'"), tok);
             return;
         }
@@ -301,7 +301,7 @@ sealed class Session(TcpClient client, string pgConn)
                 vs.RemoveAt(vs.Count - 1);
             }
             if (vs.Count == 1 && vs[0].Is("DEFAULT")) continue;
-            bool num = vs[^1].K == K.Num && !vs[^1].U.StartsWith("0X");
+            bool num = vs[^1].K == TokKind.Num && !vs[^1].U.StartsWith("0X");
             // A bare number goes as an untyped literal, so PostgreSQL fits it to the parameter's type.
             string expr = num && vs.Count == 1 ? $"'{vs[0].S}'" : num && vs.Count == 2 && vs[0].S == "-" ? $"'-{vs[1].S}'" : Rewrite(val, vars, args);
             call.Add((pn, expr));
@@ -328,7 +328,7 @@ sealed class Session(TcpClient client, string pgConn)
     }
 
     static int Status(Dictionary<string, object?> row) =>
-        (row.TryGetValue("return_value", out var v) || row.TryGetValue("returnvalue", out v)) && v != null ? Convert.ToInt32(v, T.Inv) : 0;
+        (row.TryGetValue("return_value", out var v) || row.TryGetValue("returnvalue", out v)) && v != null ? Convert.ToInt32(v, Tds.Inv) : 0;
 
     // Whether a function returns a set, and the names of its input arguments; null if there is none of that name.
     (bool RetSet, HashSet<string> Inputs)? ProcInfo(string name)
@@ -351,14 +351,14 @@ sealed class Session(TcpClient client, string pgConn)
         var r = Guard(() => Query($"SELECT * FROM {string.Join(".", parts)}", [], true, false));
         var cols = new List<Col>
         {
-            new(T.IntN, 4) { Name = "colid" }, new(T.NVarChar, 256) { Name = "name" },
-            new(T.BigVarBin, 5) { Name = "tds_collation" }, new(T.NVarChar, 256) { Name = "collation_name" },
+            new(Tds.IntN, 4) { Name = "colid" }, new(Tds.NVarChar, 256) { Name = "name" },
+            new(Tds.BigVarBin, 5) { Name = "tds_collation" }, new(Tds.NVarChar, 256) { Name = "collation_name" },
         };
         w.ColMetadata(cols);
         for (int i = 0; i < r.Cols!.Count; i++)
         {
-            bool s = T.IsString(r.Cols[i].Type);
-            w.Row(cols, [i + 1, Spell(r.Cols[i].Name), s ? T.Collation : null, s ? "SQL_Latin1_General_CP1_CI_AS" : null]);
+            bool s = Tds.IsString(r.Cols[i].Type);
+            w.Row(cols, [i + 1, Spell(r.Cols[i].Name), s ? Tds.Collation : null, s ? "SQL_Latin1_General_CP1_CI_AS" : null]);
         }
         w.Done(tok, 0x11, 0xC1, r.Cols.Count);
     }
@@ -422,7 +422,7 @@ sealed class Session(TcpClient client, string pgConn)
     {
         using var cmd = new NpgsqlCommand(sql, pg);
         foreach (var a in args)
-            cmd.Parameters.Add(new NpgsqlParameter { NpgsqlDbType = asText ? NpgsqlDbType.Text : NpgsqlDbType.Unknown, Value = a == null ? DBNull.Value : T.Str(a) });
+            cmd.Parameters.Add(new NpgsqlParameter { NpgsqlDbType = asText ? NpgsqlDbType.Text : NpgsqlDbType.Unknown, Value = a == null ? DBNull.Value : Tds.Str(a) });
         using var rd = cmd.ExecuteReader(schemaOnly ? CommandBehavior.SchemaOnly : CommandBehavior.Default);
         var r = new Result();
         if (rd.FieldCount > 0)
@@ -447,24 +447,24 @@ sealed class Session(TcpClient client, string pgConn)
         int open = type.IndexOf('(');
         string b = open < 0 ? type : type[..open];
         int[] a = open < 0 ? [] : type[(open + 1)..type.IndexOf(')')].Split(',').Select(int.Parse).ToArray();
-        bool big = schemaOnly || vals.Any(v => v is byte[] x ? x.Length > 8000 : T.Str(v).Length > 4000);
+        bool big = schemaOnly || vals.Any(v => v is byte[] x ? x.Length > 8000 : Tds.Str(v).Length > 4000);
         var c = b switch
         {
-            "smallint" => new Col(T.IntN, 2),
-            "integer" => new Col(T.IntN, 4),
-            "bigint" => new Col(T.IntN, 8),
-            "boolean" => new Col(T.BitN, 1),
-            "real" => new Col(T.FltN, 4),
-            "double precision" => new Col(T.FltN, 8),
-            "money" => new Col(T.MoneyN, 8),
-            "uuid" => new Col(T.Guid, 16),
-            "date" => new Col(T.DateN),
-            "numeric" => a.Length > 0 ? new Col(T.DecimalN, 0, Math.Min(a[0], 38), a.Length > 1 ? a[1] : 0)
-                : new Col(T.DecimalN, 0, 38, vals.Count > 0 ? vals.Max(v => T.Scale((decimal)v)) : 10),
-            "bytea" => new Col(T.BigVarBin, big ? 0xFFFF : 8000),
-            _ when b.StartsWith("timestamp") => new Col(T.DateTimN, 8),
-            _ when b.StartsWith("time") => new Col(T.TimeN, 0, 0, 7),
-            _ => new Col(T.NVarChar, b.StartsWith("character") && a.Length > 0 && a[0] <= 4000 ? a[0] * 2 : big ? 0xFFFF : 8000),
+            "smallint" => new Col(Tds.IntN, 2),
+            "integer" => new Col(Tds.IntN, 4),
+            "bigint" => new Col(Tds.IntN, 8),
+            "boolean" => new Col(Tds.BitN, 1),
+            "real" => new Col(Tds.FltN, 4),
+            "double precision" => new Col(Tds.FltN, 8),
+            "money" => new Col(Tds.MoneyN, 8),
+            "uuid" => new Col(Tds.Guid, 16),
+            "date" => new Col(Tds.DateN),
+            "numeric" => a.Length > 0 ? new Col(Tds.DecimalN, 0, Math.Min(a[0], 38), a.Length > 1 ? a[1] : 0)
+                : new Col(Tds.DecimalN, 0, 38, vals.Count > 0 ? vals.Max(v => Tds.Scale((decimal)v)) : 10),
+            "bytea" => new Col(Tds.BigVarBin, big ? 0xFFFF : 8000),
+            _ when b.StartsWith("timestamp") => new Col(Tds.DateTimN, 8),
+            _ when b.StartsWith("time") => new Col(Tds.TimeN, 0, 0, 7),
+            _ => new Col(Tds.NVarChar, b.StartsWith("character") && a.Length > 0 && a[0] <= 4000 ? a[0] * 2 : big ? 0xFFFF : 8000),
         };
         c.Name = name == "?column?" ? "" : name;
         return c;

@@ -2,12 +2,12 @@
 using System.Text;
 using System.Text.RegularExpressions;
 
-enum K { Ws, Word, Str, Quo, Num, Pun }
+enum TokKind { Ws, Word, Str, Quo, Num, Pun }
 
-record struct Tok(K K, string S)
+record struct Tok(TokKind K, string S)
 {
     public string U => S.ToUpperInvariant();
-    public bool Is(string s) => K is K.Word or K.Pun && string.Equals(S, s, StringComparison.OrdinalIgnoreCase);
+    public bool Is(string s) => K is TokKind.Word or TokKind.Pun && string.Equals(S, s, StringComparison.OrdinalIgnoreCase);
 }
 
 static class TSql
@@ -17,18 +17,18 @@ static class TSql
         var r = new List<Tok>();
         for (int i = 0, j; i < s.Length; i = j)
         {
-            char c = s[i]; j = i + 1; K k;
-            if (char.IsWhiteSpace(c)) { while (j < s.Length && char.IsWhiteSpace(s[j])) j++; k = K.Ws; }
-            else if (c == '-' && At(s, j, '-')) { while (j < s.Length && s[j] != '\n') j++; k = K.Ws; }
-            else if (c == '/' && At(s, j, '*')) { j = s.IndexOf("*/", j + 1, StringComparison.Ordinal); j = j < 0 ? s.Length : j + 2; k = K.Ws; }
-            else if (c == '\'' || c is 'N' or 'n' && At(s, j, '\'')) { j = Close(s, c == '\'' ? j : j + 1, '\''); k = K.Str; }
-            else if (c == '[') { j = Close(s, j, ']'); k = K.Quo; }
-            else if (c == '"') { j = Close(s, j, '"'); k = K.Quo; }
+            char c = s[i]; j = i + 1; TokKind k;
+            if (char.IsWhiteSpace(c)) { while (j < s.Length && char.IsWhiteSpace(s[j])) j++; k = TokKind.Ws; }
+            else if (c == '-' && At(s, j, '-')) { while (j < s.Length && s[j] != '\n') j++; k = TokKind.Ws; }
+            else if (c == '/' && At(s, j, '*')) { j = s.IndexOf("*/", j + 1, StringComparison.Ordinal); j = j < 0 ? s.Length : j + 2; k = TokKind.Ws; }
+            else if (c == '\'' || c is 'N' or 'n' && At(s, j, '\'')) { j = Close(s, c == '\'' ? j : j + 1, '\''); k = TokKind.Str; }
+            else if (c == '[') { j = Close(s, j, ']'); k = TokKind.Quo; }
+            else if (c == '"') { j = Close(s, j, '"'); k = TokKind.Quo; }
             else if (char.IsDigit(c) || c == '.' && j < s.Length && char.IsDigit(s[j]))
-            { while (j < s.Length && (char.IsLetterOrDigit(s[j]) || s[j] == '.')) j++; k = K.Num; }
+            { while (j < s.Length && (char.IsLetterOrDigit(s[j]) || s[j] == '.')) j++; k = TokKind.Num; }
             else if (char.IsLetter(c) || c is '_' or '@' or '#')
-            { while (j < s.Length && (char.IsLetterOrDigit(s[j]) || s[j] is '_' or '@' or '#' or '$')) j++; k = K.Word; }
-            else k = K.Pun;
+            { while (j < s.Length && (char.IsLetterOrDigit(s[j]) || s[j] is '_' or '@' or '#' or '$')) j++; k = TokKind.Word; }
+            else k = TokKind.Pun;
             r.Add(new Tok(k, s[i..j]));
         }
         return r;
@@ -43,7 +43,7 @@ static class TSql
         return j;
     }
 
-    public static List<Tok> Sig(IEnumerable<Tok> t) => t.Where(x => x.K != K.Ws).ToList();
+    public static List<Tok> Sig(IEnumerable<Tok> t) => t.Where(x => x.K != TokKind.Ws).ToList();
 
     // Splits a batch into statements: at ';' and where a statement keyword starts a new statement.
     public static List<List<Tok>> Split(List<Tok> toks)
@@ -54,21 +54,21 @@ static class TSql
         int depth = 0;
         foreach (var t in toks)
         {
-            if (t.K == K.Pun && t.S == ";" && depth == 0) { Flush(); continue; }
-            if (t.K == K.Pun) depth += t.S == "(" ? 1 : t.S == ")" ? -1 : 0;
-            else if (t.K == K.Word && depth == 0)
+            if (t.K == TokKind.Pun && t.S == ";" && depth == 0) { Flush(); continue; }
+            if (t.K == TokKind.Pun) depth += t.S == "(" ? 1 : t.S == ")" ? -1 : 0;
+            else if (t.K == TokKind.Word && depth == 0)
             {
                 if (Starts(t.U, top)) Flush();
                 top.Add(t.U);
             }
-            if (t.K != K.Ws || cur.Count > 0) cur.Add(t);
+            if (t.K != TokKind.Ws || cur.Count > 0) cur.Add(t);
         }
         Flush();
         return all;
 
         void Flush()
         {
-            if (cur.Any(x => x.K != K.Ws)) all.Add(cur);
+            if (cur.Any(x => x.K != TokKind.Ws)) all.Add(cur);
             cur = new(); top = new(); depth = 0;
         }
     }
@@ -103,8 +103,8 @@ static class TSql
         int depth = 0;
         foreach (var x in t)
         {
-            if (x.K == K.Pun) depth += x.S == "(" ? 1 : x.S == ")" ? -1 : 0;
-            if (x.K == K.Pun && x.S == "," && depth == 0) r.Add(new());
+            if (x.K == TokKind.Pun) depth += x.S == "(" ? 1 : x.S == ")" ? -1 : 0;
+            if (x.K == TokKind.Pun && x.S == "," && depth == 0) r.Add(new());
             else r[^1].Add(x);
         }
         return r;
@@ -118,8 +118,8 @@ static class TSql
     {
         var parts = new List<string> { "" };
         foreach (var x in t)
-            if (x.K == K.Pun && x.S == ".") parts.Add("");
-            else parts[^1] += x.K == K.Quo ? x.S[1..^1] : x.S;
+            if (x.K == TokKind.Pun && x.S == ".") parts.Add("");
+            else parts[^1] += x.K == TokKind.Quo ? x.S[1..^1] : x.S;
         return parts;
     }
 
@@ -136,17 +136,17 @@ static class TSql
             string u = x.U;
             switch (x.K)
             {
-                case K.Ws: sb.Append(x.S.StartsWith("--") || x.S.StartsWith("/*") ? " " : x.S); continue;
-                case K.Str: sb.Append(x.S[0] == '\'' ? x.S : x.S[1..]); break;
-                case K.Quo: sb.Append(x.S[0] == '[' ? Ident(x.S[1..^1].Replace("]]", "]")) : x.S); break;
-                case K.Num: sb.Append(u.StartsWith("0X") ? $"'\\x{x.S[2..]}'::bytea" : x.S); break;
-                case K.Pun:
+                case TokKind.Ws: sb.Append(x.S.StartsWith("--") || x.S.StartsWith("/*") ? " " : x.S); continue;
+                case TokKind.Str: sb.Append(x.S[0] == '\'' ? x.S : x.S[1..]); break;
+                case TokKind.Quo: sb.Append(x.S[0] == '[' ? Ident(x.S[1..^1].Replace("]]", "]")) : x.S); break;
+                case TokKind.Num: sb.Append(u.StartsWith("0X") ? $"'\\x{x.S[2..]}'::bytea" : x.S); break;
+                case TokKind.Pun:
                     if (x.S == "(") depth++;
                     if (x.S == ")") { if (limits.Remove(depth, out var l)) sb.Append(" LIMIT " + l); depth--; }
-                    if (x.S == "+" && (Near(t, i, -1)?.K == K.Str || Near(t, i, 1)?.K == K.Str)) { sb.Append("||"); break; }
+                    if (x.S == "+" && (Near(t, i, -1)?.K == TokKind.Str || Near(t, i, 1)?.K == TokKind.Str)) { sb.Append("||"); break; }
                     sb.Append(x.S);
                     break;
-                case K.Word:
+                case TokKind.Word:
                     if (u.StartsWith("@@"))
                         sb.Append(u switch
                         {
@@ -159,14 +159,14 @@ static class TSql
                     else if (u[0] == '@') sb.Append(param(x.S[1..]));
                     else if (u == "SCOPE_IDENTITY" && NextIs(t, ref i, "(", ")")) sb.Append("lastval()::numeric(38,0)");
                     else if (u == "ISNULL" && Near(t, i, 1)?.S == "(") sb.Append("COALESCE");
-                    else if (u is "DATEADD" or "DATEDIFF" or "DATEPART" && Near(t, i, 1)?.S == "(" && Near(t, i, 2) is { K: K.Word } part)
+                    else if (u is "DATEADD" or "DATEDIFF" or "DATEPART" && Near(t, i, 1)?.S == "(" && Near(t, i, 2) is { K: TokKind.Word } part)
                     {
                         sb.Append(x.S).Append("('").Append(part.S).Append('\'');
                         i = t.IndexOf(part, i);
                     }
                     else if (u == "TOP" && prevWord is "SELECT" or "DISTINCT" or "ALL")
                     {
-                        int j = t.FindIndex(i + 1, y => y.K != K.Ws);
+                        int j = t.FindIndex(i + 1, y => y.K != TokKind.Ws);
                         if (t[j].S == "(")
                         {
                             int end = j, d = 0;
@@ -191,7 +191,7 @@ static class TSql
     static Tok? Near(List<Tok> t, int i, int dir)
     {
         for (int n = Math.Abs(dir), j = i + Math.Sign(dir); j >= 0 && j < t.Count; j += Math.Sign(dir))
-            if (t[j].K != K.Ws && --n == 0) return t[j];
+            if (t[j].K != TokKind.Ws && --n == 0) return t[j];
         return null;
     }
 
@@ -200,7 +200,7 @@ static class TSql
         int j = i;
         foreach (var x in s)
         {
-            j = t.FindIndex(j + 1, y => y.K != K.Ws);
+            j = t.FindIndex(j + 1, y => y.K != TokKind.Ws);
             if (j < 0 || t[j].S != x) return false;
         }
         i = j;
@@ -213,7 +213,7 @@ static class TSql
         var r = new Dictionary<string, string>();
         foreach (var x in t)
         {
-            string? s = x.K == K.Word && x.S[0] != '@' && x.S[0] != '#' ? x.S : x.K == K.Quo ? x.S[1..^1] : null;
+            string? s = x.K == TokKind.Word && x.S[0] != '@' && x.S[0] != '#' ? x.S : x.K == TokKind.Quo ? x.S[1..^1] : null;
             if (s != null && s != s.ToLowerInvariant()) r.TryAdd(s.ToLowerInvariant(), s);
         }
         return r;

@@ -5,7 +5,7 @@ using System.Numerics;
 using System.Text;
 
 // TDS type codes (MS-TDS 2.2.5.4).
-static class T
+static class Tds
 {
     public const byte Null = 0x1F, Int1 = 0x30, Bit = 0x32, Int2 = 0x34, Int4 = 0x38, DateTim4 = 0x3A, Flt4 = 0x3B,
         Money = 0x3C, DateTime = 0x3D, Flt8 = 0x3E, Money4 = 0x7A, Int8 = 0x7F,
@@ -183,11 +183,11 @@ sealed class Col
         w.U8(Type);
         switch (Type)
         {
-            case T.DecimalN: w.U8(17); w.U8(Prec); w.U8(Scale); break;   // SqlBulkCopy writes 17-byte values whatever this says
-            case T.DateN: break;
-            case T.TimeN or T.DateTime2N or T.DateTimeOffsetN: w.U8(Scale); break;
-            case T.NVarChar or T.NChar or T.BigVarChr or T.BigChar: w.U16(Len); w.Bytes(T.Collation); break;
-            case T.BigVarBin or T.BigBinary: w.U16(Len); break;
+            case Tds.DecimalN: w.U8(17); w.U8(Prec); w.U8(Scale); break;   // SqlBulkCopy writes 17-byte values whatever this says
+            case Tds.DateN: break;
+            case Tds.TimeN or Tds.DateTime2N or Tds.DateTimeOffsetN: w.U8(Scale); break;
+            case Tds.NVarChar or Tds.NChar or Tds.BigVarChr or Tds.BigChar: w.U16(Len); w.Bytes(Tds.Collation); break;
+            case Tds.BigVarBin or Tds.BigBinary: w.U16(Len); break;
             default: w.U8(Len); break;
         }
     }
@@ -211,9 +211,9 @@ sealed class Rd
 
     static readonly Dictionary<byte, (byte, int)> FixedTypes = new()
     {
-        [T.Null] = (T.Null, 0), [T.Int1] = (T.IntN, 1), [T.Int2] = (T.IntN, 2), [T.Int4] = (T.IntN, 4), [T.Int8] = (T.IntN, 8),
-        [T.Bit] = (T.BitN, 1), [T.Flt4] = (T.FltN, 4), [T.Flt8] = (T.FltN, 8), [T.Money] = (T.MoneyN, 8),
-        [T.Money4] = (T.MoneyN, 4), [T.DateTime] = (T.DateTimN, 8), [T.DateTim4] = (T.DateTimN, 4),
+        [Tds.Null] = (Tds.Null, 0), [Tds.Int1] = (Tds.IntN, 1), [Tds.Int2] = (Tds.IntN, 2), [Tds.Int4] = (Tds.IntN, 4), [Tds.Int8] = (Tds.IntN, 8),
+        [Tds.Bit] = (Tds.BitN, 1), [Tds.Flt4] = (Tds.FltN, 4), [Tds.Flt8] = (Tds.FltN, 8), [Tds.Money] = (Tds.MoneyN, 8),
+        [Tds.Money4] = (Tds.MoneyN, 4), [Tds.DateTime] = (Tds.DateTimN, 8), [Tds.DateTim4] = (Tds.DateTimN, 4),
     };
 
     public Col TypeInfo()
@@ -222,14 +222,14 @@ sealed class Rd
         if (FixedTypes.TryGetValue(t, out var f)) return new Col(f.Item1, f.Item2) { Fixed = true };
         switch (t)
         {
-            case T.IntN or T.BitN or T.FltN or T.MoneyN or T.DateTimN or T.Guid: return new Col(t, U8());
-            case T.DecimalN or T.NumericN or T.Decimal or T.Numeric: { U8(); int p = U8(); return new Col(T.DecimalN, 0, p, U8()); }
-            case T.DateN: return new Col(t);
-            case T.TimeN or T.DateTime2N or T.DateTimeOffsetN: return new Col(t, 0, 0, U8());
-            case T.BigVarBin or T.BigBinary: return new Col(t, U16());
-            case T.NVarChar or T.NChar or T.BigVarChr or T.BigChar: { var c = new Col(t, U16()); P += 5; return c; }
-            case T.NText or T.Text: { var c = new Col(t, I32()); P += 5; return c; }
-            case T.Image: return new Col(t, I32());
+            case Tds.IntN or Tds.BitN or Tds.FltN or Tds.MoneyN or Tds.DateTimN or Tds.Guid: return new Col(t, U8());
+            case Tds.DecimalN or Tds.NumericN or Tds.Decimal or Tds.Numeric: { U8(); int p = U8(); return new Col(Tds.DecimalN, 0, p, U8()); }
+            case Tds.DateN: return new Col(t);
+            case Tds.TimeN or Tds.DateTime2N or Tds.DateTimeOffsetN: return new Col(t, 0, 0, U8());
+            case Tds.BigVarBin or Tds.BigBinary: return new Col(t, U16());
+            case Tds.NVarChar or Tds.NChar or Tds.BigVarChr or Tds.BigChar: { var c = new Col(t, U16()); P += 5; return c; }
+            case Tds.NText or Tds.Text: { var c = new Col(t, I32()); P += 5; return c; }
+            case Tds.Image: return new Col(t, I32());
             default: throw new NotSupportedException($"TDS type 0x{t:X2} is not supported");
         }
     }
@@ -238,11 +238,11 @@ sealed class Rd
     {
         byte[]? d;
         if (c.Fixed) d = Bytes(c.Len);
-        else if (c.Type is T.Text or T.NText or T.Image) { int n = I32(); d = n < 0 ? null : Bytes(n); }
+        else if (c.Type is Tds.Text or Tds.NText or Tds.Image) { int n = I32(); d = n < 0 ? null : Bytes(n); }
         else if (c.Type >= 0x80 && c.Len == 0xFFFF) d = Plp();
         else if (c.Type >= 0x80) { int n = U16(); d = n == 0xFFFF ? null : Bytes(n); }
         else { int n = U8(); d = n == 0 ? null : Bytes(n); }
-        return d == null || c.Type == T.Null ? null : T.Decode(c, d);
+        return d == null || c.Type == Tds.Null ? null : Tds.Decode(c, d);
     }
 
     byte[]? Plp()
@@ -307,13 +307,13 @@ sealed class Wr
     public void Row(List<Col> cols, object?[] row)
     {
         U8(0xD1);
-        for (int i = 0; i < cols.Count; i++) T.Value(this, cols[i], row[i]);
+        for (int i = 0; i < cols.Count; i++) Tds.Value(this, cols[i], row[i]);
     }
 
     public void ReturnStatus(int v) { U8(0x79); I32(v); }
 
     public void ReturnValue(int ordinal, string name, Col c, object? v)
     {
-        U8(0xAC); U16(ordinal); BVarChar(name); U8(1); I32(0); U16(0x09); c.WriteTypeInfo(this); T.Value(this, c, v);
+        U8(0xAC); U16(ordinal); BVarChar(name); U8(1); I32(0); U16(0x09); c.WriteTypeInfo(this); Tds.Value(this, c, v);
     }
 }
