@@ -1,7 +1,6 @@
 Imports System.Globalization
 Imports System.IO
 Imports System.Xml
-Imports System.Xml.Linq
 Imports Brinofen.ARTS.Exceptions
 Imports RENVATEC.POS
 

@@ -1,4 +1,3 @@
-Imports System.Xml.Linq
 Imports Brinofen.Services
 Imports RENVATEC.POS
 

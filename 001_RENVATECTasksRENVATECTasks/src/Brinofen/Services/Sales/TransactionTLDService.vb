@@ -1,5 +1,4 @@
 Imports System.Messaging
-Imports System.Xml.Linq
 Imports Brinofen.Configuration
 Imports RENVATEC.POS
 Imports RENVATEC.Utilities
