@@ -92,8 +92,6 @@ RETURNS TABLE ("EntityID" int, "Entity" varchar) LANGUAGE sql AS $$
     WHERE z.ZoneID = $1 ORDER BY e.EntityID;
 $$;
 
--- Addresses of a notice type: those for every store (EntityID NULL or 0) and those for the store.
-
 -- Clearing a store's on-hand values keeps what each item held in tbInventoryAdjustment.
 CREATE TABLE IF NOT EXISTS dbo.tbEntityItem (EntityItemID serial PRIMARY KEY);
 ALTER TABLE dbo.tbEntityItem ADD COLUMN IF NOT EXISTS EntityID int;

@@ -189,8 +189,6 @@ CREATE TABLE IF NOT EXISTS dbo.tbConfiguration (
     Value varchar(255)
 );
 
--- Who receives each kind of notice, per store or for all stores (EntityID 0).
-
 -- Stores, items, vendors, settings ------------------------------------------------------------
 CREATE OR REPLACE FUNCTION dbo.qryRENVATECEntity_ListByEntityTypeID(entitytypeid int, onlineonly boolean)
 RETURNS TABLE ("EntityID" int, "Entity" varchar) LANGUAGE sql AS $$

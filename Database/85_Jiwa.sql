@@ -212,8 +212,6 @@ RETURNS void LANGUAGE sql AS $$
     UPDATE dbo.tbEntityItem SET InUse = $3 <> 0, InventoryUnitCost = $4 WHERE EntityID = $1 AND ItemID = $2;
 $$;
 
--- The entity's sales item that is the item itself gets its cost; its recipe lines that use the
--- item cost their quantity at the entity item's unit cost.
 -- Vendors -------------------------------------------------------------------------------------
 CREATE OR REPLACE FUNCTION dbo.qryMxVendor_GetByName(vendorname varchar)
 RETURNS TABLE ("VendorID" int, "VendorName" varchar) LANGUAGE sql AS $$
