@@ -86,6 +86,7 @@ namespace Brinofen.Common.Tests
             }
             Assert.IsType<MxUniqueIndexException>(Fail("INSERT INTO " + _table + " (Id, Name) VALUES (1, 'again')"));
             Assert.IsType<MxConstraintException>(Fail("INSERT INTO dbo.tbTaskSchedule (TaskNameId) VALUES (-1)"));
+            Assert.Null(Fail("INSERT INTO " + _table + " (Id, Name) VALUES (2, NULL)"));
             var data = Assert.IsType<MxDataException>(Fail("CREATE FUNCTION pg_temp.fail() RETURNS int LANGUAGE plpgsql AS 'BEGIN RAISE EXCEPTION ''50010: custom''; END'; SELECT pg_temp.fail()"));
             Assert.Contains("custom", data.Message);
         }

@@ -478,12 +478,12 @@ sealed class Session(TcpClient client, string pgConn)
 
     void Fail(Exception e, string proc)
     {
-        int num = 50000;
+        int num = 3621;   // "The statement has been terminated.": SQL Server's number for an error with none closer
         string msg = e.Message;
         if (e is PostgresException pe)
         {
             msg = pe.MessageText;
-            num = pe.SqlState switch { "23505" => 2627, "23503" or "23514" => 547, _ => 50000 };
+            num = pe.SqlState switch { "23505" => 2627, "23503" or "23514" => 547, "23502" => 515, "P0001" => 50000, _ => num };
             var m = Regex.Match(msg, @"^(\d{1,9}):\s*(.*)$", RegexOptions.Singleline);
             if (pe.SqlState == "P0001" && m.Success) { num = int.Parse(m.Groups[1].Value); msg = m.Groups[2].Value; }
         }
